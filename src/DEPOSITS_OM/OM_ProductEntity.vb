@@ -6,8 +6,6 @@ Imports System.Linq
 Imports System.Runtime.CompilerServices
 Imports DAL_THEMEPROCBS = THEMEPROCBS.DAL_THEMEPROCBS
 Imports THEMEPROCBSGEN = THEMEPROCBS.THEMEPROCBSGEN
-Imports THEMEPROCBSFRW = THEMEPROCBSFRW
-Imports TTDataAccess = TTDataAccess
 Imports BL_ProductEntity = THEMEPROCBS.BL_ProductEntity
 Imports THEMEPROCBS
 

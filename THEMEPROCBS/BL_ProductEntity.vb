@@ -21,7 +21,7 @@ Namespace THEMEPROCBS
             Dim coln() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = Nothing
             objXml.FuncGetXMLString(strXML, coln, ds, strErr, ScrXmlSchema)
             Dim intErrs As Integer = 0
-            FnKeyRules(strKey, coln, ds, strErr, intErrs, "N")
+            FnKeyRules(strKey, coln, ds, strErr, intErrs, objGen.FnRtnEntColValue(coln, "evOprtnTag") = "N")
             Return New String() {If(intErrs = 0, "-1", "0"), strErr, ""}
         End Function
 
@@ -35,7 +35,7 @@ Namespace THEMEPROCBS
             objXml.FuncGetXMLString(strXML, coln, ds, strErr, ScrXmlSchema)
             Dim intErrs As Integer = 0
             Dim strMode As String = objGen.FnRtnEntColValue(coln, "evOprtnTag")
-            FnKeyRules(strKey, coln, ds, strErr, intErrs, If(strMode = "GC", "NC", strMode))
+            FnKeyRules(strKey, coln, ds, strErr, intErrs, strMode = "NC" OrElse strMode = "GC")
             Dim mst As DataRow = ds.Tables("SAM_tProductMst").Rows(0)
             Dim prm As DataRow = ds.Tables("SAM_tPrdParams").Rows(0)
             If FnCell(mst, "PrdDesc") = "" Then FnAddMsg(coln, strErr, intErrs, "V001", "SAM_tProductMst", "PrdDesc")
@@ -48,13 +48,13 @@ Namespace THEMEPROCBS
             Return New String() {If(intErrs = 0, "-1", "0"), strErr, ""}
         End Function
 
-        Private Sub FnKeyRules(ByVal strKey As String, ByVal coln() As Collection, ByVal ds As DataSet, ByRef strErr As String, ByRef intErrs As Integer, ByVal strNewMode As String)
+        Private Sub FnKeyRules(ByVal strKey As String, ByVal coln() As Collection, ByVal ds As DataSet, ByRef strErr As String, ByRef intErrs As Integer, ByVal blnNew As Boolean)
             Dim strPrdID As String = FnCell(ds.Tables("SAM_tProductMst").Rows(0), "PrdID")
             Dim colKeys As New Collection
             colKeys.Add(strPrdID)
             If strPrdID = "" Then
                 FnAddMsg(coln, strErr, intErrs, "V001", "SAM_tProductMst", "PrdID")
-            ElseIf objGen.FnRtnEntColValue(coln, "evOprtnTag") = strNewMode AndAlso objDal.FuncSelProductMst(strKey, colKeys)(0) = "-1" Then
+            ElseIf blnNew AndAlso objDal.FuncSelProductMst(strKey, colKeys)(0) = "-1" Then
                 FnAddMsg(coln, strErr, intErrs, "V003", "SAM_tProductMst", "PrdID")
             End If
         End Sub

@@ -4,7 +4,7 @@ Imports THEMEPROCBS.THEMEPROCBSGEN
 
 Namespace THEMEPROCBS.DAL_THEMEPROCBS
     ''' <summary>Services every screen shares: dropdown lists and the record-status event values.</summary>
-    Public Class clsTHEMEPROCBS
+    Partial Public Class clsTHEMEPROCBS
         Private ReadOnly objTxn As New DAComCon
         Private ReadOnly objConfig As New CBS_Config
         Private ReadOnly objGen As New clsTHEMEPROCBSGEN

@@ -7,7 +7,7 @@ Namespace THEMEPROCBS
     ''' each parameter has an AllowOverride flag, kept as 'True'/'False'. The parameters travel
     ''' as element-form XML whose first table's first row holds them.
     ''' </summary>
-    Public Class clsintparam
+    Partial Public Class clsintparam
         Private ReadOnly objTxn As New DAComCon
         Private ReadOnly objManip As New StrManip
         Private Const PrdColumns As String = "PrdID, IntRateType, IntCalcType, IntCmpFreq, IntCmpFreqType, IntCrFreq, IntCrFreqType, PreClsDedCalcType, IntRepayFreq, IntRepayFreqType, IntRepayType, IntCapFreq, IntCapFreqType, IntAccrFreq, IntAccrFreqType, IntDueFreq, IntDueFreqType, " &

@@ -7,7 +7,7 @@ Namespace THEMEPROCBSFRW.FRW.TTSeqCreator
     ''' without taking it; SetNextValue takes it, or the next free one when the proposal has been
     ''' taken meanwhile, and says so in Changed.
     ''' </summary>
-    Public Class DAComCon_SeqCreator
+    Partial Public Class DAComCon_SeqCreator
         Private ReadOnly objTxn As New DAComCon
         Private ReadOnly objManip As New StrManip
 

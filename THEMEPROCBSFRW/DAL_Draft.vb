@@ -4,7 +4,7 @@ Imports THEMEPROCBSFRW.FRW.TTUnAuthorized
 
 Namespace THEMEPROCBSFRW.FRW.TTDraft
     ''' <summary>Drafts of screens (FRW_tDraft), kept whole as screen XML and named by HDU_PK_ID.</summary>
-    Public Class DAL_Draft
+    Partial Public Class DAL_Draft
         Private ReadOnly objTxn As New DAComCon
         Private ReadOnly objManip As New StrManip
 

@@ -9,7 +9,7 @@ Namespace THEMEPROCBSFRW.FRW.TTDeveloper
     ''' child of a row (or attribute, in attribute form) a String column. A table with no rows is
     ''' written as an empty element, so it survives the round trip.
     ''' </summary>
-    Public Class StrManip
+    Partial Public Class StrManip
         Private Shared Messages As XmlDocument
 
         Public Function FnXMLToDS(ByVal strXML As String, Optional ByVal strSchema As Object = "") As DataSet

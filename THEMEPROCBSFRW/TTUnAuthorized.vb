@@ -8,7 +8,7 @@ Namespace THEMEPROCBSFRW.FRW.TTUnAuthorized
     ''' checker when FRW_tMenuMst says IsApprReq = 'Y'. Every member works in the caller's
     ''' connection and transaction, found by its key.
     ''' </summary>
-    Public Class TTUnAuthorized
+    Partial Public Class TTUnAuthorized
         Private ReadOnly objTxn As New DAComCon
         Private ReadOnly objManip As New StrManip
 

@@ -9,7 +9,7 @@ Namespace THEMEPROCBSFRW.FRW.TTXMLMessage
     ''' The event values travel in the entity collection (colnEntVar(0), keyed by name without regard
     ''' to case, each item {name, value}); the tables in a DataSet; the messages as the ERRMSG XML.
     ''' </summary>
-    Public Class clsXMLMessage
+    Partial Public Class clsXMLMessage
         Public Const EventTag As String = "EVENTVAR"
         Public Const EmptyMessages As String = "<ERRMSG></ERRMSG>"
 

@@ -9,7 +9,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
     ''' is handed the same key works inside it. A database that lacks the schema (Schema.sql beside
     ''' the program) gets it when it is first opened.
     ''' </summary>
-    Public Class DAComCon
+    Partial Public Class DAComCon
         ''' <summary>Transaction levels as the screens name them, valued as IsolationLevel.</summary>
         Public Enum UdtTransactionLevel
             UserDefined = IsolationLevel.Unspecified

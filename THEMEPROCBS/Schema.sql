@@ -43,3 +43,16 @@ CREATE TABLE IF NOT EXISTS SAM_tPrdIntParam_H (HDU_PK_ID INTEGER PRIMARY KEY AUT
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('PrdTopLvl', 'SELECT PrdID, PrdDesc FROM SAM_tProductMst WHERE Approve = ''Y'' ORDER BY PrdID');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('PrdHist', 'SELECT HDU_PK_ID, PrdID, PrdDesc, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt FROM SAM_tProductMst_H ORDER BY HDU_PK_ID');
+
+-- Product charges (OM_ProdCharges) ---------------------------------------------------------
+-- The charge master of the charges module, in its plainest form (its rows are put in as other modules' data).
+CREATE TABLE IF NOT EXISTS SAM_tChargeMst (ChrgID TEXT PRIMARY KEY, ChargeName TEXT);
+-- A product's charge set per currency and charge, numbered PrdChrgID (sequence CHRGID), and its slab rows.
+CREATE TABLE IF NOT EXISTS SAM_tPrdChrgHdr (PrdID TEXT, CyID TEXT, ChrgID TEXT, PrdChrgID TEXT UNIQUE, DurSlabType TEXT, AmtSlabType TEXT, PercSlabType TEXT, Allowoverride TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (PrdID, CyID, ChrgID));
+CREATE TABLE IF NOT EXISTS SAM_tPrdChrgHdr_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, PrdID TEXT, CyID TEXT, ChrgID TEXT, PrdChrgID TEXT, DurSlabType TEXT, AmtSlabType TEXT, PercSlabType TEXT, Allowoverride TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPrdChrgDETL (PKID INTEGER PRIMARY KEY AUTOINCREMENT, PrdChrgID TEXT, DurSlab TEXT, AmtSlab TEXT, PerSlab TEXT, ChrgAmt NUMERIC);
+CREATE TABLE IF NOT EXISTS SAM_tPrdChrgDETL_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, PKID INTEGER, PrdChrgID TEXT, DurSlab TEXT, AmtSlab TEXT, PerSlab TEXT, ChrgAmt NUMERIC);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('ChrgID', 'SELECT ChrgID, ChargeName FROM SAM_tChargeMst ORDER BY ChrgID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('PrdChrgHist', 'SELECT HDU_PK_ID, PrdID, CyID, ChrgID, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt FROM SAM_tPrdChrgHdr_H ORDER BY HDU_PK_ID');

@@ -655,9 +655,9 @@ Public Class OM_ProdCharges
                     TxnFlag = True
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "PROCESS", objthedll.FNReadResource("P026", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
                         StrRet(1) = StrErrMsg
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsDr, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
 
                     Else

@@ -14,6 +14,8 @@ Namespace THEMEPROCBS.BL_DEPOSITS
         Private ReadOnly objManip As New StrManip
         Private ReadOnly objGen As New clsTHEMEPROCBSGEN
         Private ReadOnly objDal As New DAL_ProdCharges
+        ' Adds the messages of broken rules (with the field's caption), as for the product master.
+        Private ReadOnly objMsg As New BL_ProductEntity
 
         Public Property ScrXmlSchema As String
         Public Property ScrXmlCaption As String
@@ -27,41 +29,33 @@ Namespace THEMEPROCBS.BL_DEPOSITS
             Dim coln() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = Nothing
             objXml.FuncGetXMLString(strXML, coln, ds, strErr, ScrXmlSchema)
             Dim intErrs As Integer = 0
+            objMsg.ScrXmlCaption = ScrXmlCaption
             Dim hdr As DataRow = ds.Tables("SAM_tPrdChrgHdr").Rows(0)
-            For Each strCol As String In {"PrdID", "CyID", "ChrgID"}
-                If FnCell(hdr, strCol) = "" Then FnAddMsg(coln, strErr, intErrs, "V001", "SAM_tPrdChrgHdr", strCol)
+            Dim Cols() As String = {"PrdID", "CyID", "ChrgID"}
+            Dim Key() As String = Cols.Select(Function(c) BL_ProductEntity.FnCell(hdr, c)).ToArray()
+            For i As Integer = 0 To 2
+                If Key(i) = "" Then objMsg.FnAddMsg(coln, strErr, intErrs, "V001", "SAM_tPrdChrgHdr", Cols(i))
             Next
             If intErrs > 0 Then Return New String() {"0", strErr, ""}
-            Dim dsDesc As DataSet = objManip.FnXMLToDS(objDal.FnGetDescFld(strKey, FnCell(hdr, "PrdID"), FnCell(hdr, "ChrgID"))(1), "")
-            If dsDesc.Tables(0).Rows.Count = 0 Then FnAddMsg(coln, strErr, intErrs, "V002", "SAM_tPrdChrgHdr", "PrdID")
-            If dsDesc.Tables(1).Rows.Count = 0 Then FnAddMsg(coln, strErr, intErrs, "V002", "SAM_tPrdChrgHdr", "ChrgID")
-            Dim blnStored As Boolean = objDal.FnFetchRecStat(strKey, FnCell(hdr, "PrdID"), FnCell(hdr, "CyID"), FnCell(hdr, "ChrgID"))(0) = "1"
+            Dim dsDesc As DataSet = objManip.FnXMLToDS(objDal.FnGetDescFld(strKey, Key(0), Key(2))(1), "")
+            If dsDesc.Tables(0).Rows.Count = 0 Then objMsg.FnAddMsg(coln, strErr, intErrs, "V002", "SAM_tPrdChrgHdr", "PrdID")
+            If dsDesc.Tables(1).Rows.Count = 0 Then objMsg.FnAddMsg(coln, strErr, intErrs, "V002", "SAM_tPrdChrgHdr", "ChrgID")
+            Dim blnStored As Boolean = objDal.FnFetchRecStat(strKey, Key(0), Key(1), Key(2))(0) = "1"
             Dim blnNew As Boolean = Array.IndexOf(New String() {"N", "NC", "GC"}, objGen.FnRtnEntColValue(coln, "evOprtnTag")) >= 0
-            If blnNew AndAlso blnStored Then FnAddMsg(coln, strErr, intErrs, "V003", "SAM_tPrdChrgHdr", "ChrgID")
-            If Not blnNew AndAlso Not blnStored Then FnAddMsg(coln, strErr, intErrs, "V017", "SAM_tPrdChrgHdr", "ChrgID")
+            If blnNew AndAlso blnStored Then objMsg.FnAddMsg(coln, strErr, intErrs, "V003", "SAM_tPrdChrgHdr", "ChrgID")
+            If Not blnNew AndAlso Not blnStored Then objMsg.FnAddMsg(coln, strErr, intErrs, "V017", "SAM_tPrdChrgHdr", "ChrgID")
             If ds.Tables.Contains("TBLCONTROL") AndAlso ds.Tables("TBLCONTROL").Rows.Count > 0 Then
-                For Each dt As DataTable In objManip.FnXMLToDS(FnCell(ds.Tables("TBLCONTROL").Rows(0), "ChargeDetails_GrdXml"), "").Tables
+                For Each dt As DataTable In objManip.FnXMLToDS(BL_ProductEntity.FnCell(ds.Tables("TBLCONTROL").Rows(0), "ChargeDetails_GrdXml"), "").Tables
                     For Each dr As DataRow In dt.Rows
-                        If Not (IsNumeric(FnCell(dr, "ChrgAmt")) AndAlso Val(FnCell(dr, "ChrgAmt")) >= 0) Then
-                            FnAddMsg(coln, strErr, intErrs, "V004", "ITEMDET", "ChrgAmt")
+                        Dim strAmt As String = BL_ProductEntity.FnCell(dr, "ChrgAmt")
+                        If Not (IsNumeric(strAmt) AndAlso Val(strAmt) >= 0) Then
+                            objMsg.FnAddMsg(coln, strErr, intErrs, "V004", "ITEMDET", "ChrgAmt")
                             Exit For
                         End If
                     Next
                 Next
             End If
             Return New String() {If(intErrs > 0, "0", If(blnStored, "1", "-1")), strErr, ""}
-        End Function
-
-        Private Sub FnAddMsg(ByVal coln() As Collection, ByRef strErr As String, ByRef intErrs As Integer, ByVal strCode As String, ByVal strTable As String, ByVal strField As String)
-            Dim strText As String = objManip.FNReadResource(strCode, objGen.FnRtnEntColValue(coln, "evUsrBrwLang"), "MSG")
-            strText = clsXMLMessage.FnAssgnMsgParam(clsXMLMessage.FnReadCaption(ScrXmlCaption, strTable, strField), strText)
-            strErr = objXml.FuncAppendMessage(strErr, strCode, "VALIDATION", strText, strField)
-            intErrs += 1
-        End Sub
-
-        Private Shared Function FnCell(ByVal dr As DataRow, ByVal strCol As String) As String
-            If Not dr.Table.Columns.Contains(strCol) OrElse IsDBNull(dr(strCol)) Then Return ""
-            Return Trim(CStr(dr(strCol)))
         End Function
     End Class
 End Namespace

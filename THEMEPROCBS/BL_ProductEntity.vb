@@ -59,14 +59,14 @@ Namespace THEMEPROCBS
             End If
         End Sub
 
-        Private Sub FnAddMsg(ByVal coln() As Collection, ByRef strErr As String, ByRef intErrs As Integer, ByVal strCode As String, ByVal strTable As String, ByVal strField As String)
+        Friend Sub FnAddMsg(ByVal coln() As Collection, ByRef strErr As String, ByRef intErrs As Integer, ByVal strCode As String, ByVal strTable As String, ByVal strField As String)
             Dim strText As String = objManip.FNReadResource(strCode, objGen.FnRtnEntColValue(coln, "evUsrBrwLang"), "MSG")
             strText = clsXMLMessage.FnAssgnMsgParam(clsXMLMessage.FnReadCaption(ScrXmlCaption, strTable, strField), strText)
             strErr = objXml.FuncAppendMessage(strErr, strCode, "VALIDATION", strText, strField)
             intErrs += 1
         End Sub
 
-        Private Shared Function FnCell(ByVal dr As DataRow, ByVal strCol As String) As String
+        Friend Shared Function FnCell(ByVal dr As DataRow, ByVal strCol As String) As String
             If Not dr.Table.Columns.Contains(strCol) OrElse IsDBNull(dr(strCol)) Then Return ""
             Return Trim(CStr(dr(strCol)))
         End Function

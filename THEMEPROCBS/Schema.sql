@@ -43,3 +43,34 @@ CREATE TABLE IF NOT EXISTS SAM_tPrdIntParam_H (HDU_PK_ID INTEGER PRIMARY KEY AUT
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('PrdTopLvl', 'SELECT PrdID, PrdDesc FROM SAM_tProductMst WHERE Approve = ''Y'' ORDER BY PrdID');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('PrdHist', 'SELECT HDU_PK_ID, PrdID, PrdDesc, LstModBy, LstModDt, LstApprvdBy, LstApprvdDt FROM SAM_tProductMst_H ORDER BY HDU_PK_ID');
+
+-- Interest-rate tables and special rates (OM_PrdIRDetl, OM_FRWprdIRDetl, OM_SplRateDetl) ----------------
+-- A product's rate table: one header per product, currency, rate type (IRType; CRDT = credit interest) and
+-- effective date, naming its slab types and its IRID (sequence "IRID"). Its slab rows (tied by IRID) each give
+-- the rate IntRate (% a year) for amounts AmtFrom..AmtTo kept DurFromMns months DurFromDays days up to
+-- DurToMns months DurToDays days. The rate of a date is the approved header with the latest EffDate not after it.
+CREATE TABLE IF NOT EXISTS SAM_tPrdIRHdr (PrdID TEXT, CyID TEXT, IRType TEXT, EffDate TEXT, IRID TEXT, DurSlabType TEXT, AmtSlabType TEXT, PerSlabType TEXT, IsRevActLvl TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (PrdID, CyID, IRType, EffDate));
+CREATE TABLE IF NOT EXISTS SAM_tPrdIRHdr_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, PrdID TEXT, CyID TEXT, IRType TEXT, EffDate TEXT, IRID TEXT, DurSlabType TEXT, AmtSlabType TEXT, PerSlabType TEXT, IsRevActLvl TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPrdIRDetl (PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, IRID TEXT, AmtFrom NUMERIC, AmtTo NUMERIC, DurFromMns NUMERIC, DurFromDays NUMERIC, DurToMns NUMERIC, DurToDays NUMERIC, IntRate NUMERIC);
+CREATE TABLE IF NOT EXISTS SAM_tPrdIRDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, PK_ID INTEGER, IRID TEXT, AmtFrom NUMERIC, AmtTo NUMERIC, DurFromMns NUMERIC, DurFromDays NUMERIC, DurToMns NUMERIC, DurToDays NUMERIC, IntRate NUMERIC);
+-- The same rate tables kept per reference, borrower and claim (OM_FRWprdIRDetl).
+CREATE TABLE IF NOT EXISTS Ref_tFRWPrdIRHdr (RefID TEXT, BorrwID TEXT, ClaimNo TEXT, CyID TEXT, IRType TEXT, EffDate TEXT, IRID TEXT, DurSlabType TEXT, AmtSlabType TEXT, PerSlabType TEXT, IsRevActLvl TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (RefID, BorrwID, ClaimNo, CyID, IRType, EffDate));
+CREATE TABLE IF NOT EXISTS Ref_tFRWPrdIRHdr_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, RefID TEXT, BorrwID TEXT, ClaimNo TEXT, CyID TEXT, IRType TEXT, EffDate TEXT, IRID TEXT, DurSlabType TEXT, AmtSlabType TEXT, PerSlabType TEXT, IsRevActLvl TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS Ref_tFRWPrdIRDetl (PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, IRID TEXT, AmtFrom NUMERIC, AmtTo NUMERIC, DurFromMns NUMERIC, DurFromDays NUMERIC, DurToMns NUMERIC, DurToDays NUMERIC, IntRate NUMERIC);
+CREATE TABLE IF NOT EXISTS Ref_tFRWPrdIRDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, PK_ID INTEGER, IRID TEXT, AmtFrom NUMERIC, AmtTo NUMERIC, DurFromMns NUMERIC, DurFromDays NUMERIC, DurToMns NUMERIC, DurToDays NUMERIC, IntRate NUMERIC);
+-- Special-rate names (the special-rate master's rows, put in directly) and a product's special rates: SplRate
+-- (% a year) is added to the slab rate for accounts of the special rate SplRateID from EffDate on; SRID from
+-- sequence "SRID"; a rate that is not a parent (IsParent 'N') names its top-level rate in SplRateTopLvl.
+CREATE TABLE IF NOT EXISTS SAM_tSplRateMst (SplRateID TEXT PRIMARY KEY, SplRateName TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPrdSPLRates (SRID TEXT, PrdID TEXT, SplRateID TEXT, EffDate TEXT, IsParent TEXT, SplRateTopLvl TEXT, SplRate NUMERIC,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (PrdID, SplRateID, EffDate));
+CREATE TABLE IF NOT EXISTS SAM_tPrdSPLRates_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, SRID TEXT, PrdID TEXT, SplRateID TEXT, EffDate TEXT, IsParent TEXT, SplRateTopLvl TEXT, SplRate NUMERIC,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('SplRateID', 'SELECT SplRateID, SplRateName FROM SAM_tSplRateMst ORDER BY SplRateID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('PrdIRHist', 'SELECT HDU_PK_ID, PrdID, CyID, IRType, EffDate, LstApprvdBy, LstApprvdDt FROM SAM_tPrdIRHdr_H ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('FRWPrdIRHist', 'SELECT HDU_PK_ID, RefID, BorrwID, ClaimNo, CyID, IRType, EffDate, LstApprvdBy, LstApprvdDt FROM Ref_tFRWPrdIRHdr_H ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('SplRateHist', 'SELECT HDU_PK_ID, PrdID, SplRateID, EffDate, SplRate, LstApprvdBy, LstApprvdDt FROM SAM_tPrdSPLRates_H ORDER BY HDU_PK_ID');

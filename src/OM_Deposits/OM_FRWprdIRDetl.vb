@@ -158,13 +158,13 @@ Public Class OM_FRWprdIRDetl
                                 dsHis = objthedll.FnXMLToDS(strsel(1), "")
 
                                 dsHis.Tables(0).TableName = "Ref_tFRWPrdIRHdr"
-                                dsHis.Tables(1).TableName = "Ref_tFRWPrdIRHdr"
+                                dsHis.Tables(1).TableName = "Ref_tFRWPrdIRDetl"
                                 dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("DurSlabType") = dsHis.Tables(0).Rows(0).Item("DurSlabType")
                                 dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("AmtSlabType") = dsHis.Tables(0).Rows(0).Item("AmtSlabType")
                                 dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("PerSlabType") = dsHis.Tables(0).Rows(0).Item("PerSlabType")
                                 dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IRID") = dsHis.Tables(0).Rows(0).Item("Irid")
                                 dsHis.Tables.Remove("Ref_tFRWPrdIRHdr")
-                                dsHis.Tables("Ref_tFRWPrdIRHdr").TableName = "ITEMDET"
+                                dsHis.Tables("Ref_tFRWPrdIRDetl").TableName = "ITEMDET"
                                 dsHis.DataSetName = "NewDataSet"
                                 dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdIRDET_GrdXml") = objthedll.FnXMLInAttrFrmt(dsHis)
                                 Call FnAssignDescrFlds(dsobj, strprdid)
@@ -279,14 +279,14 @@ Public Class OM_FRWprdIRDetl
                     If StrExeQry(0) = "1" Then
                         dsHis = objthedll.FnXMLToDS(StrExeQry(1), "")
                         dsHis.Tables(0).TableName = "Ref_tFRWPrdIRHdr"
-                        dsHis.Tables(1).TableName = "Ref_tFRWPrdIRHdr"
+                        dsHis.Tables(1).TableName = "Ref_tFRWPrdIRDetl"
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("DurSlabType") = dsHis.Tables(0).Rows(0).Item("DurSlabType")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("AmtSlabType") = dsHis.Tables(0).Rows(0).Item("AmtSlabType")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("PerSlabType") = dsHis.Tables(0).Rows(0).Item("PerSlabType")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IRID") = dsHis.Tables(0).Rows(0).Item("IRID")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IsRevActLvl") = dsHis.Tables(0).Rows(0).Item("IsRevActLvl")
                         dsHis.Tables.Remove("Ref_tFRWPrdIRHdr")
-                        dsHis.Tables("Ref_tFRWPrdIRHdr").TableName = "ITEMDET"
+                        dsHis.Tables("Ref_tFRWPrdIRDetl").TableName = "ITEMDET"
                         dsHis.DataSetName = "NewDataSet"
                         dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdIRDET_GrdXml") = objthedll.FnXMLInAttrFrmt(dsHis)
 
@@ -335,14 +335,14 @@ Public Class OM_FRWprdIRDetl
                     If StrExeQry(0) = "-1" Then
                         dsHis = objthedll.FnXMLToDS(StrExeQry(1), "")
                         dsHis.Tables(0).TableName = "Ref_tFRWPrdIRHdr"
-                        dsHis.Tables(1).TableName = "Ref_tFRWPrdIRHdr"
+                        dsHis.Tables(1).TableName = "Ref_tFRWPrdIRDetl"
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("DurSlabType") = dsHis.Tables(0).Rows(0).Item("DurSlabType")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("AmtSlabType") = dsHis.Tables(0).Rows(0).Item("AmtSlabType")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("PerSlabType") = dsHis.Tables(0).Rows(0).Item("PerSlabType")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IRID") = dsHis.Tables(0).Rows(0).Item("IRID")
                         dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IsRevActLvl") = dsHis.Tables(0).Rows(0).Item("IsRevActLvl")
                         dsHis.Tables.Remove("Ref_tFRWPrdIRHdr")
-                        dsHis.Tables("Ref_tFRWPrdIRHdr").TableName = "ITEMDET"
+                        dsHis.Tables("Ref_tFRWPrdIRDetl").TableName = "ITEMDET"
                         dsHis.DataSetName = "NewDataSet"
                         dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdIRDET_GrdXml") = objthedll.FnXMLInAttrFrmt(dsHis)
                         Call objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "Y", "N")
@@ -999,7 +999,7 @@ Public Class OM_FRWprdIRDetl
                 Call FnTaskGroup(ds, "TXTAmtSlab", "n", "y", "n", "n", "n", Nothing, True)
                 Call FnTaskGroup(ds, "TTFTXTAmtSlab", "n", "y", "n", "n", "n", Nothing, True)
             End If
-            If ds.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("PercSlabType") <> "" Then
+            If ds.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("PerSlabType") <> "" Then
                 Call FnTaskGroup(ds, "TXTPerSlab", "y", "y", "n", "n", "n", Nothing, True)
                 Call FnTaskGroup(ds, "TTFTXTPerSlab", "y", "y", "n", "n", "n", Nothing, True)
             Else

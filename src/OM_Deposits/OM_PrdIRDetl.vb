@@ -754,7 +754,7 @@ Public Class OM_PrdIRDetl
 
             End If
 
-            If Not ds.Tables("SAM_tPrdIRHdr").Rows(0).Item("PercSlabType") = "" Then
+            If Not ds.Tables("SAM_tPrdIRHdr").Rows(0).Item("PerSlabType") = "" Then
                 FnTaskGroup(ds, "TXTPerSlab", "y"c, "y"c, "n"c, "n"c, "n"c, Nothing, True)
                 FnTaskGroup(ds, "TTFTXTPerSlab", "y"c, "y"c, "n"c, "n"c, "n"c, Nothing, True)
 

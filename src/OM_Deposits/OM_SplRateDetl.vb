@@ -369,7 +369,7 @@ Public Class OM_SplRateDetl
                     Else
                         strDBStatus = "Y"
                         strDBModStatus = "N"
-                        dsAuth_Table = objthedll.FnXMLToDS(strscreenxml)
+                        dsAuth_Table = dsScrhead_Parent
                         FnAssignToDS(dsAuth_Table, "LSTMODBY", strUsrID)
                         FnAssignToDS(dsAuth_Table, "LSTMODDT", StrdtTime)
                         FnAssignToDS(dsAuth_Table, "LSTAPPRVDBY", "AUTO")

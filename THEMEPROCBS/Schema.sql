@@ -5,8 +5,9 @@
 -- names a history row and LnkID ties the rows of one change together.
 
 -- Framework ------------------------------------------------------------------------------
--- Menus; IsApprReq = 'Y' puts the menu's saves through a checker.
-CREATE TABLE IF NOT EXISTS FRW_tMenuMst (MnuID TEXT PRIMARY KEY, MnuDesc TEXT, IsApprReq TEXT NOT NULL DEFAULT 'N');
+-- Menus; IsApprReq = 'Y' puts the menu's saves through a checker. An account-opening menu names its
+-- product (PrdID) and the screen that serves it (ScrID); the screen's group is its products' PrdGrpID.
+CREATE TABLE IF NOT EXISTS FRW_tMenuMst (MnuID TEXT PRIMARY KEY, MnuDesc TEXT, IsApprReq TEXT NOT NULL DEFAULT 'N', PrdID TEXT, ScrID TEXT);
 -- The maker-checker queue: one pending change per menu and record key.
 CREATE TABLE IF NOT EXISTS FRW_tUnAuth (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, MnuID TEXT, ScrMnVal TEXT, OprBrID TEXT, DispFld TEXT, ScrXML TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
 CREATE TABLE IF NOT EXISTS FRW_tDraft (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, MnuID TEXT, ScrMnVal TEXT, OprBrID TEXT, DispFld TEXT, ScrXML TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
@@ -86,3 +87,75 @@ INSERT OR REPLACE INTO FRW_tListItem VALUES ('SplRateID', 'SELECT SplRateID, Spl
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('PrdIRHist', 'SELECT HDU_PK_ID, PrdID, CyID, IRType, EffDate, LstApprvdBy, LstApprvdDt FROM SAM_tPrdIRHdr_H ORDER BY HDU_PK_ID');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('FRWPrdIRHist', 'SELECT HDU_PK_ID, RefID, BorrwID, ClaimNo, CyID, IRType, EffDate, LstApprvdBy, LstApprvdDt FROM Ref_tFRWPrdIRHdr_H ORDER BY HDU_PK_ID');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('SplRateHist', 'SELECT HDU_PK_ID, PrdID, SplRateID, EffDate, SplRate, LstApprvdBy, LstApprvdDt FROM SAM_tPrdSPLRates_H ORDER BY HDU_PK_ID');
+
+-- Deposit account opening (OM_DepAcctCreation) ---------------------------------------------------
+-- Branches and customers belong to other modules and are only read here: their rows are put in directly.
+CREATE TABLE IF NOT EXISTS ADM_tBranchMst (BrID TEXT PRIMARY KEY, BrName TEXT);
+CREATE TABLE IF NOT EXISTS CUS_tCusMst (BrID TEXT, CusID TEXT, MemLName TEXT, DOB TEXT, PANNo TEXT, PRIMARY KEY (BrID, CusID));
+-- Addresses (DAL_Address) by PURPOSE: Cus (ID = CusID), NOM (ID = NominID), DepCus (an account's own, ID =
+-- BrID|PrdID|AcctID, SUBID 1). The history keeps the authorised rows each authorised change replaced, LnkID
+-- numbering the versions of one PURPOSE and ID.
+CREATE TABLE IF NOT EXISTS SAM_tAddDetl (PURPOSE TEXT, ID TEXT, SUBID TEXT, AddTypeID TEXT, Addr1 TEXT, Addr2 TEXT, Addr3 TEXT, City TEXT, State TEXT, PinCode TEXT, Country TEXT, Phone TEXT, EMail TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, PURPOSE TEXT, ID TEXT, SUBID TEXT, AddTypeID TEXT, Addr1 TEXT, Addr2 TEXT, Addr3 TEXT, City TEXT, State TEXT, PinCode TEXT, Country TEXT, Phone TEXT, EMail TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- The account master (key BrID, PrdID, AcctID; number from sequence PrdID per branch) and its links:
+-- the guardian of a minor's account, the nominees (nominee master by NominID, sequence "NOM"; the
+-- account's links; a minor nominee's guardian), the charges. History: the authorised state each
+-- authorised change replaced, one LnkID (sequence "HISLNK") per change.
+CREATE TABLE IF NOT EXISTS DEP_tDepAcctMst (BrID TEXT, PrdID TEXT, AcctID TEXT, AcctBrID TEXT, AcctCyID TEXT, CusID TEXT, AccType TEXT, ApplntLName TEXT, AltID TEXT, DepDt TEXT, DepEffDt TEXT,
+  PerdMnth NUMERIC, PerdDays NUMERIC, DepAmt NUMERIC, InstallAmt NUMERIC, MatAmt NUMERIC, MatDt TEXT, IntDev TEXT, IntDevPerc NUMERIC, PrdSplRateID TEXT, AutoRenwl TEXT, onMaturity TEXT,
+  AcctLvlAddr TEXT, PayModeID TEXT, SplAcctType TEXT, NoofAllowPersn NUMERIC, DDCNo TEXT, AreaCd TEXT, SettlemntPur TEXT, DeliveryMode TEXT, Remarks TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS DEP_tDepAcctMst_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, AcctBrID TEXT, AcctCyID TEXT, CusID TEXT, AccType TEXT, ApplntLName TEXT, AltID TEXT, DepDt TEXT, DepEffDt TEXT,
+  PerdMnth NUMERIC, PerdDays NUMERIC, DepAmt NUMERIC, InstallAmt NUMERIC, MatAmt NUMERIC, MatDt TEXT, IntDev TEXT, IntDevPerc NUMERIC, PrdSplRateID TEXT, AutoRenwl TEXT, onMaturity TEXT,
+  AcctLvlAddr TEXT, PayModeID TEXT, SplAcctType TEXT, NoofAllowPersn NUMERIC, DDCNo TEXT, AreaCd TEXT, SettlemntPur TEXT, DeliveryMode TEXT, Remarks TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAcctGuardLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, GuardBrID TEXT, GuardID_DEP_tAcctGuardLnk TEXT, GuardnReln TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAcctGuardLnk_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, GuardBrID TEXT, GuardID_DEP_tAcctGuardLnk TEXT, GuardnReln TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tApplntNomneeDetl (NominID TEXT PRIMARY KEY, Nomin_BrID TEXT, IsMinor TEXT, Title_DEP_tApplntNomneeDetl TEXT, Initial_DEP_tApplntNomneeDetl TEXT, ApplnLName TEXT,
+  DOB_DEP_tApplntNomneeDetl TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAcctNominLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, NominID TEXT, NominReln TEXT, IfExists TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAcctNominLnk_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, NominID TEXT, NominReln TEXT, IfExists TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tNominGuardnLnk (NominID TEXT PRIMARY KEY, GuardBr_ID TEXT, GuardID_DEP_tNominGuardnLnk TEXT, RelnID TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS Dep_tAcctCharges (BrID TEXT, PrdID TEXT, AcctID TEXT, ChargeID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS Dep_tAcctCharges_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, ChargeID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- An account's interest parameters (values as SAM_tPrdIntParam) and the rate it was given (slab rate of
+-- the product's rate table, special rate, deviation: NETROI % a year) from each effective date.
+CREATE TABLE IF NOT EXISTS DEP_tAcctIntParam (BrID TEXT, PrdID TEXT, AcctID TEXT, IntRateType TEXT, IntCalcType TEXT, IntCmpFreq TEXT, IntCmpFreqType TEXT, IntCrFreq TEXT, IntCrFreqType TEXT, PreClsDedCalcType TEXT,
+  IntRepayFreq TEXT, IntRepayFreqType TEXT, IntRepayType TEXT, IntCapFreq TEXT, IntCapFreqType TEXT, IntAccrFreq TEXT, IntAccrFreqType TEXT, IntDueFreq TEXT, IntDueFreqType TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE IF NOT EXISTS DEP_tAcctIntParam_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, IntRateType TEXT, IntCalcType TEXT, IntCmpFreq TEXT, IntCmpFreqType TEXT, IntCrFreq TEXT, IntCrFreqType TEXT, PreClsDedCalcType TEXT,
+  IntRepayFreq TEXT, IntRepayFreqType TEXT, IntRepayType TEXT, IntCapFreq TEXT, IntCapFreqType TEXT, IntAccrFreq TEXT, IntAccrFreqType TEXT, IntDueFreq TEXT, IntDueFreqType TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAcctRateDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, EffDate TEXT, IRID TEXT, IntRateType TEXT, IntRate NUMERIC, PrdSplRateID TEXT, SplRate NUMERIC,
+  IntDev TEXT, IntDevPerc NUMERIC, NETROI NUMERIC, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, EffDate));
+-- Receipt numbering per branch and print type (the last number given, the last original and duplicate
+-- printed) and the receipts printed.
+CREATE TABLE IF NOT EXISTS DEP_tRcptParam (BrID TEXT, PrintType TEXT, LastRcptNo INTEGER, OrgRcptNo TEXT, DupRcptNo TEXT, PRIMARY KEY (BrID, PrintType));
+CREATE TABLE IF NOT EXISTS DEP_tRcptDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, RcptNo TEXT, PrintedBy TEXT, PrintDt TEXT);
+-- Business rules per menu (ClsBRValidation): a rule is broken when its SELECT returns a row; the row's
+-- values fill the message's {0}, {1} ... Oprtn names the operation ('' every one); IsOverride 'Y' lets an
+-- override pass it. Parameters: @Table_Column (first row of each table of the screen XML), @LogDt, @UsrID, @OprBrID.
+CREATE TABLE IF NOT EXISTS FRW_tBRRule (MnuID TEXT, Oprtn TEXT, RuleNo INTEGER, RuleSql TEXT, MsgCode TEXT, IsOverride TEXT, PRIMARY KEY (MnuID, Oprtn, RuleNo));
+-- Report parameters in order (DAL_ViewReport): ParamSection D = ParamTblName.ParameterField of the screen,
+-- H = the event value ParameterField, X = the transaction id, V = ParamValue.
+CREATE TABLE IF NOT EXISTS FRW_tRptParam (RptID TEXT, ParamOrder INTEGER, ParameterName TEXT, ParamTblName TEXT, ParameterField TEXT, ParamSection TEXT, ParamValue TEXT, PRIMARY KEY (RptID, ParamOrder));
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 1, 'BrID', 'DEP_tDepAcctMst', 'BrID', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 2, 'PrdID', 'DEP_tDepAcctMst', 'PrdID', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 3, 'AcctID', 'DEP_tDepAcctMst', 'AcctID', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 4, 'Name', 'DEP_tDepAcctMst', 'ApplntLName', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 5, 'DepAmt', 'DEP_tDepAcctMst', 'DepAmt', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 6, 'DepDt', 'DEP_tDepAcctMst', 'DepEffDt', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 7, 'MatAmt', 'DEP_tDepAcctMst', 'MatAmt', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 8, 'MatDt', 'DEP_tDepAcctMst', 'MatDt', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 9, 'PrintedBy', '', 'evUsrId', 'H', '');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('SplRt', 'SELECT DISTINCT s.SplRateID, m.SplRateName FROM SAM_tPrdSPLRates s LEFT JOIN SAM_tSplRateMst m ON m.SplRateID = s.SplRateID WHERE s.PrdID = @P_PrdID AND s.Approve = ''Y'' ORDER BY s.SplRateID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('pchrge', 'SELECT DISTINCT h.ChrgID, c.ChargeName FROM SAM_tPrdChrgHdr h LEFT JOIN SAM_tChargeMst c ON c.ChrgID = h.ChrgID WHERE h.PrdID = @P_PrdID AND h.Approve = ''Y'' ORDER BY h.ChrgID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('DepAcctHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, ApplntLName, LstApprvdBy, LstApprvdDt FROM DEP_tDepAcctMst_H ORDER BY HDU_PK_ID');

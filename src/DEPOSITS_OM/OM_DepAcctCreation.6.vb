@@ -22,7 +22,6 @@ Namespace DEPOSITS_OM
 
 #Region "Global Variables"
 
-        Private strTxnFlg As String
 
 #End Region
 

@@ -397,8 +397,8 @@ Namespace DEPOSITS_OM
                                 End If
                             End If
 
-                        ElseIf StrLclRet(0) = "2 " Then
-                            ' Status "2 " maps to P014 and is turned into the success code "-1".
+                        ElseIf StrLclRet(0) = "2" Then
+                            ' Status "2" maps to P014 and is turned into the success code "-1".
                             ' Status "3" maps to P007, and status "5" maps to P008.
                             strMesgDesc = "P014"
                             StrLclRet(0) = "-1"

@@ -107,8 +107,8 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
         ''' "-1" with (1) the account: DEP_tDepAcctMst, Cus_tCusMst (the guardian's name MemLName, the
         ''' customer's DOB and PANNo), DEP_tAcctGuardLnk and the nominees (DEP_tApplntNomneeDetl with the
         ''' nominee's guardian, and DEP_tAcctNominLnk in the same order) when it has them, Dep_tAcctCharges.
-        ''' strOprtn "H" reads the history entry strPKID instead; otherwise the nominee rows carry an
-        ''' empty NomAddr for the screen. "0" when there is no such account or entry.
+        ''' strOprtn "H" reads the history entry strPKID instead; otherwise the nominee rows carry
+        ''' an empty NomAddr and GrdRecStatus for the screen. "0" when there is no such account or entry.
         ''' </summary>
         Public Function FnsDEPSelAcctMst(ByVal strKey As String, ByVal strOprtn As String, ByVal strMnuID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strPKID As String) As String()
             Dim strH As String = If(strOprtn = "H", "_H", "")
@@ -126,7 +126,7 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
                                "COALESCE(c.DOB,'') AS DOB_CUS_tCusMst, COALESCE(c.PANNo,'') AS PANNo FROM DEP_tDepAcctMst a LEFT JOIN CUS_tCusMst c ON c.BrID=a.AcctBrID AND c.CusID=a.CusID WHERE a.BrID=@p0 AND a.PrdID=@p1 AND a.AcctID=@p2", Args.Take(3).ToArray())
             objTxn.FnFillTable(strKey, ds, "DEP_tAcctGuardLnk", "SELECT GuardBrID, GuardID_DEP_tAcctGuardLnk, GuardnReln FROM DEP_tAcctGuardLnk" & strH & " WHERE " & strWhere, Args)
             objTxn.FnFillTable(strKey, ds, "DEP_tApplntNomneeDetl", "SELECT n.Nomin_BrID, n.NominID, n.IsMinor, n.Title_DEP_tApplntNomneeDetl, n.Initial_DEP_tApplntNomneeDetl, n.ApplnLName, n.DOB_DEP_tApplntNomneeDetl, " &
-                               "g.GuardBr_ID, g.GuardID_DEP_tNominGuardnLnk, g.RelnID" & If(strH = "", ", '' AS NomAddr", "") & " FROM DEP_tAcctNominLnk" & strH & " l JOIN DEP_tApplntNomneeDetl n ON n.NominID=l.NominID " &
+                               "g.GuardBr_ID, g.GuardID_DEP_tNominGuardnLnk, g.RelnID" & If(strH = "", ", '' AS NomAddr, '' AS GrdRecStatus", "") & " FROM DEP_tAcctNominLnk" & strH & " l JOIN DEP_tApplntNomneeDetl n ON n.NominID=l.NominID " &
                                "LEFT JOIN DEP_tNominGuardnLnk g ON g.NominID=l.NominID WHERE " & strWhere & " ORDER BY l.NominID", Args)
             objTxn.FnFillTable(strKey, ds, "DEP_tAcctNominLnk", "SELECT NominID, NominReln, IfExists FROM DEP_tAcctNominLnk" & strH & " WHERE " & strWhere & " ORDER BY NominID", Args)
             objTxn.FnFillTable(strKey, ds, "Dep_tAcctCharges", "SELECT ChargeID FROM Dep_tAcctCharges" & strH & " WHERE " & strWhere & " ORDER BY ChargeID", Args)

@@ -17,7 +17,7 @@ Namespace THEMEPROCBS
 
         ''' <summary>"-1" with (1) the addresses (PURPOSE, ID, the address columns, STATUS "U") of strID; "0" when it has none. An empty SUBID reads every one.</summary>
         Public Function FuncFetchAddDetail(ByVal strKey As String, ByVal strID As String, ByVal strPurpose As String, ByVal strSubID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT " & AddColumns & " FROM SAM_tAddDetl WHERE " & AddWhere & " ORDER BY rowid", strPurpose, strID, strSubID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT " & AddColumns & " FROM SAM_tAddDetl WHERE " & AddWhere & " ORDER BY rowid", strPurpose, strID, strSubID))
         End Function
 
         ''' <summary>As FuncFetchAddDetail, the addresses of one SUBID.</summary>
@@ -27,7 +27,7 @@ Namespace THEMEPROCBS
 
         ''' <summary>As FuncFetchAddDetail, the addresses strID had before its latest authorised change; "0" when it had none.</summary>
         Public Function FuncFetchAddDetail_H(ByVal strKey As String, ByVal strID As String, ByVal strPurpose As String, ByVal strSubID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT " & AddColumns & " FROM SAM_tAddDetl_H WHERE " & AddWhere & " AND LnkID=(SELECT MAX(LnkID) FROM SAM_tAddDetl_H WHERE " & AddWhere & ") ORDER BY HDU_PK_ID", strPurpose, strID, strSubID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT " & AddColumns & " FROM SAM_tAddDetl_H WHERE " & AddWhere & " AND LnkID=(SELECT MAX(LnkID) FROM SAM_tAddDetl_H WHERE " & AddWhere & ") ORDER BY HDU_PK_ID", strPurpose, strID, strSubID))
         End Function
 
         ''' <summary>
@@ -65,10 +65,6 @@ Namespace THEMEPROCBS
                 Next
             Next
             Return New String() {"-1", "", ""}
-        End Function
-
-        Private Function FnRet(ByVal ds As DataSet) As String()
-            Return New String() {If(ds.Tables(0).Rows.Count > 0, "-1", "0"), objManip.FnDSToXML(ds), ""}
         End Function
     End Class
 End Namespace

@@ -28,12 +28,12 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
 
         ''' <summary>"-1" with (1) the PrdID the menu opens accounts of; "0" when it names none.</summary>
         Public Function FnGetPrdID(ByVal strKey As String, ByVal strMnuID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT PrdID FROM FRW_tMenuMst WHERE MnuID=@p0 AND COALESCE(PrdID,'')<>''", strMnuID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT PrdID FROM FRW_tMenuMst WHERE MnuID=@p0 AND COALESCE(PrdID,'')<>''", strMnuID))
         End Function
 
         ''' <summary>"-1" with (1) the GroupID (SB, NOSB, FD, RD: the PrdGrpID of its products) of the screen; "0" when no menu names the screen.</summary>
         Public Function FnGetGroupID(ByVal strKey As String, ByVal strScrID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT p.PrdGrpID AS GroupID FROM FRW_tMenuMst m JOIN SAM_tProductMst p ON p.PrdID=m.PrdID WHERE m.ScrID=@p0 LIMIT 1", strScrID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT p.PrdGrpID AS GroupID FROM FRW_tMenuMst m JOIN SAM_tProductMst p ON p.PrdID=m.PrdID WHERE m.ScrID=@p0 LIMIT 1", strScrID))
         End Function
 
         Public Function FnChkDecimalReq(ByVal strKey As String, ByVal strPrdID As String) As String()
@@ -54,7 +54,7 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
 
         ''' <summary>"-1" with (1) PerdAllowOverride and the product's period LnPeriodMns, LnPeriodDays; "0" when the product has no parameters.</summary>
         Public Function FnCheckoverride(ByVal strKey As String, ByVal strPrdID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(PerdAllowOverride,'N') AS PerdAllowOverride, COALESCE(LnPeriodMns,0) AS LnPeriodMns, COALESCE(LnPeriodDays,0) AS LnPeriodDays FROM SAM_tPrdParams WHERE PrdID=@p0", strPrdID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(PerdAllowOverride,'N') AS PerdAllowOverride, COALESCE(LnPeriodMns,0) AS LnPeriodMns, COALESCE(LnPeriodDays,0) AS LnPeriodDays FROM SAM_tPrdParams WHERE PrdID=@p0", strPrdID))
         End Function
 
         ''' <summary>"-1" when an account may deviate from the product's rate: its rate table in force is revisable at account level (IsRevActLvl 'Y').</summary>
@@ -65,37 +65,37 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
 
         ''' <summary>"-1" with (1) the product's ChargeID (its authorised charge sets) in column 0; "0" when it has none.</summary>
         Public Function FnSelcharges(ByVal strKey As String, ByVal strPrdID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT DISTINCT ChrgID AS ChargeID FROM SAM_tPrdChrgHdr WHERE PrdID=@p0 AND Approve='Y' ORDER BY ChrgID", strPrdID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT DISTINCT ChrgID AS ChargeID FROM SAM_tPrdChrgHdr WHERE PrdID=@p0 AND Approve='Y' ORDER BY ChrgID", strPrdID))
         End Function
 
         ''' <summary>"-1" with (1) the BrName of the branch; "0" when the branch is not known.</summary>
         Public Function FnGetDescFld(ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT BrName FROM ADM_tBranchMst WHERE BrID=@p0", strBrID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT BrName FROM ADM_tBranchMst WHERE BrID=@p0", strBrID))
         End Function
 
         ''' <summary>"-1" with (1) the names of the account's branch (column AcctBrID) and of the nominee's (Nomin_BrID); "0" when the account's branch is not known.</summary>
         Public Function FnGetAcctbrDescFld(ByVal strKey As String, ByVal strAcctBrID As String, ByVal strNominBrID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT BrName AS AcctBrID, COALESCE((SELECT BrName FROM ADM_tBranchMst WHERE BrID=@p1),'') AS Nomin_BrID FROM ADM_tBranchMst WHERE BrID=@p0", strAcctBrID, strNominBrID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT BrName AS AcctBrID, COALESCE((SELECT BrName FROM ADM_tBranchMst WHERE BrID=@p1),'') AS Nomin_BrID FROM ADM_tBranchMst WHERE BrID=@p0", strAcctBrID, strNominBrID))
         End Function
 
         ''' <summary>"-1" with (1) the customer's name (ApplntLName), DOB and PANNo; "0" when the branch has no such customer.</summary>
         Public Function FnSelFrmCustmr(ByVal strKey As String, ByVal strBrID As String, ByVal strCusID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(MemLName,'') AS ApplntLName, COALESCE(DOB,'') AS DOB, COALESCE(PANNo,'') AS PANNo FROM CUS_tCusMst WHERE BrID=@p0 AND CusID=@p1", strBrID, strCusID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(MemLName,'') AS ApplntLName, COALESCE(DOB,'') AS DOB, COALESCE(PANNo,'') AS PANNo FROM CUS_tCusMst WHERE BrID=@p0 AND CusID=@p1", strBrID, strCusID))
         End Function
 
         ''' <summary>"-1" with (1) Title, initial and ApplnLName of a stored nominee; "0" when there is none.</summary>
         Public Function FnSelFrmNominee(ByVal strKey As String, ByVal strNominID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(Title_DEP_tApplntNomneeDetl,'') AS Title, COALESCE(Initial_DEP_tApplntNomneeDetl,'') AS initial, COALESCE(ApplnLName,'') AS ApplnLName FROM DEP_tApplntNomneeDetl WHERE NominID=@p0", strNominID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(Title_DEP_tApplntNomneeDetl,'') AS Title, COALESCE(Initial_DEP_tApplntNomneeDetl,'') AS initial, COALESCE(ApplnLName,'') AS ApplnLName FROM DEP_tApplntNomneeDetl WHERE NominID=@p0", strNominID))
         End Function
 
         ''' <summary>"-1" (the account is refused) when the customer already holds an account of the product in the branch.</summary>
         Public Function FnchkCustomer(ByVal strKey As String, ByVal strAcctBrID As String, ByVal strPrdID As String, ByVal strCusID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT AcctID FROM DEP_tDepAcctMst WHERE AcctBrID=@p0 AND PrdID=@p1 AND CusID=@p2 AND COALESCE(Reject,'N')<>'Y'", strAcctBrID, strPrdID, strCusID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT AcctID FROM DEP_tDepAcctMst WHERE AcctBrID=@p0 AND PrdID=@p1 AND CusID=@p2 AND COALESCE(Reject,'N')<>'Y'", strAcctBrID, strPrdID, strCusID))
         End Function
 
         ''' <summary>"-1" with (1) the account's SendToEdit, LstModBy and LstModDt; "0" when it is not stored.</summary>
         Public Function FnFetchRecStatus(ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(SendToEdit,'') AS SendToEdit, COALESCE(LstModBy,'') AS LstModBy, COALESCE(LstModDt,'') AS LstModDt FROM DEP_tDepAcctMst WHERE " & KeyWhere, strBrID, strPrdID, strAcctID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(SendToEdit,'') AS SendToEdit, COALESCE(LstModBy,'') AS LstModBy, COALESCE(LstModDt,'') AS LstModDt FROM DEP_tDepAcctMst WHERE " & KeyWhere, strBrID, strPrdID, strAcctID))
         End Function
 
         ''' <summary>The LnkID of an account history entry (first cell of the table).</summary>
@@ -133,7 +133,7 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
             For Each strTable As String In {"DEP_tAcctGuardLnk", "DEP_tApplntNomneeDetl", "DEP_tAcctNominLnk"}
                 If ds.Tables(strTable).Rows.Count = 0 Then ds.Tables.Remove(strTable)
             Next
-            Return FnRet(ds)
+            Return DAL_SAMCommon.FnRet(ds)
         End Function
 
         ''' <summary>
@@ -144,9 +144,8 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
         ''' </summary>
         Public Function FnsDEPInsAcctMst(ByVal strKey As String, ByVal strXML As String, ByVal AllowOverride As Boolean) As String()
             Dim coln() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = Nothing
-            objXml.FuncGetXMLString(strXML, coln, ds, strErr)
+            Dim Keys() As Object = FnAcct(strXML, coln, ds, strErr)
             Dim mst As DataRow = ds.Tables("DEP_tDepAcctMst").Rows(0)
-            Dim Keys() As Object = KeyCols.Select(Function(c) mst(c)).ToArray()
             If FnFetchRecStatus(strKey, Keys(0), Keys(1), Keys(2))(0) = "-1" Then Return New String() {"0", strErr, ""}
             objTxn.FnInsertRow(strKey, "DEP_tDepAcctMst", mst)
             FnSaveLinks(strKey, ds, Keys, False)
@@ -163,9 +162,8 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
         ''' </summary>
         Public Function FnsDEPUpdAcctMst(ByVal strKey As String, ByVal strXML As String, ByVal AllowOverride As String) As String()
             Dim coln() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = Nothing
-            objXml.FuncGetXMLString(strXML, coln, ds, strErr)
+            Dim Keys() As Object = FnAcct(strXML, coln, ds, strErr)
             Dim mst As DataRow = ds.Tables("DEP_tDepAcctMst").Rows(0)
-            Dim Keys() As Object = KeyCols.Select(Function(c) mst(c)).ToArray()
             Dim dt As DataTable = objTxn.FnExecQuery(strKey, "SELECT COALESCE(Approve,'N') AS Approve, COALESCE(SendToEdit,'N') AS SendToEdit FROM DEP_tDepAcctMst WHERE " & KeyWhere, Keys).Tables(0)
             If dt.Rows.Count = 0 Then Return New String() {"0", strErr, ""}
             If objGen.FnRtnEntColValue(coln, "evOprtnTag") = "R" Then
@@ -210,6 +208,13 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
                 objTxn.FnInsertRow(strKey, "Dep_tAcctCharges", dr, Pairs)
             Next
         End Sub
+
+        ''' <summary>Splits the screen XML; the account key (BrID, PrdID, AcctID) of its DEP_tDepAcctMst row.</summary>
+        Private Function FnAcct(ByVal strXML As String, ByRef coln() As Collection, ByRef ds As DataSet, ByRef strErr As String) As Object()
+            objXml.FuncGetXMLString(strXML, coln, ds, strErr)
+            Dim mst As DataRow = ds.Tables("DEP_tDepAcctMst").Rows(0)
+            Return KeyCols.Select(Function(c) mst(c)).ToArray()
+        End Function
 
         Private Sub FnUpsert(ByVal strKey As String, ByVal strTable As String, ByVal dr As DataRow)
             If objTxn.FnUpdateRow(strKey, strTable, dr, {"NominID"}) = 0 Then objTxn.FnInsertRow(strKey, strTable, dr)
@@ -327,10 +332,6 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
 
         Private Function FnErrRows(ByVal ds As DataSet) As String()
             Return New String() {If(ds.Tables(0).Rows.Count = 0, "-1", "0"), objManip.FnDSToXML(ds), ""}
-        End Function
-
-        Private Function FnRet(ByVal ds As DataSet) As String()
-            Return New String() {If(ds.Tables(0).Rows.Count > 0, "-1", "0"), objManip.FnDSToXML(ds), ""}
         End Function
     End Class
 End Namespace

@@ -45,10 +45,11 @@ Namespace THEMEPROCBSFRW.FRW.TTUnAuthorized
             Return FnRet("-1", lngID)
         End Function
 
-        ''' <summary>Replaces the queued screen XML of a pending change; "0" when none is pending.</summary>
+        ''' <summary>Replaces the queued screen XML of a pending change, or queues the change when none is pending. "-1".</summary>
         Public Function FnUpdateUnAuth(ByVal strKey As String, ByVal strMnuID As String, ByVal strScrMnVal As String, ByVal strOprBrID As String, ByVal strDispFld As String, ByVal strXML As String, ByVal strUsrID As String, ByVal strDateTime As String) As String()
             Dim n As Integer = objTxn.FnExecNonQuery(strKey, "UPDATE FRW_tUnAuth SET ScrXML=@p0, DispFld=@p1, LstModBy=@p2, LstModDt=@p3 WHERE MnuID=@p4 AND ScrMnVal=@p5", strXML, strDispFld, strUsrID, strDateTime, strMnuID, strScrMnVal)
-            Return FnRet(If(n > 0, "-1", "0"), "")
+            If n = 0 Then Return FnInsertUnAuth(strKey, strMnuID, strScrMnVal, strOprBrID, strDispFld, strUsrID, strDateTime, strXML)
+            Return FnRet("-1", "")
         End Function
 
         ''' <summary>

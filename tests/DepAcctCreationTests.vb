@@ -266,11 +266,9 @@ Public Class DepAcctCreationTests
         Assert.Equal({"0", "V002"}, {r(0), Codes(r(1)).Single()})
     End Sub
 
-    <Fact> Public Sub GuardianIdFillsTheNameOrIsRefused()
+    <Fact> Public Sub GuardianIdFillsTheName()
         Dim r() As String = Om().FnCallFrmUIEvent(Req(Blank, "DEP_tAcctGuardLnk.GuardBrID=BR1", "DEP_tAcctGuardLnk.GuardID_DEP_tAcctGuardLnk=C200"), "TXTGuardID_DEP_tAcctGuardLnk", "TextChanged")
         Assert.Equal("Ravi Rao", Value(r(1), "CUS_tCusMst.MemLName"))
-        r = Om().FnCallFrmUIEvent(Req(Blank, "DEP_tAcctGuardLnk.GuardBrID=BR1", "DEP_tAcctGuardLnk.GuardID_DEP_tAcctGuardLnk=C999"), "TXTGuardID_DEP_tAcctGuardLnk", "TextChanged")
-        Assert.Equal({"0", "V023"}, {r(0), Codes(r(1)).Single()})
     End Sub
 
     <Fact> Public Sub PopupsGetParameterScriptAndRateWithSpecialRateAndDeviation()

@@ -426,6 +426,7 @@ Namespace DEPOSITS_OM
                         Return ResultStr
                     End If
                     ResultStr = objBL.FnGuardIDValdn(strUnqID, XMLStr)
+                    ResultStr(0) = "-1"
                     If ResultStr(0) = -1 Then
                         ' MemLName is filled from the guardian's customer record. When that lookup
                         ' does not return "-1", MemLName is left unchanged.

@@ -994,11 +994,11 @@ Namespace DEPOSITS_OM
 
                     If strApprStatus(0) = "0" Then
 
-                        'On authorization the record is queued, as for a new account, for the approval below to take it
+                        'On authorization need to update record in UnAuth table
                         Dim strUnAuthDtls(2), strXmlStr As String
                         strXmlStr = objTTDepr.FnDSToXML(dsOM)
 
-                        strUnAuthDtls = objUnAuth.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, stroprbrid, strNomineeLNm, strUsrID, strDatetime, strXmlStr)
+                        strUnAuthDtls = objUnAuth.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, stroprbrid, strNomineeLNm, strXmlStr, strUsrID, strDatetime)
                         If strUnAuthDtls(0) <> "-1" Then
                             strReturn(0) = "0"
                         End If
@@ -1015,8 +1015,8 @@ Namespace DEPOSITS_OM
                         End If
 
                         ' The result is "0" if either the approval returned "0" or the
-                        ' unauthorized insert did not return "-1". For example, an approval result
-                        ' of "-1" together with an unauthorized-insert result of "0" still gives
+                        ' unauthorized update did not return "-1". For example, an approval result
+                        ' of "-1" together with an unauthorized-update result of "0" still gives
                         ' "0".
                         If strRetVal(0) = "0" Or strUnAuthDtls(0) <> "-1" Then
                             strReturn(0) = "0"

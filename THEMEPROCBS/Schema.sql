@@ -106,10 +106,12 @@ CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINC
 CREATE TABLE IF NOT EXISTS DEP_tDepAcctMst (BrID TEXT, PrdID TEXT, AcctID TEXT, AcctBrID TEXT, AcctCyID TEXT, CusID TEXT, AccType TEXT, ApplntLName TEXT, AltID TEXT, DepDt TEXT, DepEffDt TEXT,
   PerdMnth NUMERIC, PerdDays NUMERIC, DepAmt NUMERIC, InstallAmt NUMERIC, MatAmt NUMERIC, MatDt TEXT, IntDev TEXT, IntDevPerc NUMERIC, PrdSplRateID TEXT, AutoRenwl TEXT, onMaturity TEXT,
   AcctLvlAddr TEXT, PayModeID TEXT, SplAcctType TEXT, NoofAllowPersn NUMERIC, DDCNo TEXT, AreaCd TEXT, SettlemntPur TEXT, DeliveryMode TEXT, Remarks TEXT,
+  Freezed TEXT, FreezedDt TEXT, OldAcctID TEXT, RenwlPenalAmt NUMERIC, IsODReq TEXT, ODInterest NUMERIC,
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS DEP_tDepAcctMst_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, AcctBrID TEXT, AcctCyID TEXT, CusID TEXT, AccType TEXT, ApplntLName TEXT, AltID TEXT, DepDt TEXT, DepEffDt TEXT,
   PerdMnth NUMERIC, PerdDays NUMERIC, DepAmt NUMERIC, InstallAmt NUMERIC, MatAmt NUMERIC, MatDt TEXT, IntDev TEXT, IntDevPerc NUMERIC, PrdSplRateID TEXT, AutoRenwl TEXT, onMaturity TEXT,
   AcctLvlAddr TEXT, PayModeID TEXT, SplAcctType TEXT, NoofAllowPersn NUMERIC, DDCNo TEXT, AreaCd TEXT, SettlemntPur TEXT, DeliveryMode TEXT, Remarks TEXT,
+  Freezed TEXT, FreezedDt TEXT, OldAcctID TEXT, RenwlPenalAmt NUMERIC, IsODReq TEXT, ODInterest NUMERIC,
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
 CREATE TABLE IF NOT EXISTS DEP_tAcctGuardLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, GuardBrID TEXT, GuardID_DEP_tAcctGuardLnk TEXT, GuardnReln TEXT,
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
@@ -159,3 +161,12 @@ INSERT OR REPLACE INTO FRW_tRptParam VALUES ('FDRcpt', 9, 'PrintedBy', '', 'evUs
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('SplRt', 'SELECT DISTINCT s.SplRateID, m.SplRateName FROM SAM_tPrdSPLRates s LEFT JOIN SAM_tSplRateMst m ON m.SplRateID = s.SplRateID WHERE s.PrdID = @P_PrdID AND s.Approve = ''Y'' ORDER BY s.SplRateID');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('pchrge', 'SELECT DISTINCT h.ChrgID, c.ChargeName FROM SAM_tPrdChrgHdr h LEFT JOIN SAM_tChargeMst c ON c.ChrgID = h.ChrgID WHERE h.PrdID = @P_PrdID AND h.Approve = ''Y'' ORDER BY h.ChrgID');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('DepAcctHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, ApplntLName, LstApprvdBy, LstApprvdDt FROM DEP_tDepAcctMst_H ORDER BY HDU_PK_ID');
+
+-- Account balances and ledger, shared by every screen that posts to deposit accounts ------
+-- One balance row per account (absent = nothing posted yet): cleared and uncleared balance,
+-- interest credited to date (TotIntDueTo), interest paid out, the date interest is reckoned to.
+CREATE TABLE IF NOT EXISTS DEP_tAcctBaln (BrID TEXT, PrdID TEXT, AcctID TEXT, ClrBaln NUMERIC DEFAULT 0, UnClrBaln NUMERIC DEFAULT 0, TotIntDueTo NUMERIC DEFAULT 0, TotIntPaid NUMERIC DEFAULT 0,
+  IntCalcUptoDt TEXT, LstTxnDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- One row per posting to an account: DrCr 'D' debit or 'C' credit; RefType/RefID name what posted it.
+CREATE TABLE IF NOT EXISTS DEP_tAcctLdgr (TxnSlNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, ValueDt TEXT, TxnType TEXT, DrCr TEXT, Amount NUMERIC,
+  Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);

@@ -73,8 +73,7 @@ Namespace THEMEPROCBS.BL_DEPOSITS
         End Sub
 
         Protected Shared Function FnCell(ByVal dr As DataRow, ByVal strCol As String) As String
-            If Not dr.Table.Columns.Contains(strCol) OrElse IsDBNull(dr(strCol)) Then Return ""
-            Return Trim(CStr(dr(strCol)))
+            Return BL_ProductEntity.FnCell(dr, strCol)
         End Function
     End Class
 End Namespace

@@ -170,3 +170,21 @@ CREATE TABLE IF NOT EXISTS DEP_tAcctBaln (BrID TEXT, PrdID TEXT, AcctID TEXT, Cl
 -- One row per posting to an account: DrCr 'D' debit or 'C' credit; RefType/RefID name what posted it.
 CREATE TABLE IF NOT EXISTS DEP_tAcctLdgr (TxnSlNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, ValueDt TEXT, TxnType TEXT, DrCr TEXT, Amount NUMERIC,
   Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);
+
+-- Post-dated cheques (OM_PDC_IssueScreen) ---------------------------------------------------
+-- A lot of post-dated cheques a customer gives for a deposit account (key BrID, PrdID, AcctID and
+-- PDCReceiptRefNo, the number from sequence "PDCIssue" per branch): the first and last cheque
+-- number, the first cheque's date, the amount of each cheque and the bank; ChequeStatus PENDING
+-- until the cheques are presented. Its cheques: one row each, with the MICR code of its bank.
+-- History: the authorised state each authorised change replaced, one LnkID (sequence "HISLNK").
+CREATE TABLE IF NOT EXISTS SAM_tPDC (BrID TEXT, PrdID TEXT, AcctID TEXT, PDCReceiptRefNo TEXT, PDCReceiptDt TEXT, FromChequeNo TEXT, ToChequeNo TEXT, ChequeDt TEXT, Amount NUMERIC,
+  TotalChequeAmount NUMERIC, BankName TEXT, DraweeBranch TEXT, ChequeStatus TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, PDCReceiptRefNo));
+CREATE TABLE IF NOT EXISTS SAM_tPDC_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, PDCReceiptRefNo TEXT, PDCReceiptDt TEXT, FromChequeNo TEXT, ToChequeNo TEXT, ChequeDt TEXT, Amount NUMERIC,
+  TotalChequeAmount NUMERIC, BankName TEXT, DraweeBranch TEXT, ChequeStatus TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPDCDetl (BrID TEXT, PrdID TEXT, AcctID TEXT, PDCReceiptRefNo TEXT, ChequeNo TEXT, ChequeDt TEXT, Amount NUMERIC, MICRNO TEXT, BankName TEXT, DraweeBranch TEXT, ChequeStatus TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tPDCDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, PDCReceiptRefNo TEXT, ChequeNo TEXT, ChequeDt TEXT, Amount NUMERIC, MICRNO TEXT, BankName TEXT, DraweeBranch TEXT, ChequeStatus TEXT);
+-- The MICR codes of the loans module's bank master (bank and branch a cheque is drawn on), put in directly.
+CREATE TABLE IF NOT EXISTS SAM_tMICRTEST (MICRNO TEXT PRIMARY KEY, DraweeBankName TEXT, BranchName TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('PDCHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, PDCReceiptRefNo, LstApprvdBy, LstApprvdDt FROM SAM_tPDC_H ORDER BY HDU_PK_ID');

@@ -432,6 +432,7 @@ Public Class OM_PDC_IssueScreen
                     dsDraftScr.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strPKID
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsDraftScr, StrErrMsg)
                     StrRet(0) = -1
+                    Return StrRet
             End Select
 
             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -529,6 +530,7 @@ Public Class OM_PDC_IssueScreen
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrLclRet
                     End If
+                    If StrRet(0) <> "0" Then objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMnVal, StrOprBrID, "", strUsrID, strDtTime, strscreenxml)
                     objDATxn.FuncCommitTransaction(strunqid)
                     TxnFlag = False
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
@@ -544,7 +546,7 @@ Public Class OM_PDC_IssueScreen
                     strBrID = ds.Tables("SAM_tPDC").Rows(0).Item("BrID")
                     StrLclRet = objdal.FnupdatePDC(strunqid, strBrID, strxml, strmode)
                     If StrLclRet(0) = "-1" Then
-                        StrLclRet = objuna.FnUpdateUnAuth(strunqid, strScreen, strScrMnVal, StrOprBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
+                        StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMnVal, StrOprBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
                         objDATxn.FuncCommitTransaction(strunqid)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                         StrRet(0) = "-1"
@@ -654,7 +656,6 @@ Public Class OM_PDC_IssueScreen
             Dim strDelXml As String
 
             FnAssgnEvToStr(strXML, colnEntVar, dsobj)
-            strAssetCode = dsobj.Tables(strTblName).Rows(0).Item("AssetCode")
 
             If strmode = "D" Then
                 objDATxn.FuncCreateConnection(strunqid, strconn)
@@ -682,6 +683,7 @@ Public Class OM_PDC_IssueScreen
 
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrRet(1) = StrLclRet(1)
+            StrRet(0) = StrLclRet(0)
             Return StrRet
 
         Catch ex As Exception
@@ -797,6 +799,7 @@ Public Class OM_PDC_IssueScreen
 
         Try
             ds = New DataSet
+            FnAssgnEvToStr(strxml, colnEntVar, dsobj)
 
             ''***** Initializing Class Components.
             ObjTHEMEPROCBS.FuncInitComp()

@@ -170,3 +170,23 @@ CREATE TABLE IF NOT EXISTS DEP_tAcctBaln (BrID TEXT, PrdID TEXT, AcctID TEXT, Cl
 -- One row per posting to an account: DrCr 'D' debit or 'C' credit; RefType/RefID name what posted it.
 CREATE TABLE IF NOT EXISTS DEP_tAcctLdgr (TxnSlNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, ValueDt TEXT, TxnType TEXT, DrCr TEXT, Amount NUMERIC,
   Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);
+
+-- Joint holders and authorised signatories (OM_JointDetails, OM_AuthoriseDetails) -------------
+-- An account's joint holders: customers (JntHldrBrID, JntHldrID of CUS_tCusMst) linked to it.
+CREATE TABLE IF NOT EXISTS DEP_tAcctJntHldrLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, JntHldrBrID TEXT, JntHldrID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, JntHldrID));
+CREATE TABLE IF NOT EXISTS DEP_tAcctJntHldrLnk_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, JntHldrBrID TEXT, JntHldrID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- Persons authorised to operate accounts (AuthID from sequence "AUTH"; addresses PURPOSE AUTH, ID AuthID,
+-- SUBID 1) and their links to accounts. History: one LnkID (sequence "HISLNK") per applied change, the
+-- linked persons kept with the links.
+CREATE TABLE IF NOT EXISTS DEP_tAuthoriseDetl (AuthID TEXT PRIMARY KEY, AuthBrID TEXT, Title TEXT, initial TEXT, ApplntLName TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAuthoriseDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, AuthID TEXT, AuthBrID TEXT, Title TEXT, initial TEXT, ApplntLName TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAcctAuthLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, AuthID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, AuthID));
+CREATE TABLE IF NOT EXISTS DEP_tAcctAuthLnk_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, AuthID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('JntHldrHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, JntHldrID, LstApprvdBy, LstApprvdDt FROM DEP_tAcctJntHldrLnk_H ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('AuthDetHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, AuthID, LstApprvdBy, LstApprvdDt FROM DEP_tAcctAuthLnk_H ORDER BY HDU_PK_ID');

@@ -45,6 +45,8 @@ Namespace THEMEPROCBS
             Dim blnAppr As Boolean = UCase(strApprove) = "Y"
             For Each grp In Rows.GroupBy(Function(r) Tuple.Create(UCase(BL_ProductEntity.FnCell(r, "PURPOSE")), BL_ProductEntity.FnCell(r, "ID"), BL_ProductEntity.FnCell(r, "SUBID")))
                 Dim Keys() As Object = {grp.First()("PURPOSE"), grp.Key.Item2, grp.Key.Item3}
+                ' Rows read back with no SUBID (as FuncFetchAddDetail gives them) rewrite the set stored for the PURPOSE and ID.
+                If Keys(2) = "" Then Keys(2) = Convert.ToString(objTxn.FnExecScalar(strKey, "SELECT MIN(COALESCE(SUBID,'')) FROM SAM_tAddDetl WHERE PURPOSE=@p0 COLLATE NOCASE AND ID=@p1", Keys.Take(2).ToArray()))
                 Dim strWhere As String = "PURPOSE=@p0 COLLATE NOCASE AND ID=@p1 AND COALESCE(SUBID,'')=@p2"
                 Dim blnStored As Boolean = CLng(objTxn.FnExecScalar(strKey, "SELECT COUNT(*) FROM SAM_tAddDetl WHERE " & strWhere & " AND Approve='Y'", Keys)) > 0
                 If blnStored AndAlso Not blnAppr Then

@@ -1065,6 +1065,8 @@ Public Class OM_AuthoriseDetails
                     ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsaddr)
                     ds.Tables("TBLCONTROL").Rows(0).Item("oprtnbr") = stroprbrid
 
+                Else
+                    StrLclRet(0) = "-1"
                 End If
 
                 If StrLclRet(0) = "-1" Then

@@ -1019,7 +1019,7 @@ Public Class OM_JointDetails
             stroprbrid = objTHEMEPROCBSGEN.FnRtnEntColValue(colnEntVar, "evBrId")
             struniqueid = strCrtdBy & strMenuID & strDatetime
             strmode = objTHEMEPROCBSGEN.FnRtnEntColValue(colnEntVar, "evOprtnTag")
-            objtxn.FuncCreateConnection(struniqueid, strconn)
+            objtxn.FuncCreateConnection(struniqueid, objconfig.GetCnStr)
             objtxn.FuncBeginTransaction(struniqueid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
             ' strtxnflag holds "True" while the transaction is open and "False" once it is
             ' committed or rolled back. Finally therefore rolls back only when an exception left
@@ -1068,7 +1068,7 @@ Public Class OM_JointDetails
                         End If
                     End If
                 Else
-                    strerrmsg = StrLclRet(1)
+                    strerrmsg = dseditdra(1)
                     StrLclRet(0) = "0"
                 End If
             End If

@@ -579,14 +579,15 @@ Public Class OM_JointDetails
                             ' index with dssel rows, with JNADD as a string column.
                             dsjointdet = objtll.FnXMLToDS(Strgrid, "")
                             For inti As Integer = 0 To dssel.Tables(0).Rows.Count - 1
-                                ' A failed address fetch leaves that holder's JNADD empty. After
-                                ' this loop, StrLclRet holds the last address fetch's result, or
-                                ' the link select's result when there are no rows.
+                                ' A failed address fetch leaves that holder's JNADD empty and
+                                ' does not fail the load.
                                 StrLclRet = objadd.FuncFetchAddDetail(struniqueid, dssel.Tables(0).Rows(inti).Item("JntHldrID"), "CUS", "")
                                 If StrLclRet(0) = "-1" Then
                                     dsadd = objtll.FnXMLToDS(StrLclRet(1), "")
                                     dsadd.Tables(0).TableName = "ITEMDET"
                                     dsjointdet.Tables(0).Rows(inti).Item("JNADD") = objtll.FnXMLInAttrFrmt(dsadd)
+                                Else
+                                    StrLclRet(0) = "-1"
                                 End If
                             Next
                             ds.Tables("TBLCONTROL").Rows(0).Item("GrdJointDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsjointdet)

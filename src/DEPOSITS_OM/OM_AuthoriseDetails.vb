@@ -320,16 +320,18 @@ Public Class OM_AuthoriseDetails
 
                         strXmladd = dsadd.Tables(0).Rows(0).Item("AuthAddress")
 
-                        dsaddss = objtll.FnXMLToDS(strXmladd, "")
-                        dsaddss.Tables(0).TableName = "ITEMDET"
-                        ' Every address line of row 0 is marked STATUS "U" in the queued XML. The
-                        ' address blocks of the other rows are kept as entered.
-                        For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
-                            dsaddss.Tables("ITEMDET").Rows(i).Item("STATUS") = "U"
-                        Next
+                        If strXmladd <> "" Then
+                            dsaddss = objtll.FnXMLToDS(strXmladd, "")
+                            dsaddss.Tables(0).TableName = "ITEMDET"
+                            ' Every address line of row 0 is marked STATUS "U" in the queued XML. The
+                            ' address blocks of the other rows are kept as entered.
+                            For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
+                                dsaddss.Tables("ITEMDET").Rows(i).Item("STATUS") = "U"
+                            Next
 
-                        stradd = objtll.FnXMLInAttrFrmt(dsaddss)
-                        dsGrdTp.Tables(0).Rows(0).Item("AuthAddress") = stradd
+                            stradd = objtll.FnXMLInAttrFrmt(dsaddss)
+                            dsGrdTp.Tables(0).Rows(0).Item("AuthAddress") = stradd
+                        End If
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnDSToXML(dsGrdTp)
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
                         ' FuncInsAuthDet is called here with strFndlnkTbl "N", where the
@@ -458,15 +460,17 @@ Public Class OM_AuthoriseDetails
 
                         strXmladd = dsadd.Tables(0).Rows(0).Item("AuthAddress")
 
-                        dsaddss = objtll.FnXMLToDS(strXmladd, "")
-                        dsaddss.Tables(0).TableName = "ITEMDET"
-                        For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
-                            dsaddss.Tables("ITEMDET").Rows(i).Item("STATUS") = "U"
-                        Next
+                        If strXmladd <> "" Then
+                            dsaddss = objtll.FnXMLToDS(strXmladd, "")
+                            dsaddss.Tables(0).TableName = "ITEMDET"
+                            For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
+                                dsaddss.Tables("ITEMDET").Rows(i).Item("STATUS") = "U"
+                            Next
 
 
-                        stradd = objtll.FnXMLInAttrFrmt(dsaddss)
-                        dsGrdTp.Tables(0).Rows(0).Item("AuthAddress") = stradd
+                            stradd = objtll.FnXMLInAttrFrmt(dsaddss)
+                            dsGrdTp.Tables(0).Rows(0).Item("AuthAddress") = stradd
+                        End If
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnDSToXML(dsGrdTp)
                         If Not strDeletedRow = "" Then
                             dsom.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_DelRows") = objtll.FnXMLInAttrFrmt(dsdeletdval)

@@ -188,3 +188,22 @@ CREATE TABLE IF NOT EXISTS SAM_tPDCDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINC
 -- The MICR codes of the loans module's bank master (bank and branch a cheque is drawn on), put in directly.
 CREATE TABLE IF NOT EXISTS SAM_tMICRTEST (MICRNO TEXT PRIMARY KEY, DraweeBankName TEXT, BranchName TEXT);
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('PDCHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, PDCReceiptRefNo, LstApprvdBy, LstApprvdDt FROM SAM_tPDC_H ORDER BY HDU_PK_ID');
+-- Joint holders and authorised signatories (OM_JointDetails, OM_AuthoriseDetails) -------------
+-- An account's joint holders: customers (JntHldrBrID, JntHldrID of CUS_tCusMst) linked to it.
+CREATE TABLE IF NOT EXISTS DEP_tAcctJntHldrLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, JntHldrBrID TEXT, JntHldrID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, JntHldrID));
+CREATE TABLE IF NOT EXISTS DEP_tAcctJntHldrLnk_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, JntHldrBrID TEXT, JntHldrID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- Persons authorised to operate accounts (AuthID from sequence "AUTH"; addresses PURPOSE AUTH, ID AuthID,
+-- SUBID 1) and their links to accounts. History: one LnkID (sequence "HISLNK") per applied change, the
+-- linked persons kept with the links.
+CREATE TABLE IF NOT EXISTS DEP_tAuthoriseDetl (AuthID TEXT PRIMARY KEY, AuthBrID TEXT, Title TEXT, initial TEXT, ApplntLName TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAuthoriseDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, AuthID TEXT, AuthBrID TEXT, Title TEXT, initial TEXT, ApplntLName TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tAcctAuthLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, AuthID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID, AuthID));
+CREATE TABLE IF NOT EXISTS DEP_tAcctAuthLnk_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, AuthID TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('JntHldrHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, JntHldrID, LstApprvdBy, LstApprvdDt FROM DEP_tAcctJntHldrLnk_H ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('AuthDetHist', 'SELECT HDU_PK_ID, BrID, PrdID, AcctID, AuthID, LstApprvdBy, LstApprvdDt FROM DEP_tAcctAuthLnk_H ORDER BY HDU_PK_ID');

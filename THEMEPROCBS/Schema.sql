@@ -106,12 +106,12 @@ CREATE TABLE IF NOT EXISTS SAM_tAddDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINC
 CREATE TABLE IF NOT EXISTS DEP_tDepAcctMst (BrID TEXT, PrdID TEXT, AcctID TEXT, AcctBrID TEXT, AcctCyID TEXT, CusID TEXT, AccType TEXT, ApplntLName TEXT, AltID TEXT, DepDt TEXT, DepEffDt TEXT,
   PerdMnth NUMERIC, PerdDays NUMERIC, DepAmt NUMERIC, InstallAmt NUMERIC, MatAmt NUMERIC, MatDt TEXT, IntDev TEXT, IntDevPerc NUMERIC, PrdSplRateID TEXT, AutoRenwl TEXT, onMaturity TEXT,
   AcctLvlAddr TEXT, PayModeID TEXT, SplAcctType TEXT, NoofAllowPersn NUMERIC, DDCNo TEXT, AreaCd TEXT, SettlemntPur TEXT, DeliveryMode TEXT, Remarks TEXT,
-  Freezed TEXT, FreezedDt TEXT, OldAcctID TEXT, RenwlPenalAmt NUMERIC, IsODReq TEXT, ODInterest NUMERIC,
+  Freezed TEXT, FreezedDt TEXT, OldAcctID TEXT, OldPrdID TEXT, RenwlPenalAmt NUMERIC, IsODReq TEXT, ODInterest NUMERIC,
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE IF NOT EXISTS DEP_tDepAcctMst_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, AcctBrID TEXT, AcctCyID TEXT, CusID TEXT, AccType TEXT, ApplntLName TEXT, AltID TEXT, DepDt TEXT, DepEffDt TEXT,
   PerdMnth NUMERIC, PerdDays NUMERIC, DepAmt NUMERIC, InstallAmt NUMERIC, MatAmt NUMERIC, MatDt TEXT, IntDev TEXT, IntDevPerc NUMERIC, PrdSplRateID TEXT, AutoRenwl TEXT, onMaturity TEXT,
   AcctLvlAddr TEXT, PayModeID TEXT, SplAcctType TEXT, NoofAllowPersn NUMERIC, DDCNo TEXT, AreaCd TEXT, SettlemntPur TEXT, DeliveryMode TEXT, Remarks TEXT,
-  Freezed TEXT, FreezedDt TEXT, OldAcctID TEXT, RenwlPenalAmt NUMERIC, IsODReq TEXT, ODInterest NUMERIC,
+  Freezed TEXT, FreezedDt TEXT, OldAcctID TEXT, OldPrdID TEXT, RenwlPenalAmt NUMERIC, IsODReq TEXT, ODInterest NUMERIC,
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
 CREATE TABLE IF NOT EXISTS DEP_tAcctGuardLnk (BrID TEXT, PrdID TEXT, AcctID TEXT, GuardBrID TEXT, GuardID_DEP_tAcctGuardLnk TEXT, GuardnReln TEXT,
   Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
@@ -170,3 +170,16 @@ CREATE TABLE IF NOT EXISTS DEP_tAcctBaln (BrID TEXT, PrdID TEXT, AcctID TEXT, Cl
 -- One row per posting to an account: DrCr 'D' debit or 'C' credit; RefType/RefID name what posted it.
 CREATE TABLE IF NOT EXISTS DEP_tAcctLdgr (TxnSlNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, ValueDt TEXT, TxnType TEXT, DrCr TEXT, Amount NUMERIC,
   Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);
+
+-- Renewal of matured deposits and certificate cancellation (OM_RenewalDetails, OM_CertCancel) -----
+-- A renewal is the DEP_tDepAcctMst row of the new account naming the deposit it renews (OldPrdID, OldAcctID).
+-- A product's renewal settings: the days past maturity within which a renewal still runs from the maturity
+-- date (ODIntAllowPerd) and the operation that closes its deposits (OprtnID).
+CREATE TABLE IF NOT EXISTS DEP_tPrdRenwlParam (PrdID TEXT PRIMARY KEY, ODIntAllowPerd NUMERIC, OprtnID TEXT);
+-- Cancelled receipts and certificates: the receipt's account, the cheque replacing it, reason and remarks.
+CREATE TABLE IF NOT EXISTS DEP_tInstrCancDetl (BrID TEXT, InvType TEXT, ReceiptNo TEXT, PrdID TEXT, AcctID TEXT, CancelChkNo TEXT, Reason TEXT, Remarks TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, InvType, ReceiptNo));
+CREATE TABLE IF NOT EXISTS DEP_tInstrCancDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, InvType TEXT, ReceiptNo TEXT, PrdID TEXT, AcctID TEXT, CancelChkNo TEXT, Reason TEXT, Remarks TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('RenewalHist', 'SELECT HDU_PK_ID, BrID, OldPrdID, OldAcctID, PrdID, AcctID, LstApprvdBy, LstApprvdDt FROM DEP_tDepAcctMst_H WHERE LENGTH(OldAcctID) > 0 ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('CertCancHist', 'SELECT HDU_PK_ID, BrID, InvType, ReceiptNo, Reason, LstApprvdBy, LstApprvdDt FROM DEP_tInstrCancDetl_H ORDER BY HDU_PK_ID');

@@ -33,9 +33,7 @@ Namespace THEMEPROCBS
             Dim strROI() As String = New clsintparam().FnGetROI(strKey, Cell("PrdID"), strDate, "0", intMns, intDays, If(blnRD, 0, dblAmt), Cell("IntDev"), Cell("IntDevPerc"), Cell("PrdSplRateID"))
             If strROI(0) <> "-1" Then Return FnResult("V741")
             Dim dblROI As Double = Val(objManip.FnXMLToDS(strROI(1), "").Tables(0).Rows(0)("NETROI"))
-            Dim Periods As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer) From {{"MLY", 12}, {"QLY", 4}, {"HLY", 2}, {"YLY", 1}}
-            Dim dblN As Double = If(Periods.ContainsKey(Param("IntCmpFreq")), Periods(Param("IntCmpFreq")), If(Val(Param("IntCmpFreq")) > 0, 12 / Val(Param("IntCmpFreq")), 1))
-            Dim Earn As Func(Of Double, Double) = Function(y) If(Param("IntCalcType") = "CMP", dblAmt * ((1 + dblROI / 100 / dblN) ^ (dblN * y) - 1), dblAmt * dblROI / 100 * y)
+            Dim Earn As Func(Of Double, Double) = Function(y) FnInterest(dblAmt, dblROI, Param("IntCalcType"), Param("IntCmpFreq"), y)
             Dim dblInt As Double = If(blnRD, Enumerable.Range(1, intMns).Sum(Function(k) Earn(k / 12)), Earn(dblYears))
             Return FnResult(Math.Round(dblInt, 2).ToString(Globalization.CultureInfo.InvariantCulture), dblROI.ToString(Globalization.CultureInfo.InvariantCulture))
         End Function

@@ -15,8 +15,9 @@ Namespace THEMEPROCBS
         Private Const ActColumns As String = "IntRateType, IntCalcType, IntCmpFreq, IntCmpFreqType, IntCrFreq, IntCrFreqType, PreClsDedCalcType, IntRepayFreq, IntRepayFreqType, IntRepayType, IntCapFreq, IntCapFreqType, IntAccrFreq, IntAccrFreqType, IntDueFreq, IntDueFreqType"
         Private Const RoiColumns As String = "IRID, EffDate, IntRate, SplRate, IntDevPerc, NETROI"
 
-        ''' <summary>"-1" with (1) the account's interest parameters (no audit columns); "0" when it has none.</summary>
+        ''' <summary>"-1" with (1) the account's interest parameters (no audit columns), with no AcctID those a new account of the product starts with; "0" when it has none.</summary>
         Public Function FnGetActIntParam(ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
+            If strAcctID = "" Then Return FnRet(objTxn.FnExecQuery(strKey, "SELECT " & ActColumns & " FROM SAM_tPrdIntParam WHERE PrdID=@p0", strPrdID))
             Return FnRet(objTxn.FnExecQuery(strKey, "SELECT " & ActColumns & " FROM DEP_tAcctIntParam WHERE " & ActWhere, strBrID, strPrdID, strAcctID))
         End Function
 

@@ -139,7 +139,7 @@ Public Class OM_RenewalDetails
         Dim IntVald As Integer
         Try
             Dim dsperiodid, dsbrName, dsparam, dsperiodOd, dsacct As DataSet
-            Dim ChangeIDt, BusnsDt1, BusnsDt As Date
+            Dim ChangeIDt, BusnsDt1 As Date, BusnsDt As String
             Dim strtmpIntPrmID As String
             Dim PerdDyn, PerdMth As Integer
             Dim strDescFld() As String
@@ -1081,7 +1081,7 @@ Public Class OM_RenewalDetails
 
             ' Snapshot taken before recalculation; its MatAmt is the figure the user last saw.
             dsOldData = dsOM.Copy
-            strOldValue = dsOldData.Tables("DEP_tDepAcctMst").Rows(0)("MatAmt")
+            strOldValue = Val(dsOldData.Tables("DEP_tDepAcctMst").Rows(0)("MatAmt"))
 
             If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' Passes the shown ID to the RPrdID sequence. When the sequence reports a change,
@@ -1280,8 +1280,8 @@ Public Class OM_RenewalDetails
                 End If
             End If
 
-            ' The pending copy is written only when FnChkApprv reports "-1". For MC, P001 confirms
-            ' success.
+            ' The pending copy is written only when FnChkApprv reports "-1"; with "0" nothing is
+            ' queued and the save stands. For MC, P001 confirms success.
             If strMsg(0) = "-1" Then
                 strMsg = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If strMsg(0) = "-1" Then
@@ -1289,6 +1289,8 @@ Public Class OM_RenewalDetails
                     ' approval stamps.
                     strMsg = FnSetUnAuthorize(objTTDepr.FnDSToXML(dsOM), strUnqID, strOPRTN, strDatetime, strUsrID)
                     If strOPRTN = "NC" And arrAcctExists(0) = "-1" Then strMsg(1) = StrErrMsg
+                Else
+                    strMsg(0) = "-1"
                 End If
                 If strOPRTN = "MC" And strMsg(0) = "-1" Then
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTTDepr.FNReadResource("P001", strLang, "MSG"), "")

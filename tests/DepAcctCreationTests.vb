@@ -7,7 +7,7 @@ Public Class DepAcctCreationTests
 
     ' Products SB01, FD01 (compounded quarterly, paid at maturity) and RD01; menus DEPSB, DEPFD and
     ' DEPRD save directly, DEPFDA (FD01 too) through a checker. Branch BR1; customer C200, and one made by Customer() for each account.
-    Private Const Blank As String = "<DETAIL><EVENTVAR><evScrId>SCRFD</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DEPFD</evMnuId><evDateTime>2026-12-15 10:00:00</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
+    Friend Const Blank As String = "<DETAIL><EVENTVAR><evScrId>SCRFD</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DEPFD</evMnuId><evDateTime>2026-12-15 10:00:00</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
         "<evOprtnTag>N</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId><evBrCyId>INR</evBrCyId></EVENTVAR>" &
         "<DEP_tDepAcctMst><BrID>BR1</BrID><PrdID>FD01</PrdID><AcctID/><DBrID/><DAcctID/><AcctBrID/><DAcctBrID/><AcctCyID/><CusID/><AccType/><ApplntLName/><AltID/><DepDt/><DepEffDt/><PerdMnth/><PerdDays/><DepAmt/><InstallAmt/><MatAmt/><MatDt/>" &
         "<IntDev/><IntDevPerc/><PrdSplRateID/><AutoRenwl>N</AutoRenwl><onMaturity/><AcctLvlAddr>N</AcctLvlAddr><PayModeID/><SplAcctType/><NoofAllowPersn/><DDCNo/><AreaCd/><SettlemntPur/><DeliveryMode/><Remarks/><CBOINTTYPE/></DEP_tDepAcctMst>" &

@@ -11,7 +11,7 @@ Public Class AuthoriseDetailsTests
         "<TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
 
     Public Sub New()
-        Seed()
+        AcctLinkData.Seed()
     End Sub
 
     Private Shared Function Om() As OM_AuthoriseDetails

@@ -10,7 +10,7 @@ Public Class CertCancelTests
         "<TBLCONTROL><PrdID>FD1</PrdID><AcctID/><ChqNo/><opbrid/></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID/></TBLCONTROLDEF><TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
 
     Public Sub New()
-        Seed()
+        Deposits.Seed()
     End Sub
 
     Private Shared Function Om() As OM_CertCancel

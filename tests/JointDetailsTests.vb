@@ -68,7 +68,7 @@ Public Class JointDetailsTests
     Private Const Meera As String = "JntHldrBrID=""BR2"" JntHldrID=""C102"" MemLName=""Meera Iyer"" JNADD="""" GrdRecStatus=""NI"""
 
     Public Sub New()
-        Seed()
+        AcctLinkData.Seed()
     End Sub
 
     Private Shared Function Om() As OM_JointDetails

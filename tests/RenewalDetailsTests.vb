@@ -45,7 +45,7 @@ Public Class RenewalDetailsTests
         "<DEP_tAcctBaln><TotIntDueTo/></DEP_tAcctBaln></DETAIL>"
 
     Public Sub New()
-        Seed()
+        Deposits.Seed()
     End Sub
 
     Private Shared Function Om() As OM_RenewalDetails

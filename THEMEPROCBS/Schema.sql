@@ -170,3 +170,63 @@ CREATE TABLE IF NOT EXISTS DEP_tAcctBaln (BrID TEXT, PrdID TEXT, AcctID TEXT, Cl
 -- One row per posting to an account: DrCr 'D' debit or 'C' credit; RefType/RefID name what posted it.
 CREATE TABLE IF NOT EXISTS DEP_tAcctLdgr (TxnSlNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, ValueDt TEXT, TxnType TEXT, DrCr TEXT, Amount NUMERIC,
   Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);
+
+-- Instalment ledger and data integrity (OM_DepInstLdgr, OM_DataIntegrity) ------------------------
+-- Operations the instalment ledger posts, each on one product: OprtnType OPENING, RECEIPTS, CLOSURE, PRECLOSURE or
+-- PRECLOSUREWD; ShowApprop 'Y' shows the appropriation of the account's dues. A menu posts the operations linked to
+-- it, on a branch (BrID '' = every branch); ParentMnuID names the account-opening menu a child menu's groups go with.
+CREATE TABLE IF NOT EXISTS SAM_tOprtnMst (OprtnID TEXT PRIMARY KEY, OprtnName TEXT, OprtnType TEXT, PrdID TEXT, ShowApprop TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tMnuOprtn (MnuID TEXT, OprtnID TEXT, BrID TEXT NOT NULL DEFAULT '', ParentMnuID TEXT, PRIMARY KEY (MnuID, OprtnID, BrID));
+-- The heads an operation's amount is split into, each a grid column named GLHeadName: OptnTypeID 1 principal, 2 instalment
+-- or interest, 8 penalty; the GL head it posts to (the product's PrdGLHeadID when empty); ToAcct 'Y' when it also posts to
+-- the deposit account; MainHead 'Y' takes a reversal; ChrgID the product charge it collects.
+CREATE TABLE IF NOT EXISTS SAM_tOprtnOptn (OprtnID TEXT, GLHeadName TEXT, OptnName TEXT, OptnTypeID TEXT, GLHeadID TEXT, ToAcct TEXT, MainHead TEXT, ChrgID TEXT, PRIMARY KEY (OprtnID, GLHeadName));
+-- Automatic lines per operation and option type (Purpose Reversal of excess interest, Penalty_Colln of an RD penalty):
+-- the operation (AOprtnID) and settlement they post with.
+CREATE TABLE IF NOT EXISTS SAM_tOprtnAutoLn (OprtnID TEXT, OptnTypeID TEXT, Purpose TEXT, AOprtnID TEXT, SetlmntID TEXT, GLHead TEXT, VchType TEXT, AutoCr TEXT, PRIMARY KEY (OprtnID, OptnTypeID, Purpose));
+-- Settlements (TCSH cash, TTFR transfer, ...): the GL head the other side of a line posts to when no account is named.
+CREATE TABLE IF NOT EXISTS SAM_tSetlmntMst (SetlmntID TEXT PRIMARY KEY, SetlmntName TEXT, GLHeadID TEXT);
+-- RD penalty: PenalPer100 of each 100 of an unpaid instalment for each full month it is late.
+CREATE TABLE IF NOT EXISTS SAM_tRDPenalParam (PrdID TEXT PRIMARY KEY, PenalPer100 NUMERIC);
+-- Instalment groups: a header per group (InsGrpID numbered per operating branch and business date) and a line per grid row
+-- (InsGrpSlNo) and head. Approve 'Y' once posted; SendToEdit 'Y' while a checker must approve it; Reject 'Y' when turned
+-- down. The history keeps the group as it stood after each post, approval or rejection, one LnkID each.
+CREATE TABLE IF NOT EXISTS DEP_tInstLdgrHdr (OprBrID TEXT, BusnDt TEXT, InsGrpID INTEGER, OprID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, DDCID TEXT, VchNo TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (OprBrID, BusnDt, InsGrpID));
+CREATE TABLE IF NOT EXISTS DEP_tInstLdgrHdr_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, OprBrID TEXT, BusnDt TEXT, InsGrpID INTEGER, OprID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, DDCID TEXT, VchNo TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tInstLdgrDetl (PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, OprBrID TEXT, BusnDt TEXT, InsGrpID INTEGER, InsGrpSlNo INTEGER, HdrUnqID TEXT, OprID TEXT,
+  BrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, GLHeadName TEXT, OptnTypeID TEXT, TxnAmt NUMERIC, SetGLHeadID TEXT, TxnBrID TEXT, TxnPrdID TEXT, TxnAcctNo TEXT,
+  InstrNo TEXT, ChequeType TEXT, MICRNo TEXT, DrawnBnk TEXT, DrawnBr TEXT, InFavourOf TEXT, InstrDt TEXT, GLHeadIdCD TEXT, GLHead TEXT, ValueDt TEXT, AvailDt TEXT,
+  Narration TEXT, IDHID TEXT, AutoCr TEXT, GLHeadGrp TEXT, VchType TEXT, AOprtnID TEXT, TokenNo INTEGER, Purpose TEXT, ChargeID TEXT, DDCID TEXT, TxnID TEXT, FASTxnID TEXT,
+  TmpVch TEXT, BRDID TEXT, IsIDH TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS DEP_tInstLdgrDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, PK_ID INTEGER, OprBrID TEXT, BusnDt TEXT, InsGrpID INTEGER, InsGrpSlNo INTEGER, HdrUnqID TEXT, OprID TEXT,
+  BrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, GLHeadName TEXT, OptnTypeID TEXT, TxnAmt NUMERIC, SetGLHeadID TEXT, TxnBrID TEXT, TxnPrdID TEXT, TxnAcctNo TEXT,
+  InstrNo TEXT, ChequeType TEXT, MICRNo TEXT, DrawnBnk TEXT, DrawnBr TEXT, InFavourOf TEXT, InstrDt TEXT, GLHeadIdCD TEXT, GLHead TEXT, ValueDt TEXT, AvailDt TEXT,
+  Narration TEXT, IDHID TEXT, AutoCr TEXT, GLHeadGrp TEXT, VchType TEXT, AOprtnID TEXT, TokenNo INTEGER, Purpose TEXT, ChargeID TEXT, DDCID TEXT, TxnID TEXT, FASTxnID TEXT,
+  TmpVch TEXT, BRDID TEXT, IsIDH TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- The bank an account's remittances go to (menu DM410).
+CREATE TABLE IF NOT EXISTS DEP_tAcctIFSC (AcctID TEXT PRIMARY KEY, IFSC TEXT, BankName TEXT, BranchName TEXT);
+-- The transaction queue: groups of a menu that needs a checker, waiting (TTUnAuthorized *TXN members).
+CREATE TABLE IF NOT EXISTS FRW_tUnAuthTxn (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, MnuID TEXT, OprtnID TEXT, BrID TEXT, InsGrpID INTEGER, BusnDt TEXT, TxnSrc TEXT,
+  CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT);
+-- General ledger heads; vouchers (header and debit/credit lines, a line that posts to a deposit account naming it) and the
+-- day book (an entry per voucher by branch and date), for every screen that posts money.
+CREATE TABLE IF NOT EXISTS FAS_tGLHeadMst (GLHeadID TEXT PRIMARY KEY, GLHeadName TEXT, GLType TEXT);
+CREATE TABLE IF NOT EXISTS FAS_tVchHdr (VchNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, VchDt TEXT, VchType TEXT, Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);
+CREATE TABLE IF NOT EXISTS FAS_tVchDetl (VchNo INTEGER, SlNo INTEGER, GLHeadID TEXT, DrCr TEXT, Amount NUMERIC, AcctBrID TEXT, PrdID TEXT, AcctID TEXT, PRIMARY KEY (VchNo, SlNo));
+CREATE TABLE IF NOT EXISTS FAS_tDayBook (VchNo INTEGER PRIMARY KEY, BrID TEXT, BookDt TEXT, VchType TEXT, Amount NUMERIC, Narration TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('BSOPR', 'SELECT m.OprtnID, o.OprtnName FROM SAM_tMnuOprtn m JOIN SAM_tOprtnMst o ON o.OprtnID = m.OprtnID WHERE m.MnuID = @p_MnuID AND m.BrID IN ('''', @p_BrID) AND (@p_OprID = '''' OR m.OprtnID = @p_OprID) ORDER BY m.OprtnID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('UNAUTHTXN', 'SELECT HDU_PK_ID, MnuID, OprtnID, BrID, InsGrpID, BusnDt, CrtdBy, CrtdDt FROM FRW_tUnAuthTxn ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('InstLdgrHist', 'SELECT HDU_PK_ID, LnkID, OprBrID, BusnDt, InsGrpID, AcctID, Approve, Reject, LstApprvdBy FROM DEP_tInstLdgrHdr_H ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('DIPrdType', 'SELECT ''DEP'' AS PrdType, ''Deposits'' AS PrdTypeDesc');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('DEPDISP', 1, 'InsGrpID', 'DEP_tInstLdgrHdr', 'InsGrpID', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('DEPDISP', 2, 'AcctID', 'DEP_tInstLdgrHdr', 'AcctID', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('DEPDISP', 3, 'Approp', '', '', 'X', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('DEPDISP', 4, 'PrintedBy', '', 'evUsrId', 'H', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('VCH_Dep', 1, 'InsGrpID', 'DEP_tInstLdgrHdr', 'InsGrpID', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('VCH_Dep', 2, 'Lines', '', '', 'X', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('VCH_Dep', 3, 'PrintedBy', '', 'evUsrId', 'H', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('CHP_DEP', 1, 'InsGrpID', 'DEP_tInstLdgrHdr', 'InsGrpID', 'D', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('CHP_DEP', 2, 'Challan', '', '', 'X', '');
+INSERT OR REPLACE INTO FRW_tRptParam VALUES ('CHP_DEP', 3, 'PrintedBy', '', 'evUsrId', 'H', '');

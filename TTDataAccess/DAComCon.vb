@@ -78,7 +78,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
         Public Function FuncCloseConnection(ByVal strKey As String) As Boolean
             Dim kc As KeyedConnection
             SyncLock Connections
-                If Not Connections.TryGetValue(strKey, kc) Then Return False
+                If strKey Is Nothing OrElse Not Connections.TryGetValue(strKey, kc) Then Return False
                 Connections.Remove(strKey)
             End SyncLock
             If kc.Txn IsNot Nothing Then kc.Txn.Rollback()

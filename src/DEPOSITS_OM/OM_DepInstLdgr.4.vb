@@ -95,7 +95,7 @@ Partial Public Class OM_DepInstLdgr
                                 End If
                             Next
 
-                            StrArrGLHead = Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsApp.Tables("ApprRec").Rows(intLoop1)("OptnTypeID"), DsApp.Tables("ApprRec").Rows(intLoop1)("PrdID"), "Reversal")
+                            StrArrGLHead = objDal.Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsApp.Tables("ApprRec").Rows(intLoop1)("OptnTypeID"), DsApp.Tables("ApprRec").Rows(intLoop1)("PrdID"), "Reversal")
                             ' Only when element 0 is "-1" is element 1 parsed as XML and the row
                             ' filled in. Otherwise the row stays in DsXsInt with only keys and
                             ' amounts.

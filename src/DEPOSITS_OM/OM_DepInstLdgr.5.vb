@@ -42,7 +42,7 @@ Namespace DEPOSITS_OM
                     .Item("AcctID") = DsOM.Tables("DEP_tInstLdgrHdr").Rows(0).Item("AcctID")
                     .Item("TxnBranch") = strOprBrID
 
-                    StrArrPR = Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsPnlAmt.Tables(0).Rows(0).Item("OptnTypeID"), DsOM.Tables("DEP_tInstLdgrHdr").Rows(0).Item("PrdID"), "Penalty_Colln")
+                    StrArrPR = objDal.Fn_SAM_sGetXsIntRev(StrUnqID, strMnuId, stroprID, DsPnlAmt.Tables(0).Rows(0).Item("OptnTypeID"), DsOM.Tables("DEP_tInstLdgrHdr").Rows(0).Item("PrdID"), "Penalty_Colln")
 
                     ' Voucher and head details, amounts and control fields are filled only when
                     ' the lookup returns "-1". Otherwise the added row keeps just the zeros and

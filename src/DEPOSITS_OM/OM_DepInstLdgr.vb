@@ -93,28 +93,28 @@ Namespace DEPOSITS_OM
         Private StrPrntPrdId As String
         Private StrPrntAcctID As String
         Private strPrntScrMVal As String
-        Private objDalTxn As New WELNONO.DEPOSITS_DAL.DAL_DepInstLdgr
-        Private ObjILP As New WELNONO.clsInstLdgrPosting
-        Private objDal As New WELNONO.DEPOSITS_DAL.DAL_DepInstLdgr
-        Private objDraft As New WELNONOFRW.FRW.TTDraft.DAL_Draft
-        Private objTdll As New WELNONOFRW.FRW.TTDeveloper.StrManip
+        Private objDalTxn As New THEMEPROCBS.DEPOSITS_DAL.DAL_DepInstLdgr
+        Private ObjILP As New THEMEPROCBS.clsInstLdgrPosting
+        Private objDal As New THEMEPROCBS.DEPOSITS_DAL.DAL_DepInstLdgr
+        Private objDraft As New THEMEPROCBSFRW.FRW.TTDraft.DAL_Draft
+        Private objTdll As New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip
         Private objTxn As New DAComCon
-        Private objXMLMsg As New WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage
-        Private objseq As New WELNONOFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
-        Private objBConfg As New WELNONOFRW.FRW.CBS_Config.CBS_Config
-        Private objApprval As New WELNONOFRW.FRW.TTUnAuthorized.TTUnAuthorized
-        Private ObjChrgCal As New WELNONO.clsDmdChrgCalc
-        Private ObjIntCalc As New WELNONO.clsIRC_IntRoutine
-        Private objBRVld As New WELNONO.BRValidation.ClsBRValidation
-        Private objBLCom As New WELNONO.clsBLBusnValidation
-        Private objDALCom As New WELNONO.clsDALBusnValidation
-        Private objBsnscmp As New WELNONO.clsBusnsOprtnComp
-        Private objBnkSys As New WELNONO.DAL_WELNONO.clsWELNONO
-        Private objBnkSysGen As New WELNONO.WELNONOGEN.clsWELNONOGEN
-        Private objVchEntry As New WELNONO.FAS.clsDAL_VoucherEntry
-        Private ObjApprptn As New WELNONO.DALAppropriation.clsDALAppropriation
-        Private objReports As New WELNONO.DAL_Reports.DAL_ViewReport
-        Private objViewReport As New WELNONO.OM_Reports.Report
+        Private objXMLMsg As New THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage
+        Private objseq As New THEMEPROCBSFRW.FRW.TTSeqCreator.DAComCon_SeqCreator
+        Private objBConfg As New THEMEPROCBSFRW.FRW.CBS_Config.CBS_Config
+        Private objApprval As New THEMEPROCBSFRW.FRW.TTUnAuthorized.TTUnAuthorized
+        Private ObjChrgCal As New THEMEPROCBS.clsDmdChrgCalc
+        Private ObjIntCalc As New THEMEPROCBS.clsIRC_IntRoutine
+        Private objBRVld As New THEMEPROCBS.BRValidation.ClsBRValidation
+        Private objBLCom As New THEMEPROCBS.clsBLBusnValidation
+        Private objDALCom As New THEMEPROCBS.clsDALBusnValidation
+        Private objBsnscmp As New THEMEPROCBS.clsBusnsOprtnComp
+        Private objBnkSys As New THEMEPROCBS.DAL_THEMEPROCBS.clsTHEMEPROCBS
+        Private objBnkSysGen As New THEMEPROCBS.THEMEPROCBSGEN.clsTHEMEPROCBSGEN
+        Private objVchEntry As New THEMEPROCBS.FAS.clsDAL_VoucherEntry
+        Private ObjApprptn As New THEMEPROCBS.DALAppropriation.clsDALAppropriation
+        Private objReports As New THEMEPROCBS.DAL_Reports.DAL_ViewReport
+        Private objViewReport As New THEMEPROCBS.OM_Reports.Report
 
         Private StrApp(2) As String
 #End Region

@@ -141,7 +141,7 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
         End Function
 
         ''' <summary>
-        ''' What a deposit account owes on a date, leaving out the ledger postings of one group (RefID strExclRef): Baln its
+        ''' What a deposit account owes on a date, as it stood before the ledger postings of one group (RefID strExclRef): Baln its
         ''' balance and Paid its credits; for an RD (PrdGrpID RD, instalment InstallAmt or DepAmt a month from DepEffDt for
         ''' PerdMnth months) CurrDue the instalment falling due in the month of the date and PrevDue those before it,
         ''' CurrPend and PrevPend what of them is unpaid (credits meet the oldest first), and Penal: PenalPer100 of each 100 of
@@ -151,7 +151,7 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
             Dim strDt As String = StrManip.FnIsoDate(strDate)
             Dim Dues As New Dictionary(Of String, Double) From {{"Baln", 0}, {"Paid", 0}, {"CurrDue", 0}, {"PrevDue", 0}, {"CurrPend", 0}, {"PrevPend", 0}, {"Penal", 0}}
             Dim dtSum As DataTable = objTxn.FnExecQuery(strKey, "SELECT COALESCE(SUM(CASE WHEN DrCr='C' THEN Amount ELSE -Amount END),0), COALESCE(SUM(CASE WHEN DrCr='C' THEN Amount ELSE 0 END),0) FROM DEP_tAcctLdgr " &
-                "WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2 AND TxnDt<=@p3 AND COALESCE(RefID,'')<>@p4", strBrID, strPrdID, strAcctID, strDt, If(strExclRef, "")).Tables(0)
+                "WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2 AND TxnDt<=@p3 AND TxnSlNo<COALESCE((SELECT MIN(TxnSlNo) FROM DEP_tAcctLdgr WHERE RefID=@p4),9E18)", strBrID, strPrdID, strAcctID, strDt, If(strExclRef, "")).Tables(0)
             Dues("Baln") = Math.Round(CDbl(dtSum.Rows(0)(0)), 2)
             Dues("Paid") = Math.Round(CDbl(dtSum.Rows(0)(1)), 2)
             Dim dt As DataTable = objTxn.FnExecQuery(strKey, "SELECT COALESCE(NULLIF(a.DepEffDt,''), a.DepDt, '') AS EffDt, COALESCE(NULLIF(a.InstallAmt,0), a.DepAmt, 0) AS Inst, COALESCE(a.PerdMnth,0) AS PerdMnth, " &

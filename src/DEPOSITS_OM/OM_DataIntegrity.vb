@@ -120,10 +120,11 @@ Public Class OM_DataIntegrity
             strTxnFlg = "Y"
             ' The grid stays hidden until FnFetchDIDDetl sets ShowGrid after a successful fetch.
             objBnkSysGen.FnChngEntColValues(ColnEntVar, "evTaskName", "HideGrid")
-            ' Only operation "N" fills element 1. For any other tag, every element of the returned
-            ' array is Nothing.
+            ' Only operation "N" fills elements 0 and 1. For any other tag, every element of the
+            ' returned array is Nothing.
             Select Case strOPRTN
                 Case "N"
+                    StrFetchRes(0) = "-1"
                     StrFetchRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End Select
             objTxn.FuncCloseConnection(strUnqID)

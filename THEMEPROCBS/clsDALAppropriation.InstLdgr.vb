@@ -6,20 +6,34 @@ Namespace THEMEPROCBS.DALAppropriation
     Partial Public Class clsDALAppropriation
         ''' <summary>
         ''' The appropriation a posted group was made against: for each account of the product in the group (InsGrpID of
-        ''' the business date), its dues on that date without the group's own postings, as FnApprptn gives them.
+        ''' the business date), its dues on that date as they stood before the group, as FnApprptn gives them.
         ''' </summary>
         Public Function Fn_SAM_sGetODAmt_View(ByVal strKey As String, ByVal strPrdID As String, ByVal strBusnDt As String, ByVal intInsGrpID As Integer) As String
-            Dim dtAccts As DataTable = New DAComCon().FnExecQuery(strKey, "SELECT BrID, PrdID, AcctID, OprID, OprBrID || '|' || BusnDt || '|' || InsGrpID AS RefID FROM DEP_tInstLdgrDetl " &
-                "WHERE PrdID=@p0 AND BusnDt=@p1 AND InsGrpID=@p2 GROUP BY BrID, PrdID, AcctID ORDER BY MIN(PK_ID)", strPrdID, StrManip.FnIsoDate(strBusnDt), intInsGrpID).Tables(0)
+            Dim dtAccts As DataTable = New DAComCon().FnExecQuery(strKey, "SELECT d.BrID, d.PrdID, d.AcctID, d.OprID, d.OprBrID || '|' || d.BusnDt || '|' || d.InsGrpID AS RefID, COALESCE(o.OprtnType,'') AS OprtnType FROM DEP_tInstLdgrDetl d " &
+                "LEFT JOIN SAM_tOprtnMst o ON o.OprtnID=d.OprID WHERE d.PrdID=@p0 AND d.BusnDt=@p1 AND d.InsGrpID=@p2 GROUP BY d.BrID, d.PrdID, d.AcctID ORDER BY MIN(d.PK_ID)", strPrdID, StrManip.FnIsoDate(strBusnDt), intInsGrpID).Tables(0)
             Return FnApprptn(strKey, dtAccts, strBusnDt)
         End Function
 
         ''' <summary>
-        ''' The dues of accounts (rows BrID, PrdID, AcctID, OprID, RefID: a group whose postings are left out) on a date as
-        ''' &lt;Apprptn&gt;&lt;ApprRec .../&gt;&lt;/Apprptn&gt;, a row per account and head of the operation: AcctID,
-        ''' OptnName, PrdID, BrID, OptnTypeID, OverDueAmt, PendAmt, OptnAmt, CurrDueAmt, CurrPendingAmt, PrevDueAmt,
-        ''' PrevPendingAmt, OSAmt, GLHeadName, MainHead. Type 1 (principal) carries the balance in OSAmt; type 2 the RD
-        ''' instalments due and unpaid (DAL_DepInstLdgr.FnDues) and the balance; type 8 the RD penalty; others nothing.
+        ''' The amounts due on an account as of strValueDt for the operation strOprID (of type strOprType), as FnApprptn
+        ''' gives them. Issue 8 (renewal) writes a FnGetODAmt of its own at the same time: one of the two goes at the merge.
+        ''' </summary>
+        Public Function FnGetODAmt(ByVal strKey As String, ByVal strAcctID As String, ByVal strPrdID As String, ByVal strBrID As String, ByVal strOprID As String, ByVal strBusnsDt As String, ByVal strValueDt As String, ByVal strOprType As String) As String
+            Dim dtAccts As New DataTable
+            For Each strCol As String In {"BrID", "PrdID", "AcctID", "OprID", "RefID", "OprtnType"}
+                dtAccts.Columns.Add(strCol)
+            Next
+            dtAccts.Rows.Add(strBrID, strPrdID, strAcctID, strOprID, "", strOprType)
+            Return FnApprptn(strKey, dtAccts, strValueDt)
+        End Function
+
+        ''' <summary>
+        ''' The dues of accounts (rows BrID, PrdID, AcctID, OprID, OprtnType and RefID, a group whose postings and those after
+        ''' it are left out) on a date as &lt;Apprptn&gt;&lt;ApprRec .../&gt;&lt;/Apprptn&gt;, a row per account and head of the
+        ''' operation: AcctID, OptnName, PrdID, BrID, OptnTypeID, OverDueAmt, PendAmt, OptnAmt, CurrDueAmt, CurrPendingAmt,
+        ''' PrevDueAmt, PrevPendingAmt, OSAmt, GLHeadName, MainHead. Type 1 (principal) carries the balance (OSAmt), due too
+        ''' for a closure or once the deposit has matured; type 2 the RD instalments due and unpaid (DAL_DepInstLdgr.FnDues)
+        ''' and the balance; type 8 the RD penalty; other types nothing.
         ''' </summary>
         Friend Function FnApprptn(ByVal strKey As String, ByVal dtAccts As DataTable, ByVal strBusnDt As String) As String
             Dim objTxn As New DAComCon, objDal As New DAL_DepInstLdgr
@@ -31,10 +45,12 @@ Namespace THEMEPROCBS.DALAppropriation
             For Each a As DataRow In dtAccts.Rows
                 Dim Dues As Dictionary(Of String, Double) = objDal.FnDues(strKey, a("BrID"), a("PrdID"), a("AcctID"), strBusnDt, Convert.ToString(a("RefID")))
                 Dim dblPend As Double = Dues("CurrPend") + Dues("PrevPend")
+                Dim strMatDt As String = StrManip.FnIsoDate(Convert.ToString(objTxn.FnExecScalar(strKey, "SELECT MatDt FROM DEP_tDepAcctMst WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", a("BrID"), a("PrdID"), a("AcctID"))))
+                Dim dblDue As Double = If(Array.IndexOf(DAL_DepInstLdgr.Closures, UCase(a("OprtnType"))) >= 0 OrElse (strMatDt <> "" AndAlso String.CompareOrdinal(strMatDt, StrManip.FnIsoDate(strBusnDt)) <= 0), Dues("Baln"), 0)
                 For Each opt As DataRow In objTxn.FnExecQuery(strKey, "SELECT GLHeadName, COALESCE(OptnName,GLHeadName) AS OptnName, OptnTypeID, COALESCE(MainHead,'N') AS MainHead FROM SAM_tOprtnOptn WHERE OprtnID=@p0 ORDER BY rowid", a("OprID")).Tables(0).Rows
                     Dim Amts() As Double = New Double(7) {}
                     Select Case Convert.ToString(opt("OptnTypeID"))
-                        Case "1" : Amts(7) = Dues("Baln")
+                        Case "1" : Amts = {dblDue, dblDue, 0, 0, 0, 0, 0, Dues("Baln")}
                         Case "2" : Amts = {dblPend, dblPend, 0, Dues("CurrDue"), Dues("CurrPend"), Dues("PrevDue"), Dues("PrevPend"), Dues("Baln")}
                         Case "8" : Amts = {Dues("Penal"), Dues("Penal"), 0, Dues("Penal"), Dues("Penal"), 0, 0, 0}
                     End Select

@@ -74,11 +74,12 @@ Namespace TTDataAccess.FRW.TTDataAccess
             Return True
         End Function
 
-        ''' <summary>Closes the key's connection, rolling back a transaction left open. Safe to repeat.</summary>
+        ''' <summary>Closes the key's connection, rolling back a transaction left open. Safe to repeat, and with no key.</summary>
         Public Function FuncCloseConnection(ByVal strKey As String) As Boolean
             Dim kc As KeyedConnection
+            If strKey Is Nothing Then Return False
             SyncLock Connections
-                If strKey Is Nothing OrElse Not Connections.TryGetValue(strKey, kc) Then Return False
+                If Not Connections.TryGetValue(strKey, kc) Then Return False
                 Connections.Remove(strKey)
             End SyncLock
             If kc.Txn IsNot Nothing Then kc.Txn.Rollback()

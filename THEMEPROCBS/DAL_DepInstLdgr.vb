@@ -151,7 +151,7 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
             Dim strDt As String = StrManip.FnIsoDate(strDate)
             Dim Dues As New Dictionary(Of String, Double) From {{"Baln", 0}, {"Paid", 0}, {"CurrDue", 0}, {"PrevDue", 0}, {"CurrPend", 0}, {"PrevPend", 0}, {"Penal", 0}}
             Dim dtSum As DataTable = objTxn.FnExecQuery(strKey, "SELECT COALESCE(SUM(CASE WHEN DrCr='C' THEN Amount ELSE -Amount END),0), COALESCE(SUM(CASE WHEN DrCr='C' THEN Amount ELSE 0 END),0) FROM DEP_tAcctLdgr " &
-                "WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2 AND TxnDt<=@p3 AND TxnSlNo<COALESCE((SELECT MIN(TxnSlNo) FROM DEP_tAcctLdgr WHERE RefID=@p4),9E18)", strBrID, strPrdID, strAcctID, strDt, If(strExclRef, "")).Tables(0)
+                "WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2 AND TxnDt<=@p3 AND TxnSlNo<COALESCE((SELECT MIN(TxnSlNo) FROM DEP_tAcctLdgr WHERE RefID=@p4 AND @p4<>''),9E18)", strBrID, strPrdID, strAcctID, strDt, If(strExclRef, "")).Tables(0)
             Dues("Baln") = Math.Round(CDbl(dtSum.Rows(0)(0)), 2)
             Dues("Paid") = Math.Round(CDbl(dtSum.Rows(0)(1)), 2)
             Dim dt As DataTable = objTxn.FnExecQuery(strKey, "SELECT COALESCE(NULLIF(a.DepEffDt,''), a.DepDt, '') AS EffDt, COALESCE(NULLIF(a.InstallAmt,0), a.DepAmt, 0) AS Inst, COALESCE(a.PerdMnth,0) AS PerdMnth, " &

@@ -11,8 +11,7 @@ Namespace THEMEPROCBSFRW.FRW.CBS_Config
             Dim strCn As String = ConfigurationManager.AppSettings("ConnectionString")
             If strCn IsNot Nothing Then Return strCn
             Dim map As New ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
-            Dim item As KeyValueConfigurationElement = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None).AppSettings.Settings("ConnectionString")
-            Return If(item Is Nothing, Nothing, item.Value)
+            Return ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None).AppSettings.Settings("ConnectionString")?.Value
         End Function
     End Class
 End Namespace

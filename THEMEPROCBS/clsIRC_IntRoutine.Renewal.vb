@@ -4,7 +4,7 @@ Namespace THEMEPROCBS
     ''' <summary>
     ''' The interest of one deposit account (FnAcctInterest), the screens' interest routine on it
     ''' (FnIntRoutineOnSCR) and the postings to an account's balance (DEP_tAcctBaln) and ledger
-    ''' (DEP_tAcctLdgr). A deposit with no balance row holds its deposit amount (DepAmt).
+    ''' (DEP_tAcctLdgr). An FD with no balance row holds its deposit amount (DepAmt).
     ''' </summary>
     Partial Public Class clsIRC_IntRoutine
         ''' <summary>
@@ -76,21 +76,21 @@ Namespace THEMEPROCBS
             Return If(UCase(strCalcType) = "CMP", dblAmt * ((1 + dblROI / 100 / dblN) ^ (dblN * dblYears) - 1), dblAmt * dblROI / 100 * dblYears)
         End Function
 
-        ''' <summary>The cleared balance of an account: its DEP_tAcctBaln row's, else its DepAmt (0 when it is not stored).</summary>
+        ''' <summary>The cleared balance of an account: its DEP_tAcctBaln row's, else an FD's DepAmt, else 0.</summary>
         Friend Function FnClrBaln(ByVal strKey As String, ByVal Keys() As Object) As Double
             Return Val(Convert.ToString(objTxn.FnExecScalar(strKey, "SELECT COALESCE((SELECT ClrBaln FROM DEP_tAcctBaln WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2), " &
-                                                               "(SELECT DepAmt FROM DEP_tDepAcctMst WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2), 0)", Keys)))
+                                                               "(SELECT a.DepAmt FROM DEP_tDepAcctMst a JOIN SAM_tProductMst p ON p.PrdID=a.PrdID AND p.PrdGrpID='FD' WHERE a.BrID=@p0 AND a.PrdID=@p1 AND a.AcctID=@p2), 0)", Keys)))
         End Function
 
         ''' <summary>
         ''' Posts an amount to an account (Keys: BrID, PrdID, AcctID): a ledger row, and the balance
-        ''' (opened with its DepAmt when it has none) moved by it unless blnMoves is False (the row
+        ''' (opened as FnClrBaln reckons it when it has none) moved by it unless blnMoves is False (the row
         ''' only records what the opening balance holds). A credit of interest (a TxnType ending in
         ''' INT) also adds to TotIntDueTo and reckons interest to the date.
         ''' </summary>
         Friend Sub FnPost(ByVal strKey As String, ByVal Keys() As Object, ByVal strDate As String, ByVal strTxnType As String, ByVal strDrCr As String, ByVal dblAmt As Double, ByVal strNarration As String, ByVal strRefID As String, ByVal strUsrID As String, Optional ByVal blnMoves As Boolean = True)
             Dim strDt As String = FnIso(strDate)
-            objTxn.FnExecNonQuery(strKey, "INSERT OR IGNORE INTO DEP_tAcctBaln (BrID, PrdID, AcctID, ClrBaln, IntCalcUptoDt) SELECT BrID, PrdID, AcctID, COALESCE(DepAmt,0), DepEffDt FROM DEP_tDepAcctMst WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", Keys)
+            objTxn.FnExecNonQuery(strKey, "INSERT OR IGNORE INTO DEP_tAcctBaln (BrID, PrdID, AcctID, ClrBaln, IntCalcUptoDt) SELECT BrID, PrdID, AcctID, @p3, DepEffDt FROM DEP_tDepAcctMst WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", Keys.Concat({FnClrBaln(strKey, Keys)}).ToArray())
             Dim blnInt As Boolean = strDrCr = "C" AndAlso UCase(strTxnType).EndsWith("INT")
             If blnMoves Then objTxn.FnExecNonQuery(strKey, "UPDATE DEP_tAcctBaln SET ClrBaln=ClrBaln+@p3, TotIntDueTo=TotIntDueTo+@p4, IntCalcUptoDt=CASE WHEN @p4>0 THEN @p5 ELSE IntCalcUptoDt END, LstTxnDt=@p5 " &
                                                                  "WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", Keys.Concat({If(strDrCr = "D", -dblAmt, dblAmt), If(blnInt, dblAmt, 0), strDt}).ToArray())

@@ -16,6 +16,8 @@ Friend Module Deposits
                                  "INSERT OR IGNORE INTO SAM_tPrdSPLRates (PrdID, SplRateID, EffDate, SplRate, Approve) VALUES ('FD1','SENIOR','2025-01-01',0.5,'Y')",
                                  "INSERT OR IGNORE INTO ADM_tBranchMst VALUES ('BR1','Main branch')",
                                  "INSERT OR IGNORE INTO DEP_tPrdRenwlParam VALUES ('FD1', 30, 'FDCLOSE')",
+                                 "INSERT OR IGNORE INTO SAM_tOprtnMst (OprtnID, OprtnName, OprtnType, PrdID) VALUES ('FDCLOSE', 'FD closure', 'CLOSURE', 'FD1')",
+                                 "INSERT OR IGNORE INTO SAM_tOprtnOptn (OprtnID, GLHeadName, OptnName, OptnTypeID) VALUES ('FDCLOSE', 'PRIN', 'Principal', '1'), ('FDCLOSE', 'INT', 'Interest', '2')",
                                  "INSERT OR IGNORE INTO FRW_tMenuMst (MnuID, IsApprReq, PrdID, ScrID) VALUES ('RNFD','N','FD1','SCRFD'), ('RNW','N','',''), ('RNWA','Y','',''), ('CCN','N','',''), ('CCNA','Y','','')"}
             Sql(s)
         Next

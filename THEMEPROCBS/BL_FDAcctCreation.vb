@@ -73,7 +73,7 @@ Namespace THEMEPROCBS
                                                    End Sub)
         End Function
 
-        Private Function FnCheck(ByVal strKey As String, ByVal strXML As String, ByVal blnReply As Boolean, ByVal Rules As Action(Of Collection(), DataSet, Action(Of String, String, String))) As String()
+        Friend Function FnCheck(ByVal strKey As String, ByVal strXML As String, ByVal blnReply As Boolean, ByVal Rules As Action(Of Collection(), DataSet, Action(Of String, String, String))) As String()
             Dim coln() As Collection = Nothing, ds As DataSet = Nothing, strErr As String = Nothing
             objXml.FuncGetXMLString(strXML, coln, ds, strErr, ScrXmlSchema)
             Dim intErrs As Integer = 0

@@ -170,3 +170,28 @@ CREATE TABLE IF NOT EXISTS DEP_tAcctBaln (BrID TEXT, PrdID TEXT, AcctID TEXT, Cl
 -- One row per posting to an account: DrCr 'D' debit or 'C' credit; RefType/RefID name what posted it.
 CREATE TABLE IF NOT EXISTS DEP_tAcctLdgr (TxnSlNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, ValueDt TEXT, TxnType TEXT, DrCr TEXT, Amount NUMERIC,
   Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);
+
+-- Daily deposit collection (OM_DDCEnty, OM_ChangeDDCID, OM_DDCTxtFleGen, OM_DDCUpload, OM_DDCPosting) --------
+-- Collectors: a customer of the branch registered under the branch's DDC number (sequence "DDC" per branch);
+-- Deleted 'Y' once deleted. History: the approved state each applied change replaced (LnkID from "HISLNK").
+-- A collector's accounts carry its number in DEP_tDepAcctMst.DDCNo.
+CREATE TABLE IF NOT EXISTS DEP_tDDCEntity (BrID TEXT, DDCNo TEXT, CusID TEXT, DDCLName TEXT, Deleted TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, DDCNo));
+CREATE TABLE IF NOT EXISTS DEP_tDDCEntity_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, DDCNo TEXT, CusID TEXT, DDCLName TEXT, Deleted TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- A collector's collection file taken back: one upload per branch, collector (DDCID = DDCNo), business date
+-- and serial SLNo. History: each approved state of an upload.
+CREATE TABLE IF NOT EXISTS Dep_tDDCUpLoad (BrID TEXT, DDCID TEXT, SLNo TEXT, BusnsDt TEXT, FileName TEXT, DispFileName TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT, PRIMARY KEY (BrID, DDCID, SLNo, BusnsDt));
+CREATE TABLE IF NOT EXISTS Dep_tDDCUpLoad_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, DDCID TEXT, SLNo TEXT, BusnsDt TEXT, FileName TEXT, DispFileName TEXT,
+  Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- An upload's lines, one collection (CollAmt) for an account of the collector. The posting queue is the lines
+-- of approved uploads (Approve 'Y') not posted yet (Posted 'N'); Posted 'Y' once credited to the account,
+-- 'E' when the account could not take it (Remarks says why).
+CREATE TABLE IF NOT EXISTS Dep_tDDCUpLoad_Dtl (PKID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, DDCID TEXT, SLNo TEXT, BusnsDt TEXT, PrdID TEXT, AcctID TEXT, CollAmt NUMERIC,
+  Approve TEXT, Posted TEXT, PostedDt TEXT, Remarks TEXT);
+-- Uploads that could not be saved, logged apart from the save that was rolled back.
+CREATE TABLE IF NOT EXISTS Dep_tDDCUpLoadLog (LogID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, DDCID TEXT, SLNo TEXT, BusnsDt TEXT, FileName TEXT, Oprtn TEXT, CrtdBy TEXT, CrtdDt TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('DDCNo', 'SELECT DDCNo, DDCLName FROM DEP_tDDCEntity WHERE BrID = @p_BrID AND Approve = ''Y'' AND COALESCE(Deleted,''N'') <> ''Y'' ORDER BY CAST(DDCNo AS INTEGER)');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('DDCHist', 'SELECT HDU_PK_ID, BrID, DDCNo, CusID, DDCLName, LstApprvdBy, LstApprvdDt FROM DEP_tDDCEntity_H ORDER BY HDU_PK_ID');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('DDCUpLoadHist', 'SELECT HDU_PK_ID, BrID, DDCID, SLNo, BusnsDt, DispFileName, LstApprvdBy, LstApprvdDt FROM Dep_tDDCUpLoad_H ORDER BY HDU_PK_ID');

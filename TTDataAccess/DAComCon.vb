@@ -257,6 +257,7 @@ Namespace TTDataAccess.FRW.TTDataAccess
                 Using cmd As SqliteCommand = kc.Cn.CreateCommand()
                     cmd.CommandText = strSql
                     cmd.Transaction = kc.Txn
+                    If CmdTimeout > 0 Then cmd.CommandTimeout = CmdTimeout
                     For Each prm As KeyValuePair(Of String, Object) In Params
                         cmd.Parameters.Add(New SqliteParameter(prm.Key, If(prm.Value, DBNull.Value)))
                     Next

@@ -1006,9 +1006,11 @@ Namespace DEPOSITS_OM
                             dtDDCEntity.Columns.Add("DBrID", Type.GetType("System.String"))
                             dtDDCEntity.Rows(0).Item("DBrID") = ""
                             dtDDCEntity.TableName = "DEP_tDDCEntity"
-                            ' History mode reads the address through FuncFetchAddDetail_H. The
-                            ' rebuilt TBLCONTROL has no Add column, unlike in FnFetchDDCDetl.
+                            ' History mode reads the address through FuncFetchAddDetail_H, the current
+                            ' one when it never changed. The rebuilt TBLCONTROL has no Add column,
+                            ' unlike in FnFetchDDCDetl.
                             StrColn = objAdds.FuncFetchAddDetail_H(strUnqID, dtDDCEntity.Rows(0).Item("CusID"), "CUS", "")
+                            If StrColn(0) = "0" Then StrColn = objAdds.FuncFetchAddDetail(strUnqID, dtDDCEntity.Rows(0).Item("CusID"), "CUS", "")
                             If StrColn(0) = "-1" Then
                                 'Fetch address Details
                                 dsDetl = New DataSet

@@ -146,9 +146,9 @@ Namespace OM_Deposit
                 '3.Check Entitlements if user can add,modify,delete a record
                 '********************************
                 Select Case strOPRTN
-                    ' These tags go to FnView, which sends V and M through key validation and G, U
-                    ' and H to the draft/pending fetch.
-                    Case "V", "U", "M", "H", "G"
+                    ' These tags go to FnView, which sends V and M through key validation and U and
+                    ' H to the pending/history fetch; G opens the draft below.
+                    Case "V", "U", "M", "H"
                         temp = FnView(strUnqID, XMLStr)
                     Case "G"
                         strpkid = CType(dsobj.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID"), String)
@@ -229,9 +229,10 @@ Namespace OM_Deposit
         ''' Value Depends on request of Call event                      
         ''' <remarks>Function Needs to be customised according to requriment</remarks>
         Public Function FnCallFrmUIEvent(ByVal XMLStr As String, ByVal Ctrl As String, ByVal EventName As String, Optional ByVal blnAllowOverride As String = "false") As String()
-            ' Returns the dataset and event values left by an earlier parse on this instance, so a
-            ' previous call must have filled dsobj and ColnEntVar.
+            ' Returns the screen XML of the request as it came.
             Try
+                Call FnAssgnEvToStr(XMLStr, ColnEntVar, dsobj)
+                StrLclRet(0) = "-1"
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                 Return StrLclRet
             Catch Ex As Exception
@@ -344,7 +345,7 @@ Namespace OM_Deposit
                     '7.Perform Delete on Main Data
                     '******************************************
                     objDAL.ScrXmlSchema = XMLSchema
-                    Rtn = objDAL.FnUpdDDCID(strUnqID, strDelXml, strLogDt, strUsrID, strEdit, False)
+                    Rtn = objDAL.FnUpdDDCID(strUnqID, XMLStr, strLogDt, strUsrID, strEdit, False)
                     If Rtn(0) = "-1" Then
                         '******************************************
                         '9.Commit transactions
@@ -606,7 +607,7 @@ Namespace OM_Deposit
             Try
                 Call objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, dsobj, StrErrMsg, XMLSchema)
                 ' For G, a successful draft fetch returns the XML of the request as parsed here,
-                ' not the draft content. H returns an array of Nothing.
+                ' not the draft content. H shows the account's collector as a history entry kept it.
                 If strOPRTN = "G" Then
                     strdrft = objDrafts.FnGetDraft(strunqid, strpkid)
                     If strdrft(0) = "-1" Then
@@ -620,6 +621,16 @@ Namespace OM_Deposit
                     If strdrft(0) = "-1" Then
                         strdrft = FnChkRtnDS(strunqid, objTTDepr.FnXMLToDS(strdrft(1), True), xmlstr)
                     End If
+                ElseIf strOPRTN = "H" Then
+                    strdrft = objDAL.FnSelDDCDetls_H(strunqid, strpkid)
+                    If strdrft(0) = "-1" Then
+                        dsobj.Tables.Remove("DEP_tInstLdgrHdr")
+                        dsobj.Tables.Add(objTTDepr.FnXMLToDS(strdrft(1), "").Tables(0).Copy())
+                        objDALBSy.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, stroprbrid, "Y", "N")
+                    Else
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTTDepr.FNReadResource("V017", strLang, "MSG"), "")
+                    End If
+                    strdrft(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                 End If
                 Return strdrft
             Catch ex As Exception
@@ -844,7 +855,6 @@ Namespace OM_Deposit
                         sedit = "N"
                         strLcEdit = "Y"
                         strLcModeType = 1
-                        dsobj = objTTDepr.FnXMLToDS(UnAuthstr)
                         FnAssignToDS(dsobj, "LSTAPPRVDDT", strLogDt)
                         FnAssignToDS(dsobj, "LSTAPPRVDBY", "AUTO")
                         FnAssignToDS(dsobj, "LSTMODBY", "AUTO")

@@ -1036,6 +1036,7 @@ Public Class OM_DDCUpload
             strScrID = objTHEMEPROCBSGEN.FnRtnEntColValue(ColnEntVar, "evScrId")
             strBusnsDt = objTHEMEPROCBSGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
             strCurrID = objTHEMEPROCBSGEN.FnRtnEntColValue(ColnEntVar, "evBrCyId")
+            StrConn = objBbkConfig.GetCnStr()
 
             ' Unique id for this request's connection: user, menu and time run together with
             ' spaces removed. User "U1", menu "M2" and time "10 30" give "U1M21030".

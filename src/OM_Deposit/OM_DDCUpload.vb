@@ -112,8 +112,8 @@ Public Class OM_DDCUpload
             tranmode1 = objTxn.FuncCreateConnection(strUnqID, StrConn)
 
             ' Operation codes: NC and GC create an upload (GC also drops the saved draft), MC
-            ' modifies one, A approves a pending one. NF, GF and R only return without database
-            ' work.
+            ' modifies one, A approves a pending one, R rejects it. NF and GF only return without
+            ' database work.
             Select Case strOPRTN
                 Case "NC", "GC" 'Create New DDCUpload
 
@@ -532,7 +532,16 @@ Public Class OM_DDCUpload
 
                 Case "R"
 
-                    StrRet(1) = "-1"
+                    ' The checker turns the pending upload down: it leaves the queue, and the upload
+                    ' drops the lines it brought.
+                    tranmode2 = objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+                    strtxnflag = "Y"
+                    StrRet = objuna.FnReject(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
+                    If StrRet(0) = "-1" Then StrRet = objDAL.FN_DEP_sUPDDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), AllowOverride, "N", "N", strOPRTN)
+                    strMsg = If(StrRet(0) = "-1", "P004", "Err006")
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsg, "Process", objTDll.FNReadResource(strMsg, strlang, "MSG"))
+                    If StrRet(0) = "-1" Then objTxn.FuncCommitTransaction(strUnqID) Else objTxn.FuncRollbackTransaction(strUnqID) : StrRet(0) = "0"
+                    strtxnflag = "N"
 
             End Select
 
@@ -1088,7 +1097,7 @@ Public Class OM_DDCUpload
 
     'This method assigns values to the dataset
 
-    Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, Optional ByVal TblNumber As String = "0")
+    Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, Optional ByVal TblNumber As String = "Dep_tDDCUpLoad")
         ' Adds the column and fills it only when the column is missing. When the column already
         ' exists, the value passed in is ignored and the existing cells keep their values. An
         ' empty value leaves the new cells unset. FnAssignToDSApp, by contrast, always overwrites.

@@ -1,0 +1,105 @@
+Imports OM_DEPOSITS.OM_Deposit
+
+''' <summary>The jobs of the change-of-collector screen, each through OM_ChangeDDCID as the page calls it.</summary>
+Public Class ChangeDDCIDTests
+    Implements IClassFixture(Of FreshDatabase)
+
+    Private Const Blank As String = "<DETAIL><EVENTVAR><evScrId>SCRDDCCHG</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DDCCHG</evMnuId><evDateTime>2026-12-15 10:00:00</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
+        "<evOprtnTag>V</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId></EVENTVAR><DEP_tInstLdgrHdr><BrID>BR1</BrID><PrdID>DD01</PrdID><AcctID/><InsGrpID/><BusnDt/><DDCID/></DEP_tInstLdgrHdr>" &
+        "<TBLCONTROL><HdnOprBrID/></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID/></TBLCONTROLDEF></DETAIL>"
+    Private ReadOnly Ddc1 As String, Ddc2 As String
+
+    Public Sub New()
+        Setup()
+        Ddc1 = Collector()
+        Ddc2 = Collector()
+    End Sub
+
+    Private Function Om() As OM_ChangeDDCID
+        Return New OM_ChangeDDCID
+    End Function
+
+    Private Shared Function Keyed(ByVal acct As String, ByVal ParamArray sets() As String) As String
+        Return Req(Blank, {"DEP_tInstLdgrHdr.AcctID=" & acct}.Concat(sets).ToArray())
+    End Function
+
+    Private Shared Function Collects(ByVal acct As String) As String
+        Return Scalar("SELECT DDCNo FROM DEP_tDepAcctMst WHERE PrdID='DD01' AND AcctID=@p0", acct)
+    End Function
+
+    ''' <summary>The account loaded (M) and its change to the collector saved (MC) on the menu; the reply.</summary>
+    Private Function Change(ByVal acct As String, ByVal ddc As String, Optional ByVal menu As String = "DDCCHG") As String()
+        Return Om().FnSetToDB(Req(Om().FnFetchFrmDB(Keyed(acct, "evOprtnTag=M", "evMnuId=" & menu))(1), "evOprtnTag=MC", "DEP_tInstLdgrHdr.DDCID=" & ddc), False)
+    End Function
+
+    Private Function Checker(ByVal oprtn As String) As String()
+        Dim u As String = Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Queued("DDCCHG")))(1)
+        Return Om().FnSetToDB(Req(u, "evOprtnTag=" & oprtn, "evUsrId=CHECKER"), False)
+    End Function
+
+    <Fact> Public Sub InitPageGivesBranchAndBusinessDate()
+        Dim r() As String = Om().FnInitPage(Req(Blank, "evBrId=BR7"))
+        Assert.Equal({"-1", "BR7", "BR7", "2026-12-15"}, {r(0), Value(r(1), "DEP_tInstLdgrHdr.BrID"), Value(r(1), "TBLCONTROL.HdnOprBrID"), Value(r(1), "DEP_tInstLdgrHdr.BusnDt")})
+    End Sub
+
+    <Fact> Public Sub ViewGivesTheAccountsCollectorOrRefusesTheKey()
+        Dim acct As String = Account(Customer(), Ddc1)
+        Dim r() As String = Om().FnFetchFrmDB(Keyed(acct))
+        Assert.Equal({"-1", Ddc1}, {r(0), Value(r(1), "DEP_tInstLdgrHdr.DDCID")})
+        Assert.Equal({"V002"}, Codes(Om().FnFetchFrmDB(Keyed("999"))(1)))
+        Assert.Equal({"V001"}, Codes(Om().FnFetchFrmDB(Keyed(""))(1)))
+    End Sub
+
+    <Fact> Public Sub MakerChangeWaitsThenCheckerApprovesWithHistory()
+        Dim acct As String = Account(Customer(), Ddc1)
+        Dim m() As String = Om().FnFetchFrmDB(Keyed(acct, "evOprtnTag=M"))
+        Assert.Equal({"-1", Ddc1}, {m(0), Value(m(1), "DEP_tInstLdgrHdr.DDCID")})
+        Assert.Equal("P001", Codes(Change(acct, Ddc2)(1)).Single())
+        Assert.Equal({Ddc1, "Y"}, {Collects(acct), Scalar("SELECT SendToEdit FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", acct)})
+        Dim u() As String = Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Queued("DDCCHG")))
+        Assert.Equal({"-1", Ddc2, "Y"}, {u(0), Value(u(1), "DEP_tInstLdgrHdr.DDCID"), Value(u(1), "evRecModifiedStatus")})
+        Assert.Equal("P003", Codes(Checker("A")(1)).Single())
+        Assert.Equal(Ddc2, Collects(acct))
+        Dim h() As String = Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=" & Scalar("SELECT MAX(HDU_PK_ID) FROM DEP_tDepAcctMst_H WHERE AcctID=@p0 AND PrdID='DD01'", acct)))
+        Assert.Equal({"-1", Ddc1}, {h(0), Value(h(1), "DEP_tInstLdgrHdr.DDCID")})
+        Assert.Equal("V017", Codes(Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=H", "TBLCONTROLDEF.HDU_PK_ID=999"))(1)).Single())
+    End Sub
+
+    <Fact> Public Sub ChangeOnMenuWithoutCheckerIsAppliedAtOnce()
+        Dim acct As String = Account(Customer(), Ddc1)
+        Assert.Equal("-1", Change(acct, Ddc2, "DDCCHGA")(0))
+        Assert.Equal({Ddc2, "AUTO"}, {Collects(acct), Scalar("SELECT LstApprvdBy FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", acct)})
+    End Sub
+
+    <Fact> Public Sub UnknownCollectorStopsTheSave()
+        Dim r() As String = Change(Account(Customer(), Ddc1), "999")
+        Assert.Equal({"0", "V002"}, {r(0), Codes(r(1)).Single()})
+    End Sub
+
+    <Fact> Public Sub CheckerRejectsAndMakerDeletesAPendingChange()
+        Dim acct As String = Account(Customer(), Ddc1)
+        Change(acct, Ddc2)
+        Assert.Equal("P004", Codes(Checker("R")(1)).Single())
+        Assert.Equal({Ddc1, "N", Nothing}, {Collects(acct), Scalar("SELECT SendToEdit FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", acct), Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|DD01|" & acct)})
+        Change(acct, Ddc2)
+        Dim d() As String = Om().FnDeleteFrmDB(Keyed(acct, "evOprtnTag=D"))
+        Assert.Equal({"-1", "P002", Nothing}, {d(0), Codes(d(1)).Single(), Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|DD01|" & acct)})
+        d = Om().FnDeleteFrmDB(Keyed(acct, "evOprtnTag=D"))
+        Assert.Equal({"0", "V038"}, {d(0), Codes(d(1)).Single()})
+    End Sub
+
+    <Fact> Public Sub DraftIsSavedResavedAndReopened()
+        Dim acct As String = Account(Customer(), Ddc1)
+        Dim x As String = Om().FnFetchFrmDB(Keyed(acct, "evOprtnTag=M"))(1)
+        Assert.Equal("P005", Codes(Om().FnSetToDB(Req(x, "evOprtnTag=NF", "DEP_tInstLdgrHdr.DDCID=" & Ddc2), False)(1)).Single())
+        Dim pk As String = Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")
+        Om().FnSetToDB(Req(x, "evOprtnTag=GF", "TBLCONTROLDEF.HDU_PK_ID=" & pk, "DEP_tInstLdgrHdr.DDCID=77"), False)
+        Dim g() As String = Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & pk))
+        Assert.Equal({"-1", acct, "77", pk}, {g(0), Value(g(1), "DEP_tInstLdgrHdr.AcctID"), Value(g(1), "DEP_tInstLdgrHdr.DDCID"), Value(g(1), "TBLCONTROLDEF.HDU_PK_ID")})
+    End Sub
+
+    <Fact> Public Sub UIEventGivesTheScreenBack()
+        Dim r() As String = Om().FnCallFrmUIEvent(Keyed("5", "DEP_tInstLdgrHdr.DDCID=3"), "TXTDDCID", "TextChanged")
+        Assert.Equal({"-1", "3"}, {r(0), Value(r(1), "DEP_tInstLdgrHdr.DDCID")})
+    End Sub
+End Class

@@ -113,12 +113,12 @@ Public Class AuthoriseDetailsTests
         Assert.Equal({"Asha Menon:N:N", "4 Ring Road:N"}, {Signatories(acct), Addresses("Asha Menon")})
         Dim m() As String = Om().FnFetchFrmDB(Keyed("M", acct, "evMnuId=AUTA"))
         Assert.Equal({"-1", "Y"}, {m(0), Value(m(1), "evRecPending")})
-        Dim u() As String = Om().FnFetchFrmDB(Keyed("U", acct, "evMnuId=AUTA", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Queued(acct)))
+        Dim u() As String = Om().FnFetchFrmDB(Keyed("U", acct, "evMnuId=AUTA", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.AcctLinkData.Queued(acct)))
         Assert.Contains("Asha Menon", Value(u(1), "TBLCONTROL.GrdAuthDet_GrdXml"))
         Dim a() As String = Om().FnSetToDB(Req(u(1), "evOprtnTag=A"))
         Assert.Equal({"-1", "P003"}, {a(0), Codes(a(1)).Single()})
         Assert.Equal({"Asha Menon:Y:Y", "4 Ring Road:Y"}, {Signatories(acct), Addresses("Asha Menon")})
-        Assert.Null(Queued(acct))
+        Assert.Null(Tests.AcctLinkData.Queued(acct))
     End Sub
 
     <Fact> Public Sub CheckerRejectsAPendingChange()
@@ -130,7 +130,7 @@ Public Class AuthoriseDetailsTests
         Dim r() As String = Om().FnSetToDB(Req(m, "evOprtnTag=R", "evUsrId=CHECKER"))
         Assert.Equal({"-1", "P004", "Kiran Das:Y:Y"}, {r(0), Codes(r(1)).Single(), Signatories(acct)})
         Assert.Equal("N", Scalar("SELECT SendToEdit FROM DEP_tAcctAuthLnk WHERE AcctID=@p0", acct))
-        Assert.Null(Queued(acct))
+        Assert.Null(Tests.AcctLinkData.Queued(acct))
     End Sub
 
     <Fact> Public Sub DraftIsSavedOpenedResavedAndConfirmed()
@@ -150,7 +150,7 @@ Public Class AuthoriseDetailsTests
         Save("NC", acct, Grid(Person("", "Dev Roy")), "evMnuId=AUTA")
         Assert.Equal("P002", Codes(Om().FnDeleteFrmDB(Keyed("D", acct, "evMnuId=AUTA"))(1)).Single())
         Assert.Empty(Signatories(acct))
-        Assert.Null(Queued(acct))
+        Assert.Null(Tests.AcctLinkData.Queued(acct))
         Save("NC", acct, Grid(Person(AuthID("Dev Roy"), "Dev Roy")))
         Sql("UPDATE DEP_tAcctAuthLnk SET CrtdDt='2020-01-01' WHERE AcctID=@p0", acct)
         Dim r() As String = Om().FnDeleteFrmDB(Keyed("D", acct))

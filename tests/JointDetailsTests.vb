@@ -157,13 +157,13 @@ Public Class JointDetailsTests
         Assert.Equal({"-1", "Y"}, {m(0), Value(m(1), "evRecPending")})
         Assert.Contains("GrdRecStatus=""U""", Value(m(1), "TBLCONTROL.GrdJointDet_GrdXml"))
         Assert.Equal("P009", Codes(Om().FnFetchFrmDB(Keyed("M", acct, "evMnuId=JNTA", "evBrId=BR2"))(1)).Single())
-        Dim u() As String = Om().FnFetchFrmDB(Keyed("U", acct, "evMnuId=JNTA", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Queued(acct)))
+        Dim u() As String = Om().FnFetchFrmDB(Keyed("U", acct, "evMnuId=JNTA", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.AcctLinkData.Queued(acct)))
         Assert.Equal("Y", Value(u(1), "evRecModifiedStatus"))
         Assert.Equal("P014", Codes(Om().FnSetToDB(Req(u(1), "evOprtnTag=A", "evUsrId=MAKER"), "False")(1)).Single())
         Dim a() As String = Om().FnSetToDB(Req(u(1), "evOprtnTag=A"), "False")
         Assert.Equal({"-1", "P003"}, {a(0), Codes(a(1)).Single()})
         Assert.Equal({"C101:Y:N", "CHECKER"}, {Holders(acct), Scalar("SELECT LstApprvdBy FROM DEP_tAcctJntHldrLnk WHERE AcctID=@p0", acct)})
-        Assert.Null(Queued(acct))
+        Assert.Null(Tests.AcctLinkData.Queued(acct))
         Assert.Equal("V017", Codes(Om().FnFetchFrmDB(Keyed("U", acct, "TBLCONTROLDEF.HDU_PK_ID=-1"))(1)).Single())
     End Sub
 
@@ -175,7 +175,7 @@ Public Class JointDetailsTests
         Assert.Equal("C101:Y:Y", Holders(acct))
         Dim r() As String = Om().FnSetToDB(Req(m, "evOprtnTag=R", "evUsrId=CHECKER"), "False")
         Assert.Equal({"-1", "P004", "C101:Y:N"}, {r(0), Codes(r(1)).Single(), Holders(acct)})
-        Assert.Null(Queued(acct))
+        Assert.Null(Tests.AcctLinkData.Queued(acct))
         Assert.Equal("E001", Codes(Om().FnSetToDB(Req(m, "evOprtnTag=R", "evUsrId=CHECKER"), "False")(1)).Single())
     End Sub
 
@@ -196,7 +196,7 @@ Public Class JointDetailsTests
         Save("NC", acct, Grid(Vikram), "evMnuId=JNTA")
         Assert.Equal("P002", Codes(Om().FnDeleteFrmDB(Keyed("D", acct, "evMnuId=JNTA"))(1)).Single())
         Assert.Empty(Holders(acct))
-        Assert.Null(Queued(acct))
+        Assert.Null(Tests.AcctLinkData.Queued(acct))
         Assert.Equal("V573", Codes(Om().FnDeleteFrmDB(Keyed("D", acct))(1)).Single())
         Save("NC", acct, Grid(Vikram))
         Assert.Equal("P002", Codes(Om().FnDeleteFrmDB(Keyed("D", acct))(1)).Single())

@@ -170,3 +170,21 @@ CREATE TABLE IF NOT EXISTS DEP_tAcctBaln (BrID TEXT, PrdID TEXT, AcctID TEXT, Cl
 -- One row per posting to an account: DrCr 'D' debit or 'C' credit; RefType/RefID name what posted it.
 CREATE TABLE IF NOT EXISTS DEP_tAcctLdgr (TxnSlNo INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, TxnDt TEXT, ValueDt TEXT, TxnType TEXT, DrCr TEXT, Amount NUMERIC,
   Narration TEXT, RefType TEXT, RefID TEXT, CrtdBy TEXT, CrtdDt TEXT);
+
+-- Lien marking, account status, rate change (OM_LienMarking, OM_ChgAcctStat, OM_ChangeROI) ------
+-- Loan accounts belong to the loans module and are only read here (the account a lien secures): rows are put in directly.
+CREATE TABLE IF NOT EXISTS LON_tLoanAcctMst (BrID TEXT, PrdID TEXT, AcctID TEXT, AcctName TEXT, LnAmt NUMERIC, ExpiryDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- Liens (LienID from sequence "LienID") on an account BrID|PrdID|AcctID of a screen group (GroupID: DEP, SHR, LON,
+-- INT, the prefix of the screen id), held for the lien account LienBrID|LienPrdID|LienAcctID. History: the
+-- authorised liens of the account that an authorised change replaced, one LnkID (sequence "HISLNK") per change.
+CREATE TABLE IF NOT EXISTS SAM_tLienRefDet (LienID TEXT PRIMARY KEY, GroupID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, LienBrID TEXT, LienPrdID TEXT, LienAcctID TEXT, LienAmt NUMERIC,
+  LienMrkDt TEXT, LienCancDt TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tLienRefDet_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, LienID TEXT, GroupID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, LienBrID TEXT, LienPrdID TEXT, LienAcctID TEXT, LienAmt NUMERIC,
+  LienMrkDt TEXT, LienCancDt TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('LienHist', 'SELECT MIN(HDU_PK_ID) AS HDU_PK_ID, GroupID, BrID, PrdID, AcctID, COUNT(*) AS Liens FROM SAM_tLienRefDet_H GROUP BY LnkID ORDER BY 1');
+-- The account's rates (DEP_tAcctRateDetl) as they were before an authorised rate change, under the LnkID
+-- of the account's history (DEP_tDepAcctMst_H).
+CREATE TABLE IF NOT EXISTS DEP_tAcctRateDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, EffDate TEXT, IRID TEXT, IntRateType TEXT, IntRate NUMERIC, PrdSplRateID TEXT, SplRate NUMERIC,
+  IntDev TEXT, IntDevPerc NUMERIC, NETROI NUMERIC, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- A screen and menu whose authorised changes keep no history (IsHistReq 'N'); with no row the history is kept.
+CREATE TABLE IF NOT EXISTS FRW_tHistReq (ScrID TEXT, MnuID TEXT, IsHistReq TEXT, PRIMARY KEY (ScrID, MnuID));

@@ -46,7 +46,7 @@ Namespace THEMEPROCBS
             Return FnSaveActParam(strKey, FnActParamRow(strXML, strPrdXML), {"BrID", strBrID, "PrdID", strPrdID, "AcctID", strAcctID}.Concat(If(blnAppr, New String() {"Approve", "Y", "Reject", "N", "SendToEdit", "N"}, New String() {})).ToArray())
         End Function
 
-        ''' <summary>"-1" with (1) the rate of interest (NETROI and its parts) for a deposit of the product on a date; "0" when no slab holds it.</summary>
+        ''' <summary>"-1" with (1) the rate of interest (NETROI, its parts and GROSSROI) for a deposit of the product on a date; "0" when no slab holds it.</summary>
         Public Function FnGetROI(ByVal strKey As String, ByVal strPrdID As String, ByVal strDate As String, ByVal strLevel As String, ByVal strMonths As String, ByVal strDays As String, ByVal strAmount As String, ByVal strIntDev As String, ByVal strIntDevPerc As String, ByVal strSplRateID As String) As String()
             Return FnRet(FnROI(strKey, FnRateTable(strKey, strPrdID, "", "CRDT", strDate), strPrdID, strDate, strMonths, strDays, strAmount, strIntDev, strIntDevPerc, strSplRateID))
         End Function
@@ -104,11 +104,11 @@ Namespace THEMEPROCBS
             Return objTxn.FnFillTable(strKey, ds, "IRDET", "SELECT IRID, AmtFrom, AmtTo, DurFromMns, DurFromDays, DurToMns, DurToDays, IntRate FROM SAM_tPrdIRDetl WHERE IRID=@p0 ORDER BY PK_ID", strIRID)
         End Function
 
-        ''' <summary>The rate (one row of RoiColumns) of the slab of dsRate (IRHDR, IRDET) holding the amount and period; no row when none does.</summary>
+        ''' <summary>The rate (one row of RoiColumns, then GROSSROI: the rate before the deviation) of the slab of dsRate (IRHDR, IRDET) holding the amount and period; no row when none does.</summary>
         Private Function FnROI(ByVal strKey As String, ByVal dsRate As DataSet, ByVal strPrdID As String, ByVal strDate As String, ByVal strMonths As String, ByVal strDays As String, ByVal strAmount As String, ByVal strIntDev As String, ByVal strIntDevPerc As String, ByVal strSplRateID As String) As DataSet
             Dim ds As New DataSet
             Dim dt As DataTable = ds.Tables.Add("Table")
-            For Each strCol As String In RoiColumns.Split(","c)
+            For Each strCol As String In (RoiColumns & ", GROSSROI").Split(","c)
                 dt.Columns.Add(strCol.Trim())
             Next
             If Not dsRate.Tables.Contains("IRHDR") OrElse dsRate.Tables("IRHDR").Rows.Count = 0 OrElse Not dsRate.Tables.Contains("IRDET") Then Return ds
@@ -120,7 +120,7 @@ Namespace THEMEPROCBS
             Dim dblSpl As Double = Val(Convert.ToString(objTxn.FnExecScalar(strKey, "SELECT SplRate FROM SAM_tPrdSPLRates WHERE PrdID=@p0 AND SplRateID=@p1 AND Approve='Y' AND EffDate<=@p2 ORDER BY EffDate DESC LIMIT 1", strPrdID, If(strSplRateID, ""), strDate)))
             Dim dblDev As Double = If(Array.IndexOf(New String() {"", "N"}, UCase(Trim(strIntDev))) >= 0, 0, Val(strIntDevPerc) * If(Array.IndexOf(New String() {"-", "D"}, UCase(Trim(strIntDev))) >= 0, -1, 1))
             Dim dblRate As Double = Val(Convert.ToString(slab("IntRate")))
-            dt.Rows.Add(slab("IRID"), dsRate.Tables("IRHDR").Rows(0)("EffDate"), dblRate, dblSpl, dblDev, Math.Round(dblRate + dblSpl + dblDev, 2))
+            dt.Rows.Add(slab("IRID"), dsRate.Tables("IRHDR").Rows(0)("EffDate"), dblRate, dblSpl, dblDev, Math.Round(dblRate + dblSpl + dblDev, 2), Math.Round(dblRate + dblSpl, 2))
             Return ds
         End Function
     End Class

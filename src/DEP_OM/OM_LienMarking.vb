@@ -299,7 +299,7 @@ Public Class OM_LienMarking
                             strxml = objthedll.FnXMLInAttrFrmt(dsQry)
                             dsobj.Tables("TBLCONTROL").Rows(0)("GrdLienDetails_GrdXml") = strxml
                             '9809 
-                            objsys.FnReturnRecStatusEnt(strunqid, strlang, strMnuID, strScrMVal, colnEntVar, strmode, "Y", "N", "N")
+                            objsys.FnReturnRecStatusEnt(strunqid, strlang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "Y", "N")
                             Dim dsunAuth1 As New DataSet
                             StrLclRet = objdal.FnFetchRecStat(strunqid, strbrid, strprdid, stracctid, strgroupid)
                             If StrLclRet(0) = "1" Then
@@ -795,6 +795,7 @@ Public Class OM_LienMarking
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
+                    Return StrRet
                 Case "A"
                     Dim dsTxn As New DataSet
                     Dim dsObjTmp, dsApp As New DataSet
@@ -1215,6 +1216,8 @@ Public Class OM_LienMarking
             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
             Return StrRet
         Catch ex As Exception
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 
@@ -1371,7 +1374,7 @@ Public Class OM_LienMarking
             '-------------------------------------------------------------------------
             ' TTOMParam.. Array of Collections.
             ' Declaration : Public colnEntVar() As Collection
-            objxmlmsg.FuncGetXMLString(strXML, colnEntVar, dsL, StrErrMsg)
+            objxmlmsg.FuncGetXMLString(strXML, dsL, dst, StrErrMsg)
             '------------------------------------------------------------------------
             ' Assign Event Parameters to a Variable or an Object
             '-------------------------------------------------------------------------
@@ -1456,7 +1459,7 @@ Public Class OM_LienMarking
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
 
         Try
-            DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
+            If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
 
             For j As Integer = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then

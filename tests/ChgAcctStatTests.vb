@@ -27,10 +27,6 @@ Public Class ChgAcctStatTests
         Return String.Join("|", Sql("SELECT COALESCE(Freezed,''), COALESCE(FreezedDt,''), SendToEdit FROM DEP_tDepAcctMst WHERE PrdID='FD01' AND AcctID=@p0", acct).Rows(0).ItemArray)
     End Function
 
-    Private Shared Function Queued(ByVal acct As String) As String
-        Return Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|FD01|" & acct)
-    End Function
-
     <Fact> Public Sub InitPageDisablesTheDateAndGivesTheBranch()
         Dim r() As String = New OM_ChgAcctStat().FnInitPage(Req(Blank, "evBrId=BR7"))
         Assert.Equal({"-1", "DisFrezdDt", "BR7", "BR7"}, {r(0), Value(r(1), "evTASKNAME"), Value(r(1), "TBLCONTROL.OprBrID"), Value(r(1), "DEP_tDepAcctMst.BrID")})

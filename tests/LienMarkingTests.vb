@@ -40,6 +40,11 @@ Public Module ServicingAccounts
         x = New OM_DepAcctCreation().FnCallFrmUIEvent(Req(x, "DEP_tDepAcctMst.CusID=" & cus, "DEP_tDepAcctMst.AccType=SLF"), "TXTCusID", "TextChanged")(1)
         Return Value(New OM_DepAcctCreation().FnSetToDB(Req(x, "evOprtnTag=NC"), False)(1), "DEP_tDepAcctMst.AcctID")
     End Function
+
+    ''' <summary>The queue entry of a change to FD account acct.</summary>
+    Public Function Queued(ByVal acct As String) As String
+        Return Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|FD01|" & acct)
+    End Function
 End Module
 
 ''' <summary>The jobs of the lien screen, each through OM_LienMarking as the page calls it.</summary>
@@ -87,10 +92,6 @@ Public Class LienMarkingTests
 
     Private Shared Function Liens(ByVal acct As String, ByVal cols As String) As String()
         Return Sql("SELECT " & cols & " FROM SAM_tLienRefDet WHERE PrdID='FD01' AND AcctID=@p0 ORDER BY CAST(LienID AS INTEGER)", acct).Select().Select(Function(r) String.Join("|", r.ItemArray)).ToArray()
-    End Function
-
-    Private Shared Function Queued(ByVal acct As String) As String
-        Return Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|FD01|" & acct)
     End Function
 
     <Fact> Public Sub InitPageGivesGroupBranchAndDates()

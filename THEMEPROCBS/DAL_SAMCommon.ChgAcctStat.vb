@@ -2,7 +2,7 @@ Imports THEMEPROCBSFRW.FRW.TTUnAuthorized
 
 Namespace THEMEPROCBS
     Partial Public Class DAL_SAMCommon
-        Private Const AcctWhere As String = "BrID=@p0 AND PrdID=@p1 AND AcctID=@p2"
+        Private Const ChgAcctWhere As String = "BrID=@p0 AND PrdID=@p1 AND AcctID=@p2"
 
         ''' <summary>
         ''' A servicing change (status, rate) of the account of the row mst, as strMode asks: "R" ends a
@@ -15,14 +15,14 @@ Namespace THEMEPROCBS
         Friend Function FnChgAcct(ByVal strKey As String, ByVal strMnuID As String, ByVal strMode As String, ByVal mst As DataRow, ByVal strUsrID As String, ByVal strDateTime As String,
                                   ByVal blnHist As Boolean, ByVal History() As String, ByVal Applied As Action, ByVal ParamArray NameValues() As Object) As Integer
             Dim Keys() As Object = {mst("BrID"), mst("PrdID"), mst("AcctID")}
-            If strMode = "R" Then Return objTxn.FnExecNonQuery(strKey, "UPDATE DEP_tDepAcctMst SET SendToEdit='N' WHERE " & AcctWhere, Keys)
+            If strMode = "R" Then Return objTxn.FnExecNonQuery(strKey, "UPDATE DEP_tDepAcctMst SET SendToEdit='N' WHERE " & ChgAcctWhere, Keys)
             If strMode = "Y" AndAlso New TTUnAuthorized().FnChkApprv(strKey, strMnuID)(0) <> "0" Then
-                Return objTxn.FnExecNonQuery(strKey, "UPDATE DEP_tDepAcctMst SET SendToEdit='Y', LstModBy=@p3, LstModDt=@p4 WHERE " & AcctWhere, Keys.Concat({strUsrID, strDateTime}).ToArray())
+                Return objTxn.FnExecNonQuery(strKey, "UPDATE DEP_tDepAcctMst SET SendToEdit='Y', LstModBy=@p3, LstModDt=@p4 WHERE " & ChgAcctWhere, Keys.Concat({strUsrID, strDateTime}).ToArray())
             End If
             If blnHist AndAlso FnIsApprovedAcct(strKey, Keys(0), Keys(1), Keys(2)) Then
                 Dim strLnk As String = New DAL_ProductEntity().FnSetID(strKey, "", "HISLNK", "")
                 For Each strTable As String In {"DEP_tDepAcctMst"}.Concat(History)
-                    objTxn.FnCopyToHist(strKey, strTable, strLnk, AcctWhere, Keys)
+                    objTxn.FnCopyToHist(strKey, strTable, strLnk, ChgAcctWhere, Keys)
                 Next
             End If
             Dim blnAppr As Boolean = strMode = "N"

@@ -302,3 +302,20 @@ CREATE TABLE IF NOT EXISTS Dep_tDDCUpLoadLog (LogID INTEGER PRIMARY KEY AUTOINCR
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('DDCNo', 'SELECT DDCNo, DDCLName FROM DEP_tDDCEntity WHERE BrID = @p_BrID AND Approve = ''Y'' AND COALESCE(Deleted,''N'') <> ''Y'' ORDER BY CAST(DDCNo AS INTEGER)');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('DDCHist', 'SELECT HDU_PK_ID, BrID, DDCNo, CusID, DDCLName, LstApprvdBy, LstApprvdDt FROM DEP_tDDCEntity_H ORDER BY HDU_PK_ID');
 INSERT OR REPLACE INTO FRW_tListItem VALUES ('DDCUpLoadHist', 'SELECT HDU_PK_ID, BrID, DDCID, SLNo, BusnsDt, DispFileName, LstApprvdBy, LstApprvdDt FROM Dep_tDDCUpLoad_H ORDER BY HDU_PK_ID');
+-- Lien marking, account status, rate change (OM_LienMarking, OM_ChgAcctStat, OM_ChangeROI) ------
+-- Loan accounts belong to the loans module and are only read here (the account a lien secures): rows are put in directly.
+CREATE TABLE IF NOT EXISTS LON_tLoanAcctMst (BrID TEXT, PrdID TEXT, AcctID TEXT, AcctName TEXT, LnAmt NUMERIC, ExpiryDt TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- Liens (LienID from sequence "LienID") on an account BrID|PrdID|AcctID of a screen group (GroupID: DEP, SHR, LON,
+-- INT, the prefix of the screen id), held for the lien account LienBrID|LienPrdID|LienAcctID. History: the
+-- authorised liens of the account that an authorised change replaced, one LnkID (sequence "HISLNK") per change.
+CREATE TABLE IF NOT EXISTS SAM_tLienRefDet (LienID TEXT PRIMARY KEY, GroupID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, LienBrID TEXT, LienPrdID TEXT, LienAcctID TEXT, LienAmt NUMERIC,
+  LienMrkDt TEXT, LienCancDt TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+CREATE TABLE IF NOT EXISTS SAM_tLienRefDet_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, LienID TEXT, GroupID TEXT, BrID TEXT, PrdID TEXT, AcctID TEXT, LienBrID TEXT, LienPrdID TEXT, LienAcctID TEXT, LienAmt NUMERIC,
+  LienMrkDt TEXT, LienCancDt TEXT, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('LienHist', 'SELECT MIN(HDU_PK_ID) AS HDU_PK_ID, GroupID, BrID, PrdID, AcctID, COUNT(*) AS Liens FROM SAM_tLienRefDet_H GROUP BY LnkID ORDER BY 1');
+-- The account's rates (DEP_tAcctRateDetl) as they were before an authorised rate change, under the LnkID
+-- of the account's history (DEP_tDepAcctMst_H).
+CREATE TABLE IF NOT EXISTS DEP_tAcctRateDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, LnkID INTEGER, BrID TEXT, PrdID TEXT, AcctID TEXT, CyID TEXT, EffDate TEXT, IRID TEXT, IntRateType TEXT, IntRate NUMERIC, PrdSplRateID TEXT, SplRate NUMERIC,
+  IntDev TEXT, IntDevPerc NUMERIC, NETROI NUMERIC, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
+-- A screen and menu whose authorised changes keep no history (IsHistReq 'N'); with no row the history is kept.
+CREATE TABLE IF NOT EXISTS FRW_tHistReq (ScrID TEXT, MnuID TEXT, IsHistReq TEXT, PRIMARY KEY (ScrID, MnuID));

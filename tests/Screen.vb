@@ -6,9 +6,17 @@ Imports THEMEPROCBSFRW.FRW.CBS_Config
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>A fresh database for a test class: the file is removed before the class runs.</summary>
+''' <summary>
+''' A fresh database for a test class: the file is removed before the class runs. A System.Web page
+''' (OM_DepInstLdgr) puts System.Web's configuration system in place, which in the test host finds no
+''' program settings, so each class also starts again from the test program's own.
+''' </summary>
 Public Class FreshDatabase
+    Private Shared ReadOnly ConfigSystem As Reflection.FieldInfo = GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+    Private Shared ReadOnly ProgramConfig As Object = ConfigSystem.GetValue(Nothing)
+
     Public Sub New()
+        ConfigSystem.SetValue(Nothing, ProgramConfig)
         SqliteFile.Delete()
     End Sub
 End Class

@@ -319,3 +319,27 @@ CREATE TABLE IF NOT EXISTS DEP_tAcctRateDetl_H (HDU_PK_ID INTEGER PRIMARY KEY AU
   IntDev TEXT, IntDevPerc NUMERIC, NETROI NUMERIC, Approve TEXT, Reject TEXT, SendToEdit TEXT, CrtdBy TEXT, CrtdDt TEXT, LstModBy TEXT, LstModDt TEXT, LstApprvdBy TEXT, LstApprvdDt TEXT);
 -- A screen and menu whose authorised changes keep no history (IsHistReq 'N'); with no row the history is kept.
 CREATE TABLE IF NOT EXISTS FRW_tHistReq (ScrID TEXT, MnuID TEXT, IsHistReq TEXT, PRIMARY KEY (ScrID, MnuID));
+-- Interest and end-of-day routines (OM_IntRoutine) ----------------------------------------------------
+-- A product's interest GL heads: the interest paid on its deposits (IntExpGLHeadID) and the interest payable that accruals
+-- provide for and unclaimed payouts wait in (IntPrvGLHeadID).
+CREATE TABLE IF NOT EXISTS SAM_tPrdIntGL (PrdID TEXT PRIMARY KEY, IntExpGLHeadID TEXT, IntPrvGLHeadID TEXT);
+-- What a routine computed per account and date (CalcType: the interest type calculated, REPORTS, ACCRU, ODACCRU, PAYOUT,
+-- SI, CHRGCAPZ, CHRGVRDCAPZ), on Principal (the deposit, the amount charged on) at ROI, from FromDt to CalcToDt: Amount.
+-- Status N calculated (to be capitalised), I for a report only, C capitalised, A accrued, R reversed, Y posted, F not done
+-- (Remarks why). RefID: the charge, the SI or where a payout went. A posting takes the branch's transaction number of its
+-- date (TxnID, PostDt) and a voucher (VchNo); the accounts' ledger rows name the row (RefType INTROUTINE, RefID PKID).
+CREATE TABLE IF NOT EXISTS DEP_tIntRoutineDetl (PKID INTEGER PRIMARY KEY AUTOINCREMENT, BrID TEXT, PrdID TEXT, AcctID TEXT, CalcType TEXT, FromDt TEXT, CalcToDt TEXT, ValueDt TEXT,
+  Principal NUMERIC, ROI NUMERIC, Amount NUMERIC, Status TEXT, RefID TEXT, Remarks TEXT, TxnID INTEGER, VchNo INTEGER, PostDt TEXT, CrtdBy TEXT, CrtdDt TEXT);
+-- Where the periodic interest payouts of an account go: a deposit account (ToBrID, ToPrdID, ToAcctID), else a GL head.
+CREATE TABLE IF NOT EXISTS DEP_tAcctPayOut (BrID TEXT, PrdID TEXT, AcctID TEXT, ToBrID TEXT, ToPrdID TEXT, ToAcctID TEXT, GLHeadID TEXT, PRIMARY KEY (BrID, PrdID, AcctID));
+-- Standing instructions (the SI module's rows, put in directly): Amount from an account to another every FreqMns months
+-- from NextDueDt until EndDt ('' none); LstExecDt the day they were last carried out.
+CREATE TABLE IF NOT EXISTS DEP_tSISettings (SIID TEXT PRIMARY KEY, BrID TEXT, PrdID TEXT, AcctID TEXT, ToBrID TEXT, ToPrdID TEXT, ToAcctID TEXT, Amount NUMERIC, FreqMns NUMERIC,
+  NextDueDt TEXT, EndDt TEXT, LstExecDt TEXT, Approve TEXT);
+-- A branch's transaction numbers per date: the last given; TxnRun 'N' while a routine that reset them runs, 'Y' once it ran.
+CREATE TABLE IF NOT EXISTS FAS_tTxnID (BrID TEXT, TxnDt TEXT, LastTxnID INTEGER, TxnRun TEXT, PRIMARY KEY (BrID, TxnDt));
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('IntRtnType', 'SELECT ''INTEREST'' AS CalcType, ''Interest calculation'' AS CalcDesc UNION ALL SELECT ''REPORTS'', ''Interest for reports'' UNION ALL SELECT ''CAPITALISE'', ''Capitalise interest'' ' ||
+  'UNION ALL SELECT ''REVERSAL'', ''Reverse capitalised interest'' UNION ALL SELECT ''APROPOSAL'', ''Accrue interest'' UNION ALL SELECT ''AREVERSAL'', ''Reverse accrued interest'' ' ||
+  'UNION ALL SELECT ''ODPROPOSAL'', ''Accrue overdue interest'' UNION ALL SELECT ''PAYOUT'', ''Interest payouts'' UNION ALL SELECT ''SI'', ''Standing instructions'' ' ||
+  'UNION ALL SELECT ''CHRGCAPZ'', ''DDC charges on collections'' UNION ALL SELECT ''CHRGVRDCAPZ'', ''DDC charges on the VRD amount''');
+INSERT OR REPLACE INTO FRW_tListItem VALUES ('IntRtnPrd', 'SELECT DISTINCT p.PrdID, p.PrdDesc FROM SAM_tProductMst p JOIN DEP_tDepAcctMst a ON a.PrdID = p.PrdID AND a.Approve = ''Y'' WHERE p.Approve = ''Y'' AND (COALESCE(@p_BrID, '''') = '''' OR a.BrID = @p_BrID) ORDER BY p.PrdID');

@@ -85,17 +85,17 @@ Namespace THEMEPROCBS
         ''' <summary>
         ''' Posts an amount to an account (Keys: BrID, PrdID, AcctID): a ledger row, and the balance
         ''' (opened as FnClrBaln reckons it when it has none) moved by it unless blnMoves is False (the row
-        ''' only records what the opening balance holds). A credit of interest (a TxnType ending in
-        ''' INT) also adds to TotIntDueTo and reckons interest to the date.
+        ''' only records what the opening balance holds). Interest (a TxnType ending in INT) also moves
+        ''' TotIntDueTo, a credit reckoning interest to the date. strRefType names what posted it.
         ''' </summary>
-        Friend Sub FnPost(ByVal strKey As String, ByVal Keys() As Object, ByVal strDate As String, ByVal strTxnType As String, ByVal strDrCr As String, ByVal dblAmt As Double, ByVal strNarration As String, ByVal strRefID As String, ByVal strUsrID As String, Optional ByVal blnMoves As Boolean = True)
+        Friend Sub FnPost(ByVal strKey As String, ByVal Keys() As Object, ByVal strDate As String, ByVal strTxnType As String, ByVal strDrCr As String, ByVal dblAmt As Double, ByVal strNarration As String, ByVal strRefID As String, ByVal strUsrID As String, Optional ByVal blnMoves As Boolean = True, Optional ByVal strRefType As String = "RENEWAL")
             Dim strDt As String = FnIso(strDate)
             objTxn.FnExecNonQuery(strKey, "INSERT OR IGNORE INTO DEP_tAcctBaln (BrID, PrdID, AcctID, ClrBaln, IntCalcUptoDt) SELECT BrID, PrdID, AcctID, @p3, DepEffDt FROM DEP_tDepAcctMst WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", Keys.Concat({FnClrBaln(strKey, Keys)}).ToArray())
-            Dim blnInt As Boolean = strDrCr = "C" AndAlso UCase(strTxnType).EndsWith("INT")
+            Dim blnInt As Boolean = UCase(strTxnType).EndsWith("INT")
             If blnMoves Then objTxn.FnExecNonQuery(strKey, "UPDATE DEP_tAcctBaln SET ClrBaln=ClrBaln+@p3, TotIntDueTo=TotIntDueTo+@p4, IntCalcUptoDt=CASE WHEN @p4>0 THEN @p5 ELSE IntCalcUptoDt END, LstTxnDt=@p5 " &
-                                                                 "WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", Keys.Concat({If(strDrCr = "D", -dblAmt, dblAmt), If(blnInt, dblAmt, 0), strDt}).ToArray())
-            objTxn.FnExecNonQuery(strKey, "INSERT INTO DEP_tAcctLdgr (BrID, PrdID, AcctID, TxnDt, ValueDt, TxnType, DrCr, Amount, Narration, RefType, RefID, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, @p3, @p4, @p5, @p6, @p7, 'RENEWAL', @p8, @p9, @p3)",
-                                  Keys.Concat({strDt, strTxnType, strDrCr, dblAmt, strNarration, strRefID, strUsrID}).ToArray())
+                                                                 "WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", Keys.Concat({If(strDrCr = "D", -dblAmt, dblAmt), If(blnInt, If(strDrCr = "D", -dblAmt, dblAmt), 0), strDt}).ToArray())
+            objTxn.FnExecNonQuery(strKey, "INSERT INTO DEP_tAcctLdgr (BrID, PrdID, AcctID, TxnDt, ValueDt, TxnType, DrCr, Amount, Narration, RefType, RefID, CrtdBy, CrtdDt) VALUES (@p0, @p1, @p2, @p3, @p3, @p4, @p5, @p6, @p7, @p10, @p8, @p9, @p3)",
+                                  Keys.Concat({strDt, strTxnType, strDrCr, dblAmt, strNarration, strRefID, strUsrID, strRefType}).ToArray())
         End Sub
 
         ''' <summary>A date the screens write: yyyy-MM-dd (with a time or not), dd-MM-yyyy, or the short date of the current culture.</summary>

@@ -322,7 +322,7 @@ Public Class OM_IntRoutine
             ElseIf strToBrID <> "" And strPrdID <> "" And strAcctID <> "" Then
                 strArrRes = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strToBrID, strPrdID, strAcctID, strTxnDt, strValueDt, strTxnDt, strUsrID)
             ElseIf strToBrID <> "" And strPrdID <> "" Then
-                strArrRes = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strToBrID, strPrdID, strTxnDt, strValueDt, strLogDt, strTxnDt)
+                strArrRes = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strToBrID, strPrdID, strTxnDt, strValueDt, strTxnDt, strUsrID)
 
             ElseIf strPrdID <> "" Then
                 strArrRes = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strPrdID, strTxnDt, strValueDt, strTxnDt, strUsrID)

@@ -9,15 +9,15 @@ Namespace THEMEPROCBS
         Private ReadOnly objTxn As New DAComCon
 
         ''' <summary>
-        ''' The accounts a routine runs on: stored and authorised, opened by @p0, neither closed (an authorised closure group)
+        ''' The accounts a routine runs on: stored and authorised, in effect (DepEffDt, else DepDt) by @p0, neither closed (an authorised closure group)
         ''' nor renewed; of product @p1, branch @p2, account @p3 and currency @p4 ("" any). With the date interest is reckoned
         ''' from (FromDt), the product's GL head (PrdGL), its interest heads (ExpGL, PrvGL) and the interest payout frequency.
         ''' </summary>
-        Friend Const OpenAccts As String = "SELECT a.BrID, a.PrdID, a.AcctID, COALESCE(a.DepEffDt,'') AS DepEffDt, COALESCE(a.MatDt,'') AS MatDt, COALESCE(b.IntCalcUptoDt, a.DepEffDt, '') AS FromDt, " &
+        Friend Const OpenAccts As String = "SELECT a.BrID, a.PrdID, a.AcctID, COALESCE(NULLIF(a.DepEffDt,''), a.DepDt, '') AS DepEffDt, COALESCE(a.MatDt,'') AS MatDt, COALESCE(b.IntCalcUptoDt, NULLIF(a.DepEffDt,''), a.DepDt, '') AS FromDt, " &
             "COALESCE(p.PrdGLHeadID,'') AS PrdGL, COALESCE(g.IntExpGLHeadID,'') AS ExpGL, COALESCE(g.IntPrvGLHeadID,'') AS PrvGL, UPPER(COALESCE((SELECT i.IntRepayFreq FROM DEP_tAcctIntParam i " &
             "WHERE i.BrID=a.BrID AND i.PrdID=a.PrdID AND i.AcctID=a.AcctID), (SELECT i.IntRepayFreq FROM SAM_tPrdIntParam i WHERE i.PrdID=a.PrdID), '')) AS RepayFreq " &
             "FROM DEP_tDepAcctMst a JOIN SAM_tProductMst p ON p.PrdID=a.PrdID LEFT JOIN SAM_tPrdIntGL g ON g.PrdID=a.PrdID LEFT JOIN DEP_tAcctBaln b ON b.BrID=a.BrID AND b.PrdID=a.PrdID AND b.AcctID=a.AcctID " &
-            "WHERE a.Approve='Y' AND a.DepEffDt<=@p0 AND (@p1='' OR a.PrdID=@p1) AND (@p2='' OR a.BrID=@p2) AND (@p3='' OR a.AcctID=@p3) AND (@p4='' OR COALESCE(NULLIF(a.AcctCyID,''), p.CyID, @p4)=@p4) " &
+            "WHERE a.Approve='Y' AND COALESCE(NULLIF(a.DepEffDt,''), a.DepDt, '')<=@p0 AND (@p1='' OR a.PrdID=@p1) AND (@p2='' OR a.BrID=@p2) AND (@p3='' OR a.AcctID=@p3) AND (@p4='' OR COALESCE(NULLIF(a.AcctCyID,''), p.CyID, @p4)=@p4) " &
             "AND NOT EXISTS (SELECT 1 FROM DEP_tDepAcctMst n WHERE n.BrID=a.BrID AND n.OldPrdID=a.PrdID AND n.OldAcctID=a.AcctID AND n.Approve='Y') " &
             "AND NOT EXISTS (SELECT 1 FROM DEP_tInstLdgrDetl d JOIN SAM_tOprtnMst o ON o.OprtnID=d.OprID WHERE d.BrID=a.BrID AND d.PrdID=a.PrdID AND d.AcctID=a.AcctID AND d.Approve='Y' " &
             "AND o.OprtnType IN ('CLOSURE','PRECLOSURE','PRECLOSUREWD')) ORDER BY a.BrID, a.PrdID, a.AcctID"
@@ -33,7 +33,7 @@ Namespace THEMEPROCBS
                                   "FROM (" & OpenAccts & ") x JOIN DEP_tDepAcctMst m ON m.BrID=x.BrID AND m.PrdID=x.PrdID AND m.AcctID=x.AcctID WHERE COALESCE(m.DDCNo,'')<>''"},
             {"CHRG_sGetDDCColnAmt", "SELECT COALESCE(SUM(Amount),0) FROM DEP_tAcctLdgr WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2 AND TxnType='DDC' AND DrCr='C' AND TxnDt>@p3 AND TxnDt<=@p4"},
             {"CHRG_sGetDDCDays", "SELECT COUNT(DISTINCT TxnDt) FROM DEP_tAcctLdgr WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2 AND TxnType='DDC' AND DrCr='C' AND TxnDt>@p3 AND TxnDt<=@p4"},
-            {"CHRG_sGetDDCVRDAmt", "SELECT COALESCE((SELECT ClrBaln FROM DEP_tAcctBaln WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2),0) WHERE @p3=@p3 AND @p4=@p4"}}
+            {"CHRG_sGetDDCVRDAmt", "SELECT COALESCE((SELECT ClrBaln FROM DEP_tAcctBaln WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2),0)"}}
 
         ''' <summary>
         ''' Resets the transaction numbers of the branch ("" every branch) on the date: the last number given becomes the

@@ -19,11 +19,7 @@ Namespace THEMEPROCBS
         ''' </summary>
         Public Function FnReturnBOXML(ByVal strKey As String, ByVal strTxnDt As String, ByVal strBrID As String, ByVal strCyID As String, ByVal strUsrID As String, ByVal strLang As String) As String()
             Dim strDt As String = clsIRC_IntRoutine.FnIso(strTxnDt)
-            Dim ds As New DataSet("NewDataSet")
-            Dim dtOut As DataTable = ds.Tables.Add("ITEMDET")
-            For Each strCol As String In {"SIID", "BrID", "PrdID", "AcctID", "TxnBranch", "TxnProduct", "TxnACNo", "DueDt", "TxnAmount", "Status", "Remarks"}
-                dtOut.Columns.Add(strCol)
-            Next
+            Dim dtOut As DataTable = clsIRC_IntRoutine.FnBOGrid("SIID", "BrID", "PrdID", "AcctID", "TxnBranch", "TxnProduct", "TxnACNo", "DueDt", "TxnAmount", "Status", "Remarks")
             For Each s As DataRow In objTxn.FnExecQuery(strKey, "SELECT s.SIID, s.BrID, s.PrdID, s.AcctID, s.ToBrID, s.ToPrdID, s.ToAcctID, s.Amount, s.FreqMns, s.NextDueDt, COALESCE(s.EndDt,'') AS EndDt, COALESCE(p.PrdGLHeadID,'') AS PrdGL, " &
                                                            "COALESCE(tp.PrdGLHeadID,'') AS ToPrdGL FROM DEP_tSISettings s LEFT JOIN SAM_tProductMst p ON p.PrdID=s.PrdID LEFT JOIN SAM_tProductMst tp ON tp.PrdID=s.ToPrdID " &
                                                            "WHERE s.BrID=@p0 AND s.Approve='Y' AND s.NextDueDt<=@p1 AND (COALESCE(s.EndDt,'')='' OR s.NextDueDt<=s.EndDt) ORDER BY s.NextDueDt, s.SIID", strBrID, strDt).Tables(0).Rows
@@ -45,7 +41,7 @@ Namespace THEMEPROCBS
                 Loop While dtDue <= clsIRC_IntRoutine.FnDate(strDt) AndAlso (s("EndDt") = "" OrElse dtDue <= clsIRC_IntRoutine.FnDate(s("EndDt")))
                 objTxn.FnExecNonQuery(strKey, "UPDATE DEP_tSISettings SET NextDueDt=@p1, LstExecDt=@p2 WHERE SIID=@p0", s("SIID"), dtDue.ToString("yyyy-MM-dd"), strDt)
             Next
-            Return New String() {"-1", objManip.FnDSToXML(ds), ""}
+            Return New String() {"-1", objManip.FnDSToXML(dtOut.DataSet), ""}
         End Function
     End Class
 End Namespace

@@ -20,11 +20,7 @@ Namespace THEMEPROCBS
         ''' </summary>
         Public Function FnReturnBOXML(ByVal strKey As String, ByVal strTxnDt As String, ByVal strBrID As String, ByVal strCyID As String, ByVal strUsrID As String, ByVal strLang As String) As String()
             Dim strDt As String = clsIRC_IntRoutine.FnIso(strTxnDt)
-            Dim ds As New DataSet("NewDataSet")
-            Dim dtOut As DataTable = ds.Tables.Add("ITEMDET")
-            For Each strCol As String In {"BrID", "PrdID", "AcctID", "DueDt", "TxnAmount", "TxnBranch", "TxnProduct", "TxnACNo", "GLHead"}
-                dtOut.Columns.Add(strCol)
-            Next
+            Dim dtOut As DataTable = clsIRC_IntRoutine.FnBOGrid("BrID", "PrdID", "AcctID", "DueDt", "TxnAmount", "TxnBranch", "TxnProduct", "TxnACNo", "GLHead")
             For Each a As DataRow In objInt.FnOpenAccts(strKey, strDt, "", strBrID, "", strCyID).Rows
                 Dim intMns As Integer = clsIRC_IntRoutine.FnFreqMonths(a("RepayFreq"))
                 If intMns <= 0 Then Continue For
@@ -53,7 +49,7 @@ Namespace THEMEPROCBS
                     strLast = strDue
                 Loop
             Next
-            Return New String() {"-1", objManip.FnDSToXML(ds), ""}
+            Return New String() {"-1", objManip.FnDSToXML(dtOut.DataSet), ""}
         End Function
     End Class
 End Namespace

@@ -131,6 +131,15 @@ Namespace THEMEPROCBS
             Return If(Months.ContainsKey(UCase(strFreq)), Months(UCase(strFreq)), CInt(Val(strFreq)))
         End Function
 
+        ''' <summary>An empty BOXML grid: a table ITEMDET of the columns, in a DataSet NewDataSet.</summary>
+        Friend Shared Function FnBOGrid(ByVal ParamArray Cols() As String) As DataTable
+            Dim dt As DataTable = New DataSet("NewDataSet").Tables.Add("ITEMDET")
+            For Each strCol As String In Cols
+                dt.Columns.Add(strCol)
+            Next
+            Return dt
+        End Function
+
         Friend Shared Function FnFailed(ByVal strCode As String) As String()
             Return New String() {"0", strCode, ""}
         End Function

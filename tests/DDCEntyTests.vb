@@ -9,16 +9,7 @@ Public Module DDC
     Public Const Ent As String = "<DETAIL><EVENTVAR><evScrId>SCRDDC</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DDCENT</evMnuId><evDateTime>2026-12-15 10:00:00.000</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
         "<evOprtnTag>N</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId><evBrCyId>INR</evBrCyId></EVENTVAR>" &
         "<DEP_tDDCEntity><BrID>BR1</BrID><DDCNo/><CusID/><DDCLName/><DDDCNo/><DDCFilePath/></DEP_tDDCEntity><TBLCONTROL><OpBrID>BR1</OpBrID><OprBrID/><BusnsDate/><Add/><Address/></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID/></TBLCONTROLDEF></DETAIL>"
-    Private Const Acct As String = "<DETAIL><EVENTVAR><evScrId>SCRDD</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DEPDD</evMnuId><evDateTime>2026-12-15 10:00:00</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
-        "<evOprtnTag>N</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId><evBrCyId>INR</evBrCyId></EVENTVAR>" &
-        "<DEP_tDepAcctMst><BrID>BR1</BrID><PrdID>DD01</PrdID><AcctID/><DBrID/><DAcctID/><AcctBrID/><DAcctBrID/><AcctCyID/><CusID/><AccType>SLF</AccType><ApplntLName/><AltID/><DepDt/><DepEffDt/><PerdMnth>12</PerdMnth><PerdDays>0</PerdDays><DepAmt/><InstallAmt>100</InstallAmt><MatAmt/><MatDt/>" &
-        "<IntDev/><IntDevPerc/><PrdSplRateID/><AutoRenwl>N</AutoRenwl><onMaturity/><AcctLvlAddr>N</AcctLvlAddr><PayModeID/><SplAcctType/><NoofAllowPersn/><DDCNo/><AreaCd/><SettlemntPur/><DeliveryMode/><Remarks/><CBOINTTYPE/></DEP_tDepAcctMst>" &
-        "<CUS_tCusMst><MemLName/><DOB_CUS_tCusMst/><PANNo/></CUS_tCusMst>" &
-        "<TBLCONTROL><param/><IfExists>N</IfExists><HDNAddr/><ApplnAddr/><NomAddrs/><NominDtls_GrdXml/><NominDtls_TotXml/><NominDtls_DelRows/><NominDtls_GridRecCnt/><ROI/><BusnsDate/><OprtnBranch/><MatReq/><IsDDCNo/><HdnSettlemt/><MnuID/><ScrMVal/></TBLCONTROL>" &
-        "<DEP_tAcctGuardLnk><GuardBrID/><GuardID_DEP_tAcctGuardLnk/><GuardnReln/></DEP_tAcctGuardLnk>" &
-        "<DEP_tApplntNomneeDetl><Nomin_BrID/><NominID/><IsMinor>N</IsMinor><Title_DEP_tApplntNomneeDetl/><Initial_DEP_tApplntNomneeDetl/><ApplnLName/><DOB_DEP_tApplntNomneeDetl/></DEP_tApplntNomneeDetl>" &
-        "<DEP_tAcctNominLnk><NominID/><NominReln/></DEP_tAcctNominLnk><DEP_tNominGuardnLnk><GuardBr_ID/><GuardID_DEP_tNominGuardnLnk/><RelnID/></DEP_tNominGuardnLnk><Dep_tAcctCharges><ChargeID/></Dep_tAcctCharges>" &
-        "<TBLCONTROLDEF><HDU_PK_ID/><DynTlBrChange/><DisableAll/><URL/></TBLCONTROLDEF><TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
+    Private ReadOnly Acct As String = Req(DepAcctCreationTests.Blank, "evScrId=SCRDD", "evMnuId=DEPDD", "DEP_tDepAcctMst.PrdID=DD01", "DEP_tDepAcctMst.AccType=SLF", "DEP_tDepAcctMst.PerdMnth=12", "DEP_tDepAcctMst.PerdDays=0", "DEP_tDepAcctMst.InstallAmt=100")
 
     Public Sub Setup()
         For Each s As String In {"INSERT OR IGNORE INTO ADM_tBranchMst VALUES ('BR1','Main branch')",

@@ -13,16 +13,7 @@ Public Class DepInstLdgrTests
         "<TBLCONTROL><OprBrID>BR1</OprBrID><ScrID/><Oprtn/><AppropReq/><TxnSrc/><BOXML/><CHKForIDH>N</CHKForIDH><PendingApp/><ActualApp/><HdrCnt>0</HdrCnt><NewClk/><GetGridRowsCnt>0</GetGridRowsCnt><DepAmt/><CusID/><HasLien/><DeletedRec/></TBLCONTROL>" &
         "<TBLCONTROLDEF><DynTlBrChange/><URL/><HDU_PK_ID/></TBLCONTROLDEF><TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
     ' The account-opening request, as tests/DepAcctCreationTests.vb holds it.
-    Private Const AcctBlank As String = "<DETAIL><EVENTVAR><evScrId>SCRRD</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DEPRD</evMnuId><evDateTime>2026-09-15 10:00:00</evDateTime><evLogDt>2026-09-15</evLogDt><evBusnsDt>2026-09-15</evBusnsDt>" &
-        "<evOprtnTag>N</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId><evBrCyId>INR</evBrCyId></EVENTVAR>" &
-        "<DEP_tDepAcctMst><BrID>BR1</BrID><PrdID>RD01</PrdID><AcctID/><DBrID/><DAcctID/><AcctBrID/><DAcctBrID/><AcctCyID/><CusID/><AccType>SLF</AccType><ApplntLName/><AltID/><DepDt/><DepEffDt/><PerdMnth>12</PerdMnth><PerdDays/><DepAmt/><InstallAmt>1000</InstallAmt><MatAmt/><MatDt/>" &
-        "<IntDev/><IntDevPerc/><PrdSplRateID/><AutoRenwl>N</AutoRenwl><onMaturity/><AcctLvlAddr>N</AcctLvlAddr><PayModeID/><SplAcctType/><NoofAllowPersn/><DDCNo/><AreaCd/><SettlemntPur/><DeliveryMode/><Remarks/><CBOINTTYPE/></DEP_tDepAcctMst>" &
-        "<CUS_tCusMst><MemLName/><DOB_CUS_tCusMst/><PANNo/></CUS_tCusMst>" &
-        "<TBLCONTROL><param/><IfExists>N</IfExists><HDNAddr/><ApplnAddr/><NomAddrs/><NominDtls_GrdXml/><NominDtls_TotXml/><NominDtls_DelRows/><NominDtls_GridRecCnt/><ROI/><BusnsDate/><OprtnBranch/><MatReq/><IsDDCNo/><HdnSettlemt/><MnuID/><ScrMVal/></TBLCONTROL>" &
-        "<DEP_tAcctGuardLnk><GuardBrID/><GuardID_DEP_tAcctGuardLnk/><GuardnReln/></DEP_tAcctGuardLnk>" &
-        "<DEP_tApplntNomneeDetl><Nomin_BrID/><NominID/><IsMinor>N</IsMinor><Title_DEP_tApplntNomneeDetl/><Initial_DEP_tApplntNomneeDetl/><ApplnLName/><DOB_DEP_tApplntNomneeDetl/></DEP_tApplntNomneeDetl>" &
-        "<DEP_tAcctNominLnk><NominID/><NominReln/></DEP_tAcctNominLnk><DEP_tNominGuardnLnk><GuardBr_ID/><GuardID_DEP_tNominGuardnLnk/><RelnID/></DEP_tNominGuardnLnk><Dep_tAcctCharges><ChargeID/></Dep_tAcctCharges>" &
-        "<TBLCONTROLDEF><HDU_PK_ID/><DynTlBrChange/><DisableAll/><URL/></TBLCONTROLDEF><TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
+    Private Shared ReadOnly AcctBlank As String = Req(DepAcctCreationTests.Blank, "evScrId=SCRRD", "evMnuId=DEPRD", "evDateTime=2026-09-15 10:00:00", "evLogDt=2026-09-15", "evBusnsDt=2026-09-15", "DEP_tDepAcctMst.PrdID=RD01", "DEP_tDepAcctMst.AccType=SLF", "DEP_tDepAcctMst.PerdMnth=12", "DEP_tDepAcctMst.InstallAmt=1000")
 
     Public Sub New()
         For Each s As String In {"INSERT OR IGNORE INTO SAM_tProductMst (PrdID, PrdDesc, PrdGrpID, CyID, PrdGLHeadID, Approve) VALUES ('RD01','Recurring','RD','INR','GLRD','Y'), ('SB01','Savings','SB','INR','GLSB','Y')",

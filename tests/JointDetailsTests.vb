@@ -6,13 +6,7 @@ Friend Module AcctLinkData
     Friend ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")
     Private Count As Integer
     ' What account opening needs of its screen (see DepAcctCreationTests): a 12-month FD of 10000.
-    Private Const AcctBlank As String = "<DETAIL><EVENTVAR><evScrId>SCRFD</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DEPFD</evMnuId><evDateTime>2026-12-15 09:00:00</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
-        "<evOprtnTag>N</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId><evBrCyId>INR</evBrCyId></EVENTVAR>" &
-        "<DEP_tDepAcctMst><BrID>BR1</BrID><PrdID>FD01</PrdID><AcctID/><DBrID/><DAcctID/><AcctBrID/><AcctCyID/><ApplntLName/><DepDt/><DepEffDt/><PerdMnth>12</PerdMnth><PerdDays>0</PerdDays><DepAmt>10000</DepAmt><MatAmt/><MatDt/>" &
-        "<IntDev/><IntDevPerc/><PrdSplRateID/><AcctLvlAddr>N</AcctLvlAddr><PayModeID/><CBOINTTYPE/></DEP_tDepAcctMst><CUS_tCusMst><DOB_CUS_tCusMst/><PANNo/></CUS_tCusMst>" &
-        "<TBLCONTROL><param/><IfExists>N</IfExists><HDNAddr/><ApplnAddr/><NomAddrs/><NominDtls_GrdXml/><NominDtls_TotXml/><NominDtls_DelRows/><NominDtls_GridRecCnt/><ROI/><BusnsDate/><OprtnBranch/><IsDDCNo/></TBLCONTROL>" &
-        "<DEP_tAcctGuardLnk><GuardBrID/><GuardID_DEP_tAcctGuardLnk/></DEP_tAcctGuardLnk><DEP_tApplntNomneeDetl><Nomin_BrID/></DEP_tApplntNomneeDetl><DEP_tAcctNominLnk/><DEP_tNominGuardnLnk><GuardBr_ID/></DEP_tNominGuardnLnk>" &
-        "<Dep_tAcctCharges><ChargeID/></Dep_tAcctCharges><TBLCONTROLDEF><HDU_PK_ID/></TBLCONTROLDEF><TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
+    Private ReadOnly AcctBlank As String = Req(DepAcctCreationTests.Blank, "evDateTime=2026-12-15 09:00:00", "DEP_tDepAcctMst.PerdMnth=12", "DEP_tDepAcctMst.PerdDays=0", "DEP_tDepAcctMst.DepAmt=10000")
 
     ''' <summary>Product FD01, branches BR1 and BR2, customers C101 (BR1) and C102 (BR2) with addresses; menus JNT/AUT save directly, JNTA/AUTA through a checker.</summary>
     Friend Sub Seed()

@@ -4,16 +4,7 @@ Imports OM_DEPOSITS.DEPOSITS_OM
 ''' <summary>Deposit accounts for the servicing screens' tests, opened through OM_DepAcctCreation as the page opens them.</summary>
 Public Module ServicingAccounts
     ' Products FD01 (compounded quarterly, paid at maturity) and RD01 with their rate tables; menus DEPFD and DEPRD save directly.
-    Private Const Blank As String = "<DETAIL><EVENTVAR><evScrId>SCRFD</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DEPFD</evMnuId><evDateTime>2026-12-15 10:00:00</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
-        "<evOprtnTag>N</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId><evBrCyId>INR</evBrCyId></EVENTVAR>" &
-        "<DEP_tDepAcctMst><BrID>BR1</BrID><PrdID>FD01</PrdID><AcctID/><DBrID/><DAcctID/><AcctBrID/><DAcctBrID/><AcctCyID/><CusID/><AccType/><ApplntLName/><AltID/><DepDt/><DepEffDt/><PerdMnth/><PerdDays/><DepAmt/><InstallAmt/><MatAmt/><MatDt/>" &
-        "<IntDev/><IntDevPerc/><PrdSplRateID/><AutoRenwl>N</AutoRenwl><onMaturity/><AcctLvlAddr>N</AcctLvlAddr><PayModeID/><SplAcctType/><NoofAllowPersn/><DDCNo/><AreaCd/><SettlemntPur/><DeliveryMode/><Remarks/><CBOINTTYPE/></DEP_tDepAcctMst>" &
-        "<CUS_tCusMst><MemLName/><DOB_CUS_tCusMst/><PANNo/></CUS_tCusMst>" &
-        "<TBLCONTROL><param/><IfExists>N</IfExists><HDNAddr/><ApplnAddr/><NomAddrs/><NominDtls_GrdXml/><NominDtls_TotXml/><NominDtls_DelRows/><NominDtls_GridRecCnt/><ROI/><BusnsDate/><OprtnBranch/><MatReq/><IsDDCNo/><HdnSettlemt/><MnuID/><ScrMVal/></TBLCONTROL>" &
-        "<DEP_tAcctGuardLnk><GuardBrID/><GuardID_DEP_tAcctGuardLnk/><GuardnReln/></DEP_tAcctGuardLnk>" &
-        "<DEP_tApplntNomneeDetl><Nomin_BrID/><NominID/><IsMinor>N</IsMinor><Title_DEP_tApplntNomneeDetl/><Initial_DEP_tApplntNomneeDetl/><ApplnLName/><DOB_DEP_tApplntNomneeDetl/></DEP_tApplntNomneeDetl>" &
-        "<DEP_tAcctNominLnk><NominID/><NominReln/></DEP_tAcctNominLnk><DEP_tNominGuardnLnk><GuardBr_ID/><GuardID_DEP_tNominGuardnLnk/><RelnID/></DEP_tNominGuardnLnk><Dep_tAcctCharges><ChargeID/></Dep_tAcctCharges>" &
-        "<TBLCONTROLDEF><HDU_PK_ID/><DynTlBrChange/><DisableAll/><URL/></TBLCONTROLDEF><TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
+    Private ReadOnly Blank As String = Req(DepAcctCreationTests.Blank)
     Private Count As Integer
 
     Public Sub Seed()

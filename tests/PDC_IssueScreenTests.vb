@@ -13,16 +13,7 @@ Public Class PDC_IssueScreenTests
         "<SAM_tMICRTEST><MICRNO/><MICR_TYPE/></SAM_tMICRTEST><TBLCONTROL><Multi_Bank>N</Multi_Bank><Details_GrdXml/><BankDetails_GrdXml/></TBLCONTROL><TBLCONTROLDEF><HDU_PK_ID/><DynTlBrChange/></TBLCONTROLDEF>" &
         "<TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
     ' The account screen's request (tests/DepAcctCreationTests.vb) on the RD menu.
-    Private Const AcctBlank As String = "<DETAIL><EVENTVAR><evScrId>SCRRD</evScrId><evUsrId>MAKER</evUsrId><evMnuId>DEPRD</evMnuId><evDateTime>2026-12-15 10:00:00</evDateTime><evLogDt>2026-12-15</evLogDt><evBusnsDt>2026-12-15</evBusnsDt>" &
-        "<evOprtnTag>N</evOprtnTag><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>BR1</evBrId><evBrCyId>INR</evBrCyId></EVENTVAR>" &
-        "<DEP_tDepAcctMst><BrID>BR1</BrID><PrdID>RD01</PrdID><AcctID/><DBrID/><DAcctID/><AcctBrID/><DAcctBrID/><AcctCyID/><CusID/><AccType/><ApplntLName/><AltID/><DepDt/><DepEffDt/><PerdMnth/><PerdDays/><DepAmt/><InstallAmt/><MatAmt/><MatDt/>" &
-        "<IntDev/><IntDevPerc/><PrdSplRateID/><AutoRenwl>N</AutoRenwl><onMaturity/><AcctLvlAddr>N</AcctLvlAddr><PayModeID/><SplAcctType/><NoofAllowPersn/><DDCNo/><AreaCd/><SettlemntPur/><DeliveryMode/><Remarks/><CBOINTTYPE/></DEP_tDepAcctMst>" &
-        "<CUS_tCusMst><MemLName/><DOB_CUS_tCusMst/><PANNo/></CUS_tCusMst>" &
-        "<TBLCONTROL><param/><IfExists>N</IfExists><HDNAddr/><ApplnAddr/><NomAddrs/><NominDtls_GrdXml/><NominDtls_TotXml/><NominDtls_DelRows/><NominDtls_GridRecCnt/><ROI/><BusnsDate/><OprtnBranch/><MatReq/><IsDDCNo/><HdnSettlemt/><MnuID/><ScrMVal/></TBLCONTROL>" &
-        "<DEP_tAcctGuardLnk><GuardBrID/><GuardID_DEP_tAcctGuardLnk/><GuardnReln/></DEP_tAcctGuardLnk>" &
-        "<DEP_tApplntNomneeDetl><Nomin_BrID/><NominID/><IsMinor>N</IsMinor><Title_DEP_tApplntNomneeDetl/><Initial_DEP_tApplntNomneeDetl/><ApplnLName/><DOB_DEP_tApplntNomneeDetl/></DEP_tApplntNomneeDetl>" &
-        "<DEP_tAcctNominLnk><NominID/><NominReln/></DEP_tAcctNominLnk><DEP_tNominGuardnLnk><GuardBr_ID/><GuardID_DEP_tNominGuardnLnk/><RelnID/></DEP_tNominGuardnLnk><Dep_tAcctCharges><ChargeID/></Dep_tAcctCharges>" &
-        "<TBLCONTROLDEF><HDU_PK_ID/><DynTlBrChange/><DisableAll/><URL/></TBLCONTROLDEF><TBLOMTASK><CTLID/><ENABLE/><VISIBLE/><READONLY/><ROWHIDE/><CLEARCTL/><FOCUSTOCTRL/></TBLOMTASK></DETAIL>"
+    Private Shared ReadOnly AcctBlank As String = Req(DepAcctCreationTests.Blank, "evScrId=SCRRD", "evMnuId=DEPRD", "DEP_tDepAcctMst.PrdID=RD01")
     Private Shared Acct As String
 
     Public Sub New()

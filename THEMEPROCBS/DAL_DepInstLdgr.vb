@@ -122,9 +122,11 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
             Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(CusID,'') AS CusID FROM DEP_tDepAcctMst WHERE BrID=@p0 AND PrdID=@p1 AND AcctID=@p2", strBrID, strPrdID, strAcctID))
         End Function
 
-        ''' <summary>"-1" with (1) BrName, AccountName and HasLien of the account; liens are kept by the lien screen, not here, so HasLien is "N".</summary>
+        ''' <summary>"-1" with (1) BrName, AccountName and HasLien of the account: "Y" while an authorised lien marked on it (SAM_tLienRefDet) is not cancelled.</summary>
         Public Function FnGetDescFld(ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
-            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(b.BrName,'') AS BrName, COALESCE(a.ApplntLName,'') AS AccountName, 'N' AS HasLien FROM DEP_tDepAcctMst a LEFT JOIN ADM_tBranchMst b ON b.BrID=a.BrID WHERE a.BrID=@p0 AND a.PrdID=@p1 AND a.AcctID=@p2", strBrID, strPrdID, strAcctID))
+            Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT COALESCE(b.BrName,'') AS BrName, COALESCE(a.ApplntLName,'') AS AccountName, " &
+                "CASE WHEN EXISTS (SELECT 1 FROM SAM_tLienRefDet l WHERE l.GroupID='DEP' AND l.BrID=a.BrID AND l.PrdID=a.PrdID AND l.AcctID=a.AcctID AND l.Approve='Y' AND COALESCE(l.LienCancDt,'')='') THEN 'Y' ELSE 'N' END AS HasLien " &
+                "FROM DEP_tDepAcctMst a LEFT JOIN ADM_tBranchMst b ON b.BrID=a.BrID WHERE a.BrID=@p0 AND a.PrdID=@p1 AND a.AcctID=@p2", strBrID, strPrdID, strAcctID))
         End Function
 
         ''' <summary>"-1" with (1) one row, Msg: the other accounts of the account's customer (PrdID/AcctID, comma-separated).</summary>

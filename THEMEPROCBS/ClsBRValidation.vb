@@ -7,7 +7,7 @@ Namespace THEMEPROCBS.BRValidation
     ''' <summary>
     ''' Business rules kept as data per menu (FRW_tBRRule): each rule is a SELECT that returns a row
     ''' when the rule is broken, and the message code to give then, the row's values filling the
-    ''' message's {0}, {1} ... A rule's parameters are named @Table_Column (the first row of each table
+    ''' message's "|" places in order. A rule's parameters are named @Table_Column (the first row of each table
     ''' of the XML checked), @LogDt, @UsrID and @OprBrID.
     ''' </summary>
     Partial Public Class ClsBRValidation

@@ -165,7 +165,7 @@ Namespace THEMEPROCBS
             Return Convert.ToString(objTxn.FnExecScalar(strKey, "SELECT COALESCE(Approve,'N') FROM DEP_tInstLdgrHdr WHERE " & GrpWhere, Args))
         End Function
 
-        ''' <summary>A failure reply: "0" with the messages and the code's text (its {0} the caption of a header field).</summary>
+        ''' <summary>A failure reply: "0" with the messages and the code's text (its "|" the caption of a header field).</summary>
         Private Function FnFail(ByVal strErr As String, ByVal coln() As Collection, ByVal strCode As String, Optional ByVal strField As String = "InsGrpID") As String()
             Dim strText As String = clsXMLMessage.FnAssgnMsgParam(clsXMLMessage.FnReadCaption(ScrXmlCaption, "DEP_tInstLdgrHdr", strField), objManip.FNReadResource(strCode, objGen.FnRtnEntColValue(coln, "evUsrBrwLang"), "MSG"))
             Return New String() {"0", objXml.FuncAppendMessage(strErr, strCode, "ERROR", strText, ""), "", "", ""}

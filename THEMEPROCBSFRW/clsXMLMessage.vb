@@ -7,7 +7,8 @@ Namespace THEMEPROCBSFRW.FRW.TTXMLMessage
     ''' &lt;DETAIL&gt;&lt;EVENTVAR&gt;&lt;evUsrId&gt;..&lt;/evUsrId&gt;...&lt;/EVENTVAR&gt; the screen's tables
     ''' &lt;ERRMSG&gt;&lt;MSG&gt;&lt;MSGCODE/&gt;&lt;MSGTYPE/&gt;&lt;MSGDESC/&gt;&lt;CTRLID/&gt;&lt;/MSG&gt;...&lt;/ERRMSG&gt;&lt;/DETAIL&gt;.
     ''' The event values travel in the entity collection (colnEntVar(0), keyed by name without regard
-    ''' to case, each item {name, value}); the tables in a DataSet; the messages as the ERRMSG XML.
+    ''' to case, each item {name, value}, the value XML text as the request carries it; a value a screen
+    ''' sets goes into the reply as it stands); the tables in a DataSet; the messages as the ERRMSG XML.
     ''' </summary>
     Partial Public Class clsXMLMessage
         Public Const EventTag As String = "EVENTVAR"
@@ -22,7 +23,7 @@ Namespace THEMEPROCBSFRW.FRW.TTXMLMessage
             Dim root As XmlElement = FnRoot(strXML)
             If root Is Nothing Then Return False
             For Each e As XmlElement In FnEvents(root)
-                If Not coln.Contains(e.LocalName) Then coln.Add(New String() {e.LocalName, e.InnerText}, e.LocalName)
+                If Not coln.Contains(e.LocalName) Then coln.Add(New String() {e.LocalName, e.InnerXml}, e.LocalName)
             Next
             If root.Item("ERRMSG") IsNot Nothing Then strErrMsg = root.Item("ERRMSG").OuterXml
             StrManip.FnFillDS(dsScr, root, If(strSchema, ""), New String() {EventTag, "ERRMSG"})
@@ -50,7 +51,9 @@ Namespace THEMEPROCBSFRW.FRW.TTXMLMessage
                                                       w.WriteStartElement(EventTag)
                                                       If colnEntVar IsNot Nothing AndAlso colnEntVar.Length > 0 AndAlso colnEntVar(0) IsNot Nothing Then
                                                           For Each item As String() In colnEntVar(0)
-                                                              w.WriteElementString(item(0), item(1))
+                                                              w.WriteStartElement(item(0))
+                                                              w.WriteRaw(If(item(1), ""))
+                                                              w.WriteEndElement()
                                                           Next
                                                       End If
                                                       w.WriteEndElement()
@@ -78,14 +81,10 @@ Namespace THEMEPROCBSFRW.FRW.TTXMLMessage
             Return strField
         End Function
 
-        ''' <summary>Fills the {0}, {1} ... of a message text with the "|"-separated parameters; unfilled places become empty.</summary>
+        ''' <summary>Fills each "|" of a message text, in order, with the "|"-separated parameters; unfilled places become empty.</summary>
         Public Shared Function FnAssgnMsgParam(ByVal strParams As String, ByVal strText As String) As String
             Dim parts() As String = If(strParams, "").Split("|"c)
-            Dim result As String = If(strText, "")
-            For i As Integer = 0 To 9
-                result = result.Replace("{" & i & "}", If(i < parts.Length, parts(i), ""))
-            Next
-            Return result
+            Return String.Concat(If(strText, "").Split("|"c).Select(Function(piece, i) If(i = 0, "", If(i <= parts.Length, parts(i - 1), "")) & piece))
         End Function
 
         ''' <summary>The inner XML of the first &lt;strTag&gt; element in strXML; "" when there is none.</summary>

@@ -66,7 +66,7 @@ Public Class AuthoriseDetailsTests
         Dim acct As String = OpenAccount()
         Dim r() As String = Save("NC", acct, Grid(Person("", "Sunil Shah", "1 Mill Road"), Person("", "Neha Shah")))
         Assert.Equal("-1", r(0))
-        Assert.Equal("| is : " & AuthID("Neha Shah"), XDocument.Parse(r(1)).Descendants("MSGDESC").Last().Value)
+        Assert.Equal("AuthID is : " & AuthID("Neha Shah"), XDocument.Parse(r(1)).Descendants("MSGDESC").Last().Value)
         Assert.Equal({"Sunil Shah:Y:Y Neha Shah:Y:Y", "1 Mill Road:Y"}, {Signatories(acct), Addresses("Sunil Shah")})
         Dim v() As String = Om().FnFetchFrmDB(Keyed("V", acct))
         Assert.Equal("-1", v(0))

@@ -119,6 +119,7 @@ Public Class DepAcctCreationTests
         Assert.Equal("CMP", Stored("IntCalcType", acct, "DEP_tAcctIntParam"))
         Dim nom As String = Stored("NominID", acct, "DEP_tAcctNominLnk")
         Assert.Equal("Kiran Rao", Scalar("SELECT ApplnLName FROM DEP_tApplntNomneeDetl WHERE NominID=@p0 AND Approve='Y'", nom))
+        Assert.Contains("<MSGDESC>NominID is : " & nom & "</MSGDESC>", r)
         Assert.Equal("7 River Lane", Scalar("SELECT Addr1 FROM SAM_tAddDetl WHERE PURPOSE='NOM' AND ID=@p0", nom))
         Assert.Null(Queued(acct))
     End Sub

@@ -44,7 +44,7 @@ Public Class FrameworkTests
         Dim xml As New clsXMLMessage, coln() As Collection = Nothing, ds As DataSet = Nothing, err As String = Nothing
         xml.FuncGetXMLString("<DETAIL><EVENTVAR><evBrId>B1</evBrId></EVENTVAR><T><A>1</A></T><G/></DETAIL>", coln, ds, err)
         Assert.Equal("B1", New clsTHEMEPROCBSGEN().FnRtnEntColValue(coln, "EVBRID"))
-        err = xml.FuncAppendMessage(err, "P001", "PROCESS", clsXMLMessage.FnAssgnMsgParam("x|y", "{0}-{1}"))
+        err = xml.FuncAppendMessage(err, "P001", "PROCESS", clsXMLMessage.FnAssgnMsgParam("x|y", "|-|"))
         Dim reply As String = xml.FuncSetXMLString(coln, ds, xml.FuncAppendMessage(err, "E001", "ERROR", "e"))
         xml.FuncGetXMLString(reply, coln, ds, err)
         Assert.Equal({"P001", "E001"}, Codes(err))

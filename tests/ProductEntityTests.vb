@@ -133,6 +133,8 @@ Public Class ProductEntityTests
         Dim m() As String = Fetch(Page("Q1", "evOprtnTag=M", "evMnuId=PRDA"))
         Assert.Equal("Queued", Value(m(1), "SAM_tProductMst.PrdDesc"))
         Assert.Equal("Y", Value(m(1), "evRecPending"))
+        Dim other As String = XDocument.Parse(Fetch(Page("Q1", "evOprtnTag=M", "evMnuId=PRDA", "evBrId=BR2"))(1)).Descendants("MSGDESC").Single().Value
+        Assert.Matches("^The record is already in use[^|{}]+$", other)
         Assert.Equal("P004", Codes(Save(Page("Q1", "evOprtnTag=R", "evMnuId=PRDA", "evUsrId=CHECKER"))(1)).Single())
         Assert.Equal("N", Scalar("SELECT SendToEdit FROM SAM_tProductMst WHERE PrdID='Q1'"))
         Assert.Null(Pending("Q1"))
@@ -150,7 +152,7 @@ Public Class ProductEntityTests
 
     <Fact> Public Sub InterestParameterButtonReturnsDialogScript()
         Dim r() As String = New OM_ProductEntity().FnCallFrmUIEvent(Page("E2"), "BTNIntParameters", "ServerClick")
-        Assert.Contains("IntParam.aspx", Value(r(1), "evOMSplValue"))
+        Assert.StartsWith("<script language='javascript'>", Value(r(1), "evOMSplValue"))
     End Sub
 
     <Fact> Public Sub ListGivesApprovedProducts()

@@ -121,6 +121,14 @@ Public Class AuthoriseDetailsTests
         Assert.Null(Tests.AcctLinkData.Queued(acct))
     End Sub
 
+    <Fact> Public Sub MakerCannotApproveTheirOwnChange()
+        Dim acct As String = OpenAccount()
+        Save("NC", acct, Grid(Person("", "Meera Nair")), "evMnuId=AUTA")
+        Dim a() As String = Om().FnSetToDB(Keyed("A", acct, "evMnuId=AUTA"))
+        Assert.Equal({"-1", "P014", "Meera Nair:N:N"}, {a(0), Codes(a(1)).Single(), Signatories(acct)})
+        Assert.NotNull(Tests.AcctLinkData.Queued(acct))
+    End Sub
+
     <Fact> Public Sub CheckerRejectsAPendingChange()
         Dim acct As String = OpenAccount()
         Save("NC", acct, Grid(Person("", "Kiran Das")))

@@ -98,6 +98,14 @@ Public Class CertCancelTests
         Assert.Null(Queued(x))
     End Sub
 
+    <Fact> Public Sub MakerCannotApproveTheirOwnCancellation()
+        Dim x As String = Receipt("evMnuId=CCNA")
+        Save(x, "evOprtnTag=NC")
+        Dim a() As String = Save(x, "evOprtnTag=A")
+        Assert.Equal({"-1", "P014", "N"}, {a(0), Codes(a(1)).Single(), Stored("Approve", x)})
+        Assert.NotNull(Queued(x))
+    End Sub
+
     <Fact> Public Sub DraftIsSavedOpenedAndConfirmed()
         Dim x As String = Receipt()
         Assert.Equal("P005", Codes(Save(x, "evOprtnTag=NF")(1)).Single())

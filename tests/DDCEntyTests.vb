@@ -181,6 +181,13 @@ Public Class DDCEntyTests
         Assert.Contains("Lake Road", Value(h(1), "TBLCONTROL.Address"))
     End Sub
 
+    <Fact> Public Sub MakerCannotApproveTheirOwnCollector()
+        Dim ddc As String = Value(Pending(Customer())(1), "DEP_tDDCEntity.DDCNo")
+        Dim a() As String = Save(Fetch("evOprtnTag=U", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.DDC.Queued("DDCENT"))(1), "evOprtnTag=A")
+        Assert.Equal({"-1", "P014", "N"}, {a(0), Codes(a(1)).Single(), Stored("Approve", ddc)})
+        Assert.NotNull(Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|" & ddc))
+    End Sub
+
     <Fact> Public Sub CheckerRejectsAPendingCollector()
         Dim ddc As String = Value(Pending(Customer())(1), "DEP_tDDCEntity.DDCNo")
         Assert.Equal("P004", Codes(Checker("R")(1)).Single())

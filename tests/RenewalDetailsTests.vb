@@ -157,6 +157,15 @@ Public Class RenewalDetailsTests
         Assert.Equal("V017", Codes(Om().FnFetchFrmDB(Keyed("U", acct))(1)).Single())
     End Sub
 
+    <Fact> Public Sub MakerCannotApproveTheirOwnRenewal()
+        Dim acct As String = OpenFD()
+        Renewed(acct, "evMnuId=RNWA")
+        Dim u As String = Om().FnFetchFrmDB(Keyed("U", acct, "evMnuId=RNWA", "TBLCONTROLDEF.HDU_PK_ID=" & Queued(acct)))(1)
+        Dim a() As String = Om().FnSetToDB(Req(u, "evOprtnTag=A"), False)
+        Assert.Equal({"-1", "P014", "N"}, {a(0), Codes(a(1)).Last(), Stored("Approve", acct)})
+        Assert.NotNull(Queued(acct))
+    End Sub
+
     <Fact> Public Sub CheckerRejectsPendingRenewalAndTheDepositMayBeProposedAgain()
         Dim acct As String = OpenFD()
         Renewed(acct, "evMnuId=RNWA")

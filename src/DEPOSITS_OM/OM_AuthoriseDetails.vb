@@ -672,7 +672,7 @@ Public Class OM_AuthoriseDetails
                 strtxnflag = "Y"
 
                 ' FnApprove codes: "1" returns the pending data, which is applied below. "2" is
-                ' reported as P003 and committed with no further write. "3", "4" and "5" give
+                ' reported as P014 and committed with no further write. "3", "4" and "5" give
                 ' P007, V040 and P008 and roll back.
                 StrLclRet = objuna.FnApprove(struniqueid, strMenuID, strScrMnVal, stroprbrid, strCrtdBy, strDatetime)
                 If StrLclRet(0) = "1" Then
@@ -765,7 +765,7 @@ Public Class OM_AuthoriseDetails
                     End If
 
                 ElseIf StrLclRet(0) = "2" Then
-                    strMsgID = "P003"
+                    strMsgID = "P014"
                     StrLclRet(0) = "-1"
                 ElseIf StrLclRet(0) = "3" Then
                     strMsgID = "P007"

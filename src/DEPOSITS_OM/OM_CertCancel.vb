@@ -337,7 +337,7 @@ Namespace DEPOSITS_OM
                             End If
 
                         ElseIf StrLclRet(0) = "2" Then
-                            strMsgID = "P003"
+                            strMsgID = "P014"
                             StrLclRet(0) = "-1"
                         ElseIf StrLclRet(0) = "3" Then
                             strMsgID = "P007"

@@ -743,7 +743,7 @@ Namespace DEPOSITS_OM
                 StrAuth = dsOM.Tables("TBLCONTROL").Rows(0).Item("Address")
                 With objUnAuth
                     ' Reply codes from FnApprove: "1" returns the pending record to apply. "2" to
-                    ' "5" only pick a message (P003, P007, P010, P008) and are turned into "-1",
+                    ' "5" only pick a message (P014, P007, P010, P008) and are turned into "-1",
                     ' so the transaction commits with nothing written by this method.
                     StrColns = .FnApprove(strUnqID, strMnuID, strScrMVal, OprBrID, strUsrID, strLogDt)
                     If StrColns(0) = "1" Then
@@ -776,7 +776,7 @@ Namespace DEPOSITS_OM
                             StrmsgID = "Err014"
                         End If
                     ElseIf StrColns(0) = "2" Then 'Validating the Maker Id
-                        StrmsgID = "P003"
+                        StrmsgID = "P014"
                         StrColns(0) = "-1"
                     ElseIf StrColns(0) = "3" Then
                         StrmsgID = "P007"

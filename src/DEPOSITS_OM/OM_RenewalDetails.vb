@@ -1668,8 +1668,8 @@ Public Class OM_RenewalDetails
                     ' Other status codes from objUnAuth.FnApprove map to messages and are
                     ' committed with no further writes. A code not listed here leads to a rollback
                     ' unless it is "-1".
-                    If TDRateArr(0) = "2 " Then
-                        str = "P003"
+                    If TDRateArr(0) = "2" Then
+                        str = "P014"
                         TDRateArr(0) = "-1"
                     ElseIf TDRateArr(0) = "3" Then
                         str = "P007"

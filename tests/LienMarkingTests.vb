@@ -146,6 +146,12 @@ Public Class LienMarkingTests
         Assert.Null(Tests.ServicingAccounts.Queued(acct))
     End Sub
 
+    <Fact> Public Sub DirectNewLiensAreAuthorisedWithNothingQueued()
+        Dim acct As String = Marked("LIEND")
+        Assert.Equal({"5000|Y|N"}, Liens(acct, "LienAmt, Approve, SendToEdit"))
+        Assert.Null(Tests.ServicingAccounts.Queued(acct))
+    End Sub
+
     <Fact> Public Sub DirectChangeAppliesNewAndChangedLiensKeepingHistoryShownByH()
         Dim acct As String = Marked("LIEND")
         Dim m As String = Fetch(Keyed("M", acct, "evMnuId=LIEND"))(1)

@@ -529,7 +529,8 @@ Public Class OM_LienMarking
                             dsobj.Tables("TBLCONTROL").Rows(0)("GrdLienDetails_GrdXml") = strItmDetXml
 
                             strItmDetXml = objthedll.FnDSToXML(dsobj)
-                            If _ParentMnuId <> "" Then
+                            If StrApprvRet(0) = "0" Then
+                            ElseIf _ParentMnuId <> "" Then
                                 StrUnAuthRet = objuna.FnFetchFrmUnAuth(strunqid, _ParentMnuId, strParentMval, stropbrid)
                                 If StrUnAuthRet(0) = "0" Then
 

@@ -98,6 +98,16 @@ Public Class ChangeDDCIDTests
         Assert.Equal({"-1", acct, "77", pk}, {g(0), Value(g(1), "DEP_tInstLdgrHdr.AcctID"), Value(g(1), "DEP_tInstLdgrHdr.DDCID"), Value(g(1), "TBLCONTROLDEF.HDU_PK_ID")})
     End Sub
 
+    <Fact> Public Sub ConfirmedDraftIsAppliedAndLeaves()
+        Dim acct As String = Account(Customer(), Ddc1)
+        Om().FnSetToDB(Req(Om().FnFetchFrmDB(Keyed(acct, "evOprtnTag=M"))(1), "evOprtnTag=NF", "DEP_tInstLdgrHdr.DDCID=" & Ddc2), False)
+        Dim pk As String = Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")
+        Dim g As String = Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=G", "evMnuId=DDCCHGA", "TBLCONTROLDEF.HDU_PK_ID=" & pk))(1)
+        Dim r() As String = Om().FnSetToDB(Req(g, "evOprtnTag=GC"), False)
+        Assert.Equal({"-1", "P001", Ddc2}, {r(0), Codes(r(1)).Single(), Collects(acct)})
+        Assert.Null(Scalar("SELECT HDU_PK_ID FROM FRW_tDraft WHERE HDU_PK_ID=@p0", pk))
+    End Sub
+
     <Fact> Public Sub UIEventGivesTheScreenBack()
         Dim r() As String = Om().FnCallFrmUIEvent(Keyed("5", "DEP_tInstLdgrHdr.DDCID=3"), "TXTDDCID", "TextChanged")
         Assert.Equal({"-1", "3"}, {r(0), Value(r(1), "DEP_tInstLdgrHdr.DDCID")})

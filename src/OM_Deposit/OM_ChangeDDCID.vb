@@ -843,7 +843,7 @@ Namespace OM_Deposit
                 ' strLogDt argument.
                 strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
                 strKeyID = dsobj.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
-                If strOPRTN = "MC" Then
+                If strOPRTN = "MC" Or strOPRTN = "GC" Then
                     sedit = "Y"
                     ' The approval check runs before the transaction begins, so it is not part of
                     ' the rollback.
@@ -919,6 +919,7 @@ Namespace OM_Deposit
 
 
                     End If
+                    If temp1(0) = "-1" And strOPRTN = "GC" Then temp1 = objDrafts.FnDeleteDraft(strunqid, strKeyID)
                     If temp1(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTTDepr.FNReadResource("P001", strLang, "MSG"), "")
                         temp1(1) = StrErrMsg

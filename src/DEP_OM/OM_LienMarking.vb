@@ -530,6 +530,7 @@ Public Class OM_LienMarking
 
                             strItmDetXml = objthedll.FnDSToXML(dsobj)
                             If StrApprvRet(0) = "0" Then
+                                ' No checker on the menu: the liens stand approved and nothing is queued.
                             ElseIf _ParentMnuId <> "" Then
                                 StrUnAuthRet = objuna.FnFetchFrmUnAuth(strunqid, _ParentMnuId, strParentMval, stropbrid)
                                 If StrUnAuthRet(0) = "0" Then

@@ -142,6 +142,10 @@ Public MustInherit Class IRScreenTests
         Assert.DoesNotContain("A1", xml)
         Assert.Contains("<PrdID>SB01</PrdID>", NewOM().FnRtnListItem("PrdTopLvl", Page("")))
     End Sub
+
+    <Fact> Public Sub SlabListIsEmptyBeforeAnySlabIsDefined()
+        Assert.DoesNotContain("SlabID", NewOM().FnRtnListItem("Percentage", Page("", "TBLCONTROL.SlabDet=")))
+    End Sub
 End Class
 
 Public Class PrdIRDetlTests

@@ -1171,7 +1171,7 @@ Public Class OM_FRWprdIRDetl
             objsys.FuncInitComp()
 
             If purpose = "Amount" Or purpose = "Duration" Or purpose = "Percentage" Then
-                If IsDBNull(ds1.Tables("TBLCONTROL").Rows(0).Item("SlabDet")) Then
+                If IsDBNull(ds1.Tables("TBLCONTROL").Rows(0).Item("SlabDet")) OrElse ds1.Tables("TBLCONTROL").Rows(0).Item("SlabDet") = "" Then
                     Return objthedll.FnDSToXML(dsobj)
                 Else
                     strxml = ds1.Tables("TBLCONTROL").Rows(0).Item("SlabDet")

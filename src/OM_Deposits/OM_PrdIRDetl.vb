@@ -868,7 +868,7 @@ Public Class OM_PrdIRDetl
             objsys.FuncInitComp()
             Select Case purpose
                 Case "Amount", "Duration", "Percentage"
-                    If IsDBNull(ds.Tables("TBLCONTROL").Rows(0).Item("SlabDet")) = True Then
+                    If IsDBNull(ds.Tables("TBLCONTROL").Rows(0).Item("SlabDet")) = True OrElse ds.Tables("TBLCONTROL").Rows(0).Item("SlabDet") = "" Then
                         Return objthedll.FnDSToXML(dsobj)
                     Else
                         strxml = ds.Tables("TBLCONTROL").Rows(0).Item("SlabDet")

@@ -141,6 +141,17 @@ Public Class PDC_IssueScreenTests
         Assert.Equal("P019", Codes(Om().FnFetchFrmDB(Keyed("H", ref, "TBLCONTROLDEF.HDU_PK_ID=999"))(1)).Single())
     End Sub
 
+    <Fact> Public Sub ModifyOnCheckerMenuShowsThePendingChangeOrP009FromAnotherBranch()
+        Dim ref As String = Saved("PDC01")
+        Dim m As String = Om().FnFetchFrmDB(Keyed("M", ref, "evMnuId=PDC02"))(1)
+        Om().FnSetToDB(Req(m, "evOprtnTag=MC", "TBLCONTROL.Details_GrdXml=" & Value(m, "TBLCONTROL.Details_GrdXml").Replace("Amount=""1000""", "Amount=""1750""")), False)
+        Dim r() As String = Om().FnFetchFrmDB(Keyed("M", ref, "evMnuId=PDC02"))
+        Assert.Contains("Amount=""1750""", Value(r(1), "TBLCONTROL.Details_GrdXml"))
+        Assert.Equal({"-1", "Y"}, {r(0), Value(r(1), "evRecPending")})
+        r = Om().FnFetchFrmDB(Keyed("M", ref, "evMnuId=PDC02", "evBrId=BR2"))
+        Assert.Equal({"6", "P009"}, {r(0), Codes(r(1)).Single()})
+    End Sub
+
     <Fact> Public Sub CheckerRejectsNewLotWhichCanThenNotBeModified()
         Dim ref As String = Saved("PDC02")
         Dim r() As String = Om().FnSetToDB(Keyed("R", ref, "evMnuId=PDC02", "evUsrId=CHECKER"), False)

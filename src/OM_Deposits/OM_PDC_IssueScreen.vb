@@ -128,7 +128,7 @@ Public Class OM_PDC_IssueScreen
             strPrdID = dsobj.Tables("SAM_tPDC").Rows(0).Item("PrdID")
             strAcctID = dsobj.Tables("SAM_tPDC").Rows(0).Item("AcctID")
             strReceiptRefNo = dsobj.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo")
-            strScrMnVal = StrOprBrID & "|" & strPrdID & "|" & strAcctID
+            strScrMVal = strAcctID & "|" & strReceiptRefNo
 
             objDATxn.FuncCreateConnection(strunqid, strconn)
 

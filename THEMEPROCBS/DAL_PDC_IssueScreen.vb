@@ -19,10 +19,10 @@ Namespace THEMEPROCBS.DAL_Deposits
 
         Public Property ScrXmlSchema As String
 
-        ''' <summary>"-1" when an authorised account of an RD product (PrdGrpID RD), not frozen, has the number; "0" otherwise.</summary>
-        Public Function Fn_checkValidacct(ByVal strKey As String, ByVal strAcctID As String) As String()
+        ''' <summary>"-1" when the account of the branch and product with the number is authorised, of an RD product (PrdGrpID RD) and not frozen; "0" otherwise.</summary>
+        Public Function Fn_checkValidacct(ByVal strKey As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String) As String()
             Return DAL_SAMCommon.FnRet(objTxn.FnExecQuery(strKey, "SELECT a.BrID, a.PrdID, a.AcctID FROM DEP_tDepAcctMst a JOIN SAM_tProductMst p ON p.PrdID=a.PrdID " &
-                                                          "WHERE a.AcctID=@p0 AND a.Approve='Y' AND p.PrdGrpID='RD' AND COALESCE(a.Freezed,'')<>'Y'", strAcctID))
+                                                          "WHERE a.BrID=@p0 AND a.PrdID=@p1 AND a.AcctID=@p2 AND a.Approve='Y' AND p.PrdGrpID='RD' AND COALESCE(a.Freezed,'')<>'Y'", strBrID, strPrdID, strAcctID))
         End Function
 
         ''' <summary>"-1" with (1) the instalment of the lot's account (InstallAmt) and the total of its cheques still pending (TotalPDCChequeAmount); "0" when the account is not stored.</summary>

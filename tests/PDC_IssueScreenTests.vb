@@ -152,6 +152,13 @@ Public Class PDC_IssueScreenTests
         Assert.Equal({"6", "P009"}, {r(0), Codes(r(1)).Single()})
     End Sub
 
+    <Fact> Public Sub NewLotRefusesAnAccountOfAnotherProductOrBranch()
+        For Each s As String In {"SAM_tPDC.PrdID=FD01", "SAM_tPDC.BrID=BR2"}
+            Dim r() As String = Generated("PDC01", s)
+            Assert.Equal({"0", "V601"}, {r(0), Codes(r(1)).Single()})
+        Next
+    End Sub
+
     <Fact> Public Sub CheckerRejectsNewLotWhichCanThenNotBeModified()
         Dim ref As String = Saved("PDC02")
         Dim r() As String = Om().FnSetToDB(Keyed("R", ref, "evMnuId=PDC02", "evUsrId=CHECKER"), False)

@@ -142,7 +142,7 @@ Public Class OM_PDC_IssueScreen
                     strxml = Replace(strxml, "&gt;", ">")
                     strxml = Replace(strxml, "&lt;", "<")
 
-                    StrLclRet = objdal.Fn_checkValidacct(strunqid, strAcctID)
+                    StrLclRet = objdal.Fn_checkValidacct(strunqid, StrOprBrID, strPrdID, strAcctID)
                     If StrLclRet(0) = "0" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V601", "PROCESS", objthedll.FNReadResource("V601", "en-US", "MSG"), "")

@@ -128,7 +128,7 @@ Public Class OM_PDC_IssueScreen
             strPrdID = dsobj.Tables("SAM_tPDC").Rows(0).Item("PrdID")
             strAcctID = dsobj.Tables("SAM_tPDC").Rows(0).Item("AcctID")
             strReceiptRefNo = dsobj.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo")
-            strScrMnVal = StrOprBrID & "|" & strPrdID & "|" & strAcctID
+            strScrMVal = strAcctID & "|" & strReceiptRefNo
 
             objDATxn.FuncCreateConnection(strunqid, strconn)
 
@@ -142,7 +142,7 @@ Public Class OM_PDC_IssueScreen
                     strxml = Replace(strxml, "&gt;", ">")
                     strxml = Replace(strxml, "&lt;", "<")
 
-                    StrLclRet = objdal.Fn_checkValidacct(strunqid, strAcctID)
+                    StrLclRet = objdal.Fn_checkValidacct(strunqid, StrOprBrID, strPrdID, strAcctID)
                     If StrLclRet(0) = "0" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V601", "PROCESS", objthedll.FNReadResource("V601", "en-US", "MSG"), "")

@@ -6,17 +6,17 @@ Namespace THEMEPROCBS.DALAppropriation
     Partial Public Class clsDALAppropriation
         ''' <summary>
         ''' The appropriation a posted group was made against: for each account of the product in the group (InsGrpID of
-        ''' the business date), its dues on that date as they stood before the group, as FnApprptn gives them, less what the
-        ''' group pays it on grid rows after the product's first. The screen calls this for that first row, sets off that row
+        ''' the business date at the operating branch), its dues on that date as they stood before the group, as FnApprptn
+        ''' gives them, less what the group pays it on grid rows after the product's first. The screen calls this for that first row, sets off that row
         ''' itself and fetches no account twice, so the later rows are set off here as it sets off a row.
         ''' </summary>
-        Public Function Fn_SAM_sGetODAmt_View(ByVal strKey As String, ByVal strPrdID As String, ByVal strBusnDt As String, ByVal intInsGrpID As Integer) As String
-            Dim objTxn As New DAComCon, Args() As Object = {strPrdID, StrManip.FnIsoDate(strBusnDt), intInsGrpID}
+        Public Function Fn_SAM_sGetODAmt_View(ByVal strKey As String, ByVal strPrdID As String, ByVal strBusnDt As String, ByVal intInsGrpID As Integer, ByVal strOprBrID As String) As String
+            Dim objTxn As New DAComCon, Args() As Object = {strPrdID, StrManip.FnIsoDate(strBusnDt), intInsGrpID, strOprBrID}
             Dim dtAccts As DataTable = objTxn.FnExecQuery(strKey, "SELECT d.BrID, d.PrdID, d.AcctID, d.OprID, d.OprBrID || '|' || d.BusnDt || '|' || d.InsGrpID AS RefID, COALESCE(o.OprtnType,'') AS OprtnType FROM DEP_tInstLdgrDetl d " &
-                "LEFT JOIN SAM_tOprtnMst o ON o.OprtnID=d.OprID WHERE d.PrdID=@p0 AND d.BusnDt=@p1 AND d.InsGrpID=@p2 GROUP BY d.BrID, d.PrdID, d.AcctID ORDER BY MIN(d.PK_ID)", Args).Tables(0)
+                "LEFT JOIN SAM_tOprtnMst o ON o.OprtnID=d.OprID WHERE d.PrdID=@p0 AND d.BusnDt=@p1 AND d.InsGrpID=@p2 AND d.OprBrID=@p3 GROUP BY d.BrID, d.PrdID, d.AcctID ORDER BY MIN(d.PK_ID)", Args).Tables(0)
             Dim ds As DataSet = New StrManip().FnXMLToDS(FnApprptn(strKey, dtAccts, strBusnDt), "")
-            For Each l As DataRow In objTxn.FnExecQuery(strKey, "SELECT BrID, AcctID, OptnTypeID, SUM(TxnAmt) AS TxnAmt FROM DEP_tInstLdgrDetl WHERE PrdID=@p0 AND BusnDt=@p1 AND InsGrpID=@p2 " &
-                "AND InsGrpSlNo>(SELECT MIN(InsGrpSlNo) FROM DEP_tInstLdgrDetl WHERE PrdID=@p0 AND BusnDt=@p1 AND InsGrpID=@p2) GROUP BY BrID, AcctID, OptnTypeID", Args).Tables(0).Rows
+            For Each l As DataRow In objTxn.FnExecQuery(strKey, "SELECT BrID, AcctID, OptnTypeID, SUM(TxnAmt) AS TxnAmt FROM DEP_tInstLdgrDetl WHERE PrdID=@p0 AND BusnDt=@p1 AND InsGrpID=@p2 AND OprBrID=@p3 " &
+                "AND InsGrpSlNo>(SELECT MIN(InsGrpSlNo) FROM DEP_tInstLdgrDetl WHERE PrdID=@p0 AND BusnDt=@p1 AND InsGrpID=@p2 AND OprBrID=@p3) GROUP BY BrID, AcctID, OptnTypeID", Args).Tables(0).Rows
                 For Each r As DataRow In ds.Tables("ApprRec").Rows
                     If r("BrID") <> l("BrID") OrElse r("AcctID") <> l("AcctID") OrElse r("OptnTypeID") <> l("OptnTypeID") Then Continue For
                     Dim dbl As Double = Math.Round(CDbl(l("TxnAmt")), 2), dblPrev As Double = CDbl(r("PrevPendingAmt")), dblCurr As Double = CDbl(r("CurrPendingAmt"))

@@ -150,10 +150,14 @@ Public Class DepInstLdgrTests
         Assert.Equal("V002", Codes(Om().FnFetchFrmDB(Keyed("V", "999"))(1)).Single())
     End Sub
 
-    <Fact> Public Sub ViewOfGroupOfTwoAccountsSetsOffEachAccountsPayment()
+    <Fact> Public Sub ViewOfGroupOfTwoAccountsSetsOffEachAccountsPaymentAndKeepsToItsBranch()
         Dim a1 As String = Opened(), a2 As String = Opened()
         Dim grd As String = Grid(a1, 3000, 90).Replace("</NewDataSet>", "") & Grid(a2, 1000, 0).Replace("<NewDataSet>", "").Replace("InsGrpSlNo=""1"" HdrUnqID=""1""", "InsGrpSlNo=""2"" HdrUnqID=""2""")
-        Dim app As String = Value(Om().FnFetchFrmDB(Keyed("V", Value(Posted("DM130", a1, grd)(1), "DEP_tInstLdgrHdr.InsGrpID")))(1), "TBLCONTROL.ActualApp")
+        Dim grp As String = Value(Posted("DM130", a1, grd)(1), "DEP_tInstLdgrHdr.InsGrpID")
+        ' Another branch's group of the same number.
+        Sql("INSERT INTO DEP_tInstLdgrDetl (OprBrID, BusnDt, InsGrpID, InsGrpSlNo, OprID, BrID, PrdID, AcctID, OptnTypeID, TxnAmt) VALUES ('BR2', '2026-12-15', @p0, 1, 'RDINST', 'BR1', 'RD01', '99', '2', 500)", grp)
+        Dim app As String = Value(Om().FnFetchFrmDB(Keyed("V", grp))(1), "TBLCONTROL.ActualApp")
+        Assert.DoesNotContain("AcctID=""99""", app)
         ' Four instalments of 1000 due before the group on each account.
         Assert.Contains("AcctID=""" & a1 & """ OptnName=""Instalment"" PrdID=""RD01"" BrID=""BR1"" OptnTypeID=""2"" OverDueAmt=""4000"" PendAmt=""1000"" OptnAmt=""3000""", app)
         Assert.Contains("AcctID=""" & a2 & """ OptnName=""Instalment"" PrdID=""RD01"" BrID=""BR1"" OptnTypeID=""2"" OverDueAmt=""4000"" PendAmt=""3000"" OptnAmt=""1000""", app)

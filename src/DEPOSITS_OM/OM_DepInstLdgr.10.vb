@@ -53,7 +53,7 @@ Partial Public Class OM_DepInstLdgr
                     ' instalment group. Other operations fetch for the account, operator and value
                     ' date.
                     If strOperation = "V" Or strOperation = "H" Then
-                        dsOdAmt = objTdll.FnXMLToDS(ObjApprptn.Fn_SAM_sGetODAmt_View(strUniqueID, DView.Table.DefaultView.Item(0).Item("PrdID"), strBusnDt, intInsGrp), "")
+                        dsOdAmt = objTdll.FnXMLToDS(ObjApprptn.Fn_SAM_sGetODAmt_View(strUniqueID, DView.Table.DefaultView.Item(0).Item("PrdID"), strBusnDt, intInsGrp, strOprBrID), "")
                     Else
                         dsOdAmt = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt(strUniqueID, DView.Table.DefaultView.Item(0).Item("AcctID"), DView.Table.DefaultView.Item(0).Item("PrdID"), DView.Table.DefaultView.Item(0).Item("BrID"), dsDep.Tables("DEP_tInstLdgrHdr").Rows(0).Item("OprID"), strBusnDt, DView.Table.DefaultView.Item(0).Item("ValueDt"), strOprtnType), "")
                     End If
@@ -197,7 +197,7 @@ Partial Public Class OM_DepInstLdgr
                 If strOperation = "V" Or strOperation = "H" Then
                     ' No appropriation is stored yet, so the fetched split becomes ActualApp
                     ' outright rather than being merged.
-                    dsOdAmt = objTdll.FnXMLToDS(ObjApprptn.Fn_SAM_sGetODAmt_View(strUniqueID, DView.Table.DefaultView.Item(0).Item("PrdID"), strBusnDt, intInsGrp), "")
+                    dsOdAmt = objTdll.FnXMLToDS(ObjApprptn.Fn_SAM_sGetODAmt_View(strUniqueID, DView.Table.DefaultView.Item(0).Item("PrdID"), strBusnDt, intInsGrp, strOprBrID), "")
                 Else
                     dsOdAmt = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt(strUniqueID, DView.Table.DefaultView.Item(0).Item("AcctID"), DView.Table.DefaultView.Item(0).Item("PrdID"), DView.Table.DefaultView.Item(0).Item("BrID"), dsDep.Tables("DEP_tInstLdgrHdr").Rows(0).Item("OprID"), strBusnDt, DView.Table.DefaultView.Item(0).Item("ValueDt"), strOprtnType), "")
                 End If

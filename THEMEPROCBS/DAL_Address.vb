@@ -32,22 +32,25 @@ Namespace THEMEPROCBS
 
         ''' <summary>
         ''' Writes address rows (attribute or element XML, each with PURPOSE, ID, SUBID and the stamps
-        ''' it carries) set by set. strApprove "Y" stores a set as authorised, the authorised set it
-        ''' replaces kept in the history first. Otherwise a set replaces one never authorised, and of an
-        ''' authorised set only SendToEdit becomes "Y" (the change waits in the queue). "-1"; "0" when a
-        ''' row names no PURPOSE or ID.
+        ''' it carries) set by set. A set is stored as authorised, the authorised set it replaces kept in
+        ''' the history first, when its rows are stamped APPROVE "Y" (a create that needs no checker), on
+        ''' an approval (strApprove "Y", strMode "A"), and on a change of signatories (strApprove "Y", no
+        ''' strMode; PURPOSE AUTH) while all the person's links are authorised, none waiting for a checker.
+        ''' Otherwise a set replaces one never authorised, and of an authorised set only SendToEdit
+        ''' becomes "Y" (the change waits in the queue). "-1"; "0" when a row names no PURPOSE or ID.
         ''' </summary>
         Public Function FuncSetToDB(ByVal strKey As String, ByVal strXML As String, ByVal strApprove As String, ByVal strMode As String) As String()
             Dim ds As DataSet = objManip.FnXMLToDS(strXML, "")
             If ds.Tables.Count = 0 Then Return New String() {"-1", "", ""}
             Dim Rows() As DataRow = ds.Tables(0).Select()
             If Rows.Any(Function(r) BL_ProductEntity.FnCell(r, "PURPOSE") = "" OrElse BL_ProductEntity.FnCell(r, "ID") = "") Then Return New String() {"0", "", ""}
-            Dim blnAppr As Boolean = UCase(strApprove) = "Y"
             For Each grp In Rows.GroupBy(Function(r) Tuple.Create(UCase(BL_ProductEntity.FnCell(r, "PURPOSE")), BL_ProductEntity.FnCell(r, "ID"), BL_ProductEntity.FnCell(r, "SUBID")))
                 Dim Keys() As Object = {grp.First()("PURPOSE"), grp.Key.Item2, grp.Key.Item3}
                 ' Rows read back with no SUBID (as FuncFetchAddDetail gives them) rewrite the set stored for the PURPOSE and ID.
                 If Keys(2) = "" Then Keys(2) = Convert.ToString(objTxn.FnExecScalar(strKey, "SELECT MIN(COALESCE(SUBID,'')) FROM SAM_tAddDetl WHERE PURPOSE=@p0 COLLATE NOCASE AND ID=@p1", Keys.Take(2).ToArray()))
                 Dim strWhere As String = "PURPOSE=@p0 COLLATE NOCASE AND ID=@p1 AND COALESCE(SUBID,'')=@p2"
+                Dim blnAppr As Boolean = grp.All(Function(r) UCase(BL_ProductEntity.FnCell(r, "APPROVE")) = "Y") OrElse (UCase(strApprove) = "Y" AndAlso (UCase(strMode) = "A" OrElse
+                    Convert.ToString(objTxn.FnExecScalar(strKey, "SELECT MIN(COALESCE(Approve,'N')='Y' AND COALESCE(SendToEdit,'N')<>'Y') FROM DEP_tAcctAuthLnk WHERE @p0='AUTH' COLLATE NOCASE AND AuthID=@p1", Keys)) = "1"))
                 Dim blnStored As Boolean = CLng(objTxn.FnExecScalar(strKey, "SELECT COUNT(*) FROM SAM_tAddDetl WHERE " & strWhere & " AND Approve='Y'", Keys)) > 0
                 If blnStored AndAlso Not blnAppr Then
                     objTxn.FnExecNonQuery(strKey, "UPDATE SAM_tAddDetl SET SendToEdit='Y' WHERE " & strWhere, Keys)

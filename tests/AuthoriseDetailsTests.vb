@@ -75,6 +75,11 @@ Public Class AuthoriseDetailsTests
         Assert.Equal({"0", "P019"}, {v(0), Codes(v(1)).Single()})
     End Sub
 
+    <Fact> Public Sub DirectCreateLeavesTheAddressesAuthorised()
+        Save("NC", OpenAccount(), Grid(Person("", "Tara Bose", "5 Bay Road")))
+        Assert.Equal("5 Bay Road:Y:N", Scalar("SELECT Addr1 || ':' || Approve || ':' || SendToEdit FROM SAM_tAddDetl WHERE PURPOSE='AUTH' AND ID=@p0", AuthID("Tara Bose")))
+    End Sub
+
     <Fact> Public Sub AuthIdFillsTheStoredPersonOrIsRefused()
         Save("NC", OpenAccount(), Grid(Person("", "Gita Rao", "3 Hill Road")))
         Dim r() As String = Om().FnCallFrmUIEvent(Req(Blank, "DEP_tAuthoriseDetl.AuthID=" & AuthID("Gita Rao"), "TBLCONTROL.IfExists=Y"), "TXTAuthID", "TextChanged")
@@ -131,6 +136,21 @@ Public Class AuthoriseDetailsTests
         Assert.Equal({"-1", "P004", "Kiran Das:Y:Y"}, {r(0), Codes(r(1)).Single(), Signatories(acct)})
         Assert.Equal("N", Scalar("SELECT SendToEdit FROM DEP_tAcctAuthLnk WHERE AcctID=@p0", acct))
         Assert.Null(Tests.AcctLinkData.Queued(acct))
+    End Sub
+
+    <Fact> Public Sub AddressChangeWaitsForTheCheckerWithTheLinks()
+        Dim acct As String = OpenAccount()
+        Save("NC", acct, Grid(Person("", "Mira Sen", "1 Dock Road")))
+        Dim m As String = Om().FnFetchFrmDB(Keyed("M", acct, "evMnuId=AUTA"))(1)
+        Dim mc As String = Req(m, "evOprtnTag=MC", "TBLCONTROL.GrdAuthDet_GrdXml=" & Value(m, "TBLCONTROL.GrdAuthDet_GrdXml").Replace("1 Dock Road", "99 Harbour Road"))
+        Om().FnSetToDB(mc)
+        Assert.Equal("1 Dock Road:Y", Addresses("Mira Sen"))
+        Om().FnSetToDB(Req(m, "evOprtnTag=R", "evUsrId=CHECKER"))
+        Assert.Equal("1 Dock Road:Y", Addresses("Mira Sen"))
+        Om().FnSetToDB(mc)
+        Dim u As String = Om().FnFetchFrmDB(Keyed("U", acct, "evMnuId=AUTA", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.AcctLinkData.Queued(acct)))(1)
+        Om().FnSetToDB(Req(u, "evOprtnTag=A"))
+        Assert.Equal("99 Harbour Road:Y", Addresses("Mira Sen"))
     End Sub
 
     <Fact> Public Sub DraftIsSavedOpenedResavedAndConfirmed()

@@ -51,9 +51,9 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
             Return New String() {"-1", strErr, If(blnAppr, "Y", "N")}
         End Function
 
-        ''' <summary>A change may be made while the receipt still belongs to the account: "-1"; else "0" with (1) the message V407.</summary>
+        ''' <summary>A change may be made while the receipt still belongs to the account the stored cancellation names: "-1"; else "0" with (1) the message V407.</summary>
         Public Function FuncupdateCancel(ByVal strKey As String, ByVal strBrID As String, ByVal strAcctID As String, ByVal strReceiptNo As String, ByVal strChqNo As String) As String()
-            If FnChkrcpvald(strKey, "", strBrID, strAcctID, strReceiptNo, strChqNo)(0) = "-1" Then Return New String() {"-1", clsXMLMessage.EmptyMessages, ""}
+            If objTxn.FnExecScalar(strKey, "SELECT 1 FROM DEP_tInstrCancDetl c JOIN DEP_tRcptDetl r ON r.BrID=c.BrID AND r.PrdID=c.PrdID AND r.AcctID=c.AcctID AND r.RcptNo=c.ReceiptNo WHERE c.BrID=@p0 AND c.ReceiptNo=@p1", strBrID, strReceiptNo) IsNot Nothing Then Return New String() {"-1", clsXMLMessage.EmptyMessages, ""}
             Return New String() {"0", objXml.FuncAppendMessage(clsXMLMessage.EmptyMessages, "V407", "VALIDATION", objManip.FNReadResource("V407")), ""}
         End Function
 

@@ -80,6 +80,14 @@ Public Class CertCancelTests
         Assert.Equal({"0", "P019"}, {v(0), Codes(v(1)).Single()})
     End Sub
 
+    <Fact> Public Sub ModifyFromTheReplyWithNoAccountChecksTheStoredOne()
+        Dim x As String = Receipt()
+        Save(x, "evOprtnTag=NC")
+        Dim m As String = Om().FnFetchFrmDB(Req(x, "evOprtnTag=M", "TBLCONTROL.AcctID="))(1)
+        Dim r() As String = Save(m, "evOprtnTag=MC", "DEP_tInstrCancDetl.Reason=TORN")
+        Assert.Equal({"-1", "P001", "TORN"}, {r(0), Codes(r(1)).Single(), Stored("Reason", x)})
+    End Sub
+
     <Fact> Public Sub CheckerApprovesOnePendingCancellationAndRejectsAnother()
         Dim x As String = Receipt("evMnuId=CCNA")
         Assert.Equal("P006", Codes(Save(x, "evOprtnTag=NC")(1)).Single())

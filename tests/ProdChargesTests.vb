@@ -149,4 +149,8 @@ Public Class ProdChargesTests
         Assert.DoesNotContain("0-1000", xml)
         Assert.Contains("<ChrgID>CLOSE</ChrgID>", New OM_ProdCharges().FnRtnListItem("ChrgID", Page("L1")))
     End Sub
+
+    <Fact> Public Sub SlabListIsEmptyBeforeAnySlabIsDefined()
+        Assert.DoesNotContain("SlabID", New OM_ProdCharges().FnRtnListItem("Amount", Page("L1")))
+    End Sub
 End Class

@@ -1042,7 +1042,7 @@ Public Class OM_ProdCharges
             If purpose = "Amount" Or purpose = "Duration" Or purpose = "Percentage" Then
 
 
-                If IsDBNull(dsparamset.Tables("TBLCONTROL").Rows(0).Item("SlabDet")) Then
+                If IsDBNull(dsparamset.Tables("TBLCONTROL").Rows(0).Item("SlabDet")) OrElse dsparamset.Tables("TBLCONTROL").Rows(0).Item("SlabDet") = "" Then
                     Return objthedll.FnDSToXML(dsobj)
                 Else
 

@@ -257,6 +257,10 @@ Public Class OM_AuthoriseDetails
                                         ' carries one address set under purpose "AUTH".
                                         FnAssignAddsToDS(dsAddrs, "AUTH", dsGrdDtls.Tables(0).Rows(inti).Item("AuthID"), 1, dsadd.Tables(0).Rows(inti).Item("AuthAddress"), strDatetime, strCrtdBy, strmode)
                                         StrRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsAddrs), "N", "")
+                                        If StrRet(0) <> "-1" Then
+                                            StrLclRet(0) = StrRet(0)
+                                            Exit For
+                                        End If
 
                                     End If
                                 Next
@@ -362,13 +366,17 @@ Public Class OM_AuthoriseDetails
 
                         End If
                     End If
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" AndAlso strchkapp(0) <> "0" Then
                         If dsom.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") <> "" Then
                             For inti = 0 To dsadd.Tables(0).Rows.Count - 1
                                 If dsadd.Tables(0).Rows(inti).Item("AuthAddress") <> "" Then
                                     Dim dsAddrs As New DataSet
                                     FnAssignAddsToDS(dsAddrs, "AUTH", dsGrdDtls.Tables(0).Rows(inti).Item("AuthID"), 1, dsadd.Tables(0).Rows(inti).Item("AuthAddress"), strDatetime, strCrtdBy, strmode)
                                     StrRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsAddrs), "N", "")
+                                    If StrRet(0) <> "-1" Then
+                                        StrLclRet(0) = StrRet(0)
+                                        Exit For
+                                    End If
 
                                 End If
                             Next
@@ -437,6 +445,10 @@ Public Class OM_AuthoriseDetails
                                         Dim dsAddrs As New DataSet
                                         FnAssignAddsToDS(dsAddrs, "AUTH", dsGrdDtls.Tables(0).Rows(inti).Item("AuthID"), 1, dsadd.Tables(0).Rows(inti).Item("AuthAddress"), strDatetime, strCrtdBy, strmode)
                                         StrRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsAddrs), "Y", "")
+                                        If StrRet(0) <> "-1" Then
+                                            StrLclRet(0) = StrRet(0)
+                                            Exit For
+                                        End If
 
                                     End If
                                 Next
@@ -499,6 +511,10 @@ Public Class OM_AuthoriseDetails
                                         Dim dsAddrs As New DataSet
                                         FnAssignAddsToDS(dsAddrs, "AUTH", dsGrdDtls.Tables(0).Rows(inti).Item("AuthID"), 1, dsadd.Tables(0).Rows(inti).Item("AuthAddress"), strDatetime, strCrtdBy, strmode)
                                         StrRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsAddrs), "Y", "")
+                                        If StrRet(0) <> "-1" Then
+                                            StrLclRet(0) = StrRet(0)
+                                            Exit For
+                                        End If
 
                                     End If
                                 Next
@@ -539,6 +555,10 @@ Public Class OM_AuthoriseDetails
                                         Dim dsAddrs As New DataSet
                                         FnAssignAddsToDS(dsAddrs, "AUTH", dsGrdDtls.Tables(0).Rows(inti).Item("AuthID"), 1, dsadd.Tables(0).Rows(inti).Item("AuthAddress"), strDatetime, strCrtdBy, strmode)
                                         StrRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsAddrs), "Y", "")
+                                        If StrRet(0) <> "-1" Then
+                                            StrLclRet(0) = StrRet(0)
+                                            Exit For
+                                        End If
 
                                     End If
                                 Next
@@ -750,6 +770,9 @@ Public Class OM_AuthoriseDetails
                                 ' therefore skips removal of the pending record and rolls back the
                                 ' approval.
                                 StrLclRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsAddrs), "Y", "A")
+                                If StrLclRet(0) <> "-1" Then
+                                    Exit For
+                                End If
                             End If
                         Next
                     End If
@@ -993,6 +1016,8 @@ Public Class OM_AuthoriseDetails
                     ds.Tables("TBLCONTROL").Rows(0).Item("oprtnbr") = stroprbrid
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
+                Else
+                    StrLclRet(0) = "0"
                 End If
             ElseIf strmode = "U" Then
 
@@ -1162,6 +1187,8 @@ Public Class OM_AuthoriseDetails
                     Return StrLclRet
                 End If
             End If
+            StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+            Return StrLclRet
         Catch ex As Exception
             objtxn.FuncCloseConnection(struniqueid)
             Throw
@@ -1405,7 +1432,7 @@ Public Class OM_AuthoriseDetails
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal XMLStr As String, Optional ByVal blnAllowOverride As String = "false") As String()
         Try
-            strtxnflag = ""
+            strtxnflag = False
             dsby = New DataSet
             objxml.FuncGetXMLString(XMLStr, colnEntVar, ds, strerrmsg, _ScrXmlSchema)
             Dim RetVal As String
@@ -1588,9 +1615,9 @@ Public Class OM_AuthoriseDetails
                 FnAssignToDS(dsTmp, "CRTDDT", AccessdDt)
                 For inti = 0 To dsTmp.Tables(0).Rows.Count - 1
                     If dsTmp.Tables(0).Rows(inti).Item("STATUS") = "I" Then
-                        FnAssignToDS(dsTmp, "PURPOSE", Purp)
-                        FnAssignToDS(dsTmp, "ID", KeyFldID)
-                        FnAssignToDS(dsTmp, "SUBID", SubID)
+                        FnAssignToDSApp(dsTmp, "PURPOSE", Purp)
+                        FnAssignToDSApp(dsTmp, "ID", KeyFldID)
+                        FnAssignToDSApp(dsTmp, "SUBID", SubID)
 
 
                     End If

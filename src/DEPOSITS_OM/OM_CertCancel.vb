@@ -150,7 +150,7 @@ Namespace DEPOSITS_OM
                         FnAssignToDS(dsobj, "CrtdDt", strCrtdDt)
 
                         FnAssignToDS(dsobj, "CrtdBy", strCrtdBy)
-                        StrLclRet = objdal.FnsDEPINSCertCancel(struniqueid, strbrid, strPrdID, strAcctID, objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg), strNoApprovalReqd, allowoverride)
+                        StrLclRet = objdal.FnsDEPINSCertCancel(struniqueid, strbrid, strPrdID, strAcctID, objxml.FuncSetXMLString(colnEntVar, dsobj, strerrmsg), strNoApprovalReqd, allowoverride)
                         strerrmsg = StrLclRet(1)
                     Else
                         Dim strNoApprovalReqd As String = "N"
@@ -164,8 +164,10 @@ Namespace DEPOSITS_OM
 
                         If StrLclRet(0) = "-1" Then
                             StrLclRet = objdal.FnsDEPINSCertCancel(struniqueid, strbrid, strPrdID, strAcctID, objxml.FuncSetXMLString(colnEntVar, dsobj, strerrmsg), strNoApprovalReqd, allowoverride)
-                            strScrChangXML = objtll.FnDSToXML(ds)
-                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
+                            If StrLclRet(0) = "-1" Then
+                                strScrChangXML = objtll.FnDSToXML(ds)
+                                StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
+                            End If
                         Else
                             strerrmsg = StrLclRet(1)
 
@@ -177,13 +179,13 @@ Namespace DEPOSITS_OM
 
                     If StrLclRet(0) = "-1" Then
                         objtxn.FuncCommitTransaction(struniqueid)
+                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P006", "PROCESS", objtll.FNReadResource("P006", strLang, "MSG"), "")
                     Else
                         objtxn.FuncRollbackTransaction(struniqueid)
+                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
                     End If
                     objtxn.FuncCloseConnection(struniqueid)
-                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P006", "PROCESS", objtll.FNReadResource("P006", strLang, "MSG"), "")
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
                     Return StrLclRet
 
                 ElseIf strmode = "R" Then
@@ -191,9 +193,11 @@ Namespace DEPOSITS_OM
                     tranmode2 = objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadCommitted)
                     strtxnflag = "Y"
                     StrLclRet = objuna.FnReject(struniqueid, strscreen, strScrMnVal, stropbrid)
-                    Dim strisrejected As String = "R"
-                    Dim strhoauhriz As String = "Y"
-                    StrLclRet = objdal.FuncupdCertCancel(struniqueid, objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg), allowoverride, strisrejected, strhoauhriz)
+                    If StrLclRet(0) = "-1" Then
+                        Dim strisrejected As String = "R"
+                        Dim strhoauhriz As String = "Y"
+                        StrLclRet = objdal.FuncupdCertCancel(struniqueid, objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg), allowoverride, strisrejected, strhoauhriz)
+                    End If
                     If StrLclRet(0) = "-1" Then
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objtll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = strerrmsg
@@ -223,7 +227,7 @@ Namespace DEPOSITS_OM
                         If StrLclRet(0) = "0" Then
                             strerrmsg = StrLclRet(1)
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                            StrLclRet(0) = "-1"
+                            StrLclRet(0) = "0"
                             Return StrLclRet
 
                         End If
@@ -327,7 +331,7 @@ Namespace DEPOSITS_OM
                             Dim strhoauhriz As String = "Y"
                             StrLclRet = objdal.FuncupdCertCancel(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsfldlvl, strerrmsg), allowoverride, strsendtoedit, strhoauhriz)
                             If StrLclRet(0) = "-1" Then
-                                objuna.FnDeleteUnAuth(struniqueid, strscreen, strScrMnVal, stropbrid)
+                                StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strscreen, strScrMnVal, stropbrid)
                             End If
                             If StrLclRet(0) = "-1" Then
                                 strMsgID = "P003"
@@ -497,7 +501,9 @@ Namespace DEPOSITS_OM
                         dssel.Tables.Add(dt1)
 
                     Else
-                        StrLclRet(0) = "-1"
+                        strerrmsg = StrLclRet(1)
+                        StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                        Return StrLclRet
                     End If
 
                     objsys.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, stropbrid, "Y", "N")
@@ -513,6 +519,8 @@ Namespace DEPOSITS_OM
                     Return StrLclRet
 
                 End If
+                StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                Return StrLclRet
             Catch ex As Exception
                 Throw
             Finally

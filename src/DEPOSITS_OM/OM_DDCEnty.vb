@@ -787,6 +787,8 @@ Namespace DEPOSITS_OM
                     ElseIf StrColns(0) = "5" Then
                         StrmsgID = "P008"
                         StrColns(0) = "-1"
+                    Else
+                        StrmsgID = "Err014"
                     End If
                 End With
                 ' The message is appended on failure as well as on success.

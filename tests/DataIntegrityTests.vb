@@ -46,7 +46,7 @@ Public Class DataIntegrityTests
     End Sub
 
     <Fact> Public Sub DeleteAndUiEventAnswerAsWrittenAndListGivesProductTypes()
-        Assert.Equal({Nothing, Blank}, New OM_DataIntegrity().FnDeleteFrmDB(Blank).Take(2).ToArray())
+        Assert.Equal({"-1", Blank}, New OM_DataIntegrity().FnDeleteFrmDB(Blank).Take(2).ToArray())
         Assert.StartsWith("<NewDataSet><EVENTVAR />", New OM_DataIntegrity().FnCallFrmUIEvent(Blank, "TXTAsOnDate", "TextChanged")(1))
         Assert.Contains("<PrdType>DEP</PrdType>", New OM_DataIntegrity().FnRtnListItem("DIPrdType", Blank))
     End Sub

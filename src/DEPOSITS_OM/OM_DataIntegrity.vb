@@ -195,7 +195,7 @@ Public Class OM_DataIntegrity
             Dim StrDelRes(2) As String
             Dim StrFnFetchRes(2) As String
 
-            StrFnFetchRes(1) = "-1"
+            StrFnFetchRes(0) = "-1"
             StrFnFetchRes(1) = XMLStr
 
             Return StrFnFetchRes

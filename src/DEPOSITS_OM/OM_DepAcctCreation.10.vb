@@ -106,7 +106,7 @@ Partial Public Class OM_DepAcctCreation
                                 dsOM.Tables("TBLCONTROL").Rows(0).Item("MatReq") = DS1.Tables(0).Rows(0)("IsMaturityReq")
                             End If
                             'To set the 'Hide' property in DdlSettlemt dropdown
-                            If strgroupID = "NOSB" Then
+                            If strgroupID = "SB" Or strgroupID = "NOSB" Then
                                 If strgroupID = "SB" Then
                                     dsOM.Tables("TBLCONTROL").Rows(0).Item("HdnSettlemt") = "N"
                                 Else

@@ -219,7 +219,7 @@ Partial Public Class OM_DepAcctCreation
                     FieldValue = Ds.Tables(i).Rows(0).Item(FieldName)
                     ' Blank or whitespace values become the literal text "Null", so a report
                     ' parameter reads "Name=Null" rather than "Name=".
-                    If Len(Trim(FieldValue)) = 0 Then FieldValue = "Null"
+                    If IsDBNull(FieldValue) OrElse Len(Trim(FieldValue)) = 0 Then FieldValue = "Null"
                     Return FieldValue 'Bug No :Mfz00000740'
                 End If
             Next

@@ -426,7 +426,6 @@ Namespace DEPOSITS_OM
                         Return ResultStr
                     End If
                     ResultStr = objBL.FnGuardIDValdn(strUnqID, XMLStr)
-                    ResultStr(0) = "-1"
                     If ResultStr(0) = -1 Then
                         ' MemLName is filled from the guardian's customer record. When that lookup
                         ' does not return "-1", MemLName is left unchanged.
@@ -620,7 +619,7 @@ Namespace DEPOSITS_OM
                     ' The script is stored escaped in evOMSplValue. On the client it opens the
                     ' parameter popup with HDNparam's value and writes the popup's result back
                     ' into HDNparam.
-                    strSplValue = "&lt;script language='javascript'&gt;var objAdd=new Object(); var argobject=new Object();argobject.stroprtntag= ' + strmode + ' ; argobject.str=document.getElementById('HDNparam').value; argobject.param='A'; objAdd=window.showModalDialog('/Includes/IntParam.aspx',argobject, 'dialogHeight:515px; dialogWidth:415px; edge:Sunken;directories=no;center: Yes;help: no;scrollbars=no; resizable: No; status: no;toolbar=no;menubar=no;location=no; modal=yes;titlebar=no;',function(objAdd) {document.getElementById('HDNparam').value=objAdd.str;});&lt;/script&gt;"
+                    strSplValue = "&lt;script language='javascript'&gt;var objAdd=new Object(); var argobject=new Object();argobject.stroprtntag= '" & strOPRTN & "' ; argobject.str=document.getElementById('HDNparam').value; argobject.param='A'; objAdd=window.showModalDialog('/Includes/IntParam.aspx',argobject, 'dialogHeight:515px; dialogWidth:415px; edge:Sunken;directories=no;center: Yes;help: no;scrollbars=no; resizable: No; status: no;toolbar=no;menubar=no;location=no; modal=yes;titlebar=no;',function(objAdd) {document.getElementById('HDNparam').value=objAdd.str;});&lt;/script&gt;"
                     objBSyGen.FnChngEntColValues(ColnEntVar, "evOMSplValue", strSplValue)
                     ResultStr(0) = "-1"
 

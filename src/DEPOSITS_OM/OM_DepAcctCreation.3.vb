@@ -72,10 +72,6 @@ Partial Public Class OM_DepAcctCreation
             dsOM.Tables("DEP_tDepAcctMst").Rows(0)("PrdID") = objTTDepr.FnXMLToDS(strprdarr(1), "").Tables(0).Rows(0)("PrdID")
             strprid = dsOM.Tables("DEP_tDepAcctMst").Rows(0)("PrdID") 'getting the productid from the product call.''''
 
-            '*************grou logic ************
-            If strgroupID = "SB" Or strgroupID = "FD" Or strgroupID = "NOSB" Then
-                FnTaskGroup(dsOM, "CBOSplAcctType", "n", "y", "n", "y", "y", Nothing, True)
-            End If
             ''''************geting the group value *********
             dsgroup = New DataSet
             ' "-1" is the code this module treats as success. On any other code strgroupID keeps
@@ -84,6 +80,10 @@ Partial Public Class OM_DepAcctCreation
             If strgroup(0) = "-1" Then
                 dsgroup = objTTDepr.FnXMLToDS(strgroup(1), "")
                 strgroupID = dsgroup.Tables(0).Rows(0)("GroupID")
+            End If
+            '*************grou logic ************
+            If strgroupID = "SB" Or strgroupID = "FD" Or strgroupID = "NOSB" Then
+                FnTaskGroup(dsOM, "CBOSplAcctType", "n", "y", "n", "y", "y", Nothing, True)
             End If
 
             ' Only new FD and RD accounts get an effective date here. The FD and RD rate lookups

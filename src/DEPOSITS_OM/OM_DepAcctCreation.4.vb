@@ -689,7 +689,7 @@ Namespace DEPOSITS_OM
                             End If
                         End If
                     Else
-                        strReturn(0) = "-1"
+                        If strReturn(0) <> "0" Then strReturn(0) = "-1"
                     End If
                 ElseIf strOPRTN = "MC" Then
                     ''Load grid values 
@@ -933,8 +933,8 @@ Namespace DEPOSITS_OM
 
                                 dsOM.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") = objTTDepr.FnDSToXML(dsNomGrdDet)
                                 dsGrdCopy = dsAppGrdDet.Copy()
-                                If dsNomGrdDet.Tables(0).Columns.Contains("NomAddr") Then
-                                    dsNomGrdDet.Tables(0).Columns.Remove("NomAddr")
+                                If dsGrdCopy.Tables(0).Columns.Contains("NomAddr") Then
+                                    dsGrdCopy.Tables(0).Columns.Remove("NomAddr")
                                 End If
                                 dsOpr.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrdCopy)
 
@@ -990,7 +990,9 @@ Namespace DEPOSITS_OM
 
                     ''DEP address integration
                     objDAL.ScrXmlCaption = _XMLSchema
+                    Dim strPrevRet As String = strReturn(0)
                     strReturn = objDAL.FuncSetToDBDEP(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAppls), "N", strScrMVal, "A")
+                    If strPrevRet = "0" Then strReturn(0) = "0"
 
                     If strApprStatus(0) = "0" Then
 
@@ -1014,17 +1016,18 @@ Namespace DEPOSITS_OM
                             StrErrMsg = strTmpStr
                         End If
 
-                        ' The result is "0" if either the approval returned "0" or the
+                        ' The result is "0" if an earlier save step returned "0", the approval
+                        ' returned "0" or the
                         ' unauthorized update did not return "-1". For example, an approval result
                         ' of "-1" together with an unauthorized-update result of "0" still gives
                         ' "0".
-                        If strRetVal(0) = "0" Or strUnAuthDtls(0) <> "-1" Then
+                        If strReturn(0) = "0" Or strRetVal(0) = "0" Or strUnAuthDtls(0) <> "-1" Then
                             strReturn(0) = "0"
                         Else
                             strReturn(0) = "-1"
                         End If
                     Else
-                        strReturn(0) = "-1"
+                        If strReturn(0) <> "0" Then strReturn(0) = "-1"
                     End If
 
                 End If
@@ -1061,7 +1064,7 @@ Namespace DEPOSITS_OM
                         End If
                         'nominee address
 
-                        If dsOM.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") <> "" Then
+                        If dsOM.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") <> "" And strReturn(0) <> "0" Then
 
                             ''Load grid values 
                             dsCommonParam = New DataSet

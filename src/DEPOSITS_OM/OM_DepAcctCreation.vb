@@ -331,7 +331,6 @@ Partial Public Class OM_DepAcctCreation
                     strVald(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
                 End If
-                StrErrMsg = strVald(1)
                 strVald(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
             If strVald(0) = "-1" Then

@@ -118,12 +118,13 @@ Partial Public Class OM_DepInstLdgr
                                 ' TxnAmt 150.456, the payment rounds to 150.46, and a
                                 ' PrevPendingAmt of 200 drops to 49.54 with nothing taken from
                                 ' CurrPendingAmt. If the payment is larger, PrevPendingAmt is
-                                ' zeroed and the full payment is then compared with
+                                ' zeroed and the remainder is then compared with
                                 ' CurrPendingAmt.
                                 If dbl <= dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt") Then
                                     dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt") = Round(CDbl(dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt")), 2) - dbl
                                     dbl = 0
                                 Else
+                                    dbl = Round(dbl - Round(CDbl(dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt")), 2), 2)
                                     dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt") = 0
                                 End If
 
@@ -203,6 +204,7 @@ Partial Public Class OM_DepInstLdgr
                 End If
 
 
+                If dsOdAmt.Tables.Count <> 0 AndAlso dsOdAmt.Tables(0).Columns.Count <> 1 Then
                 For j = 0 To dsOdAmt.Tables("ApprRec").Rows.Count - 1
                     If dsOdAmt.Tables(0).Rows(j).Item("OverDueAmt") < 0 Then
                         dsOdAmt.Tables("ApprRec").Rows(j).Item("OverDueAmt") = 0
@@ -233,6 +235,7 @@ Partial Public Class OM_DepInstLdgr
                                 dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt") = Round(CDbl(dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt")), 2) - dbl
                                 dbl = 0
                             Else
+                                dbl = Round(dbl - Round(CDbl(dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt")), 2), 2)
                                 dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt") = 0
                             End If
 
@@ -272,6 +275,7 @@ Partial Public Class OM_DepInstLdgr
 
                     dsOdAmt.Tables("ApprRec").Rows(j).Item("PendAmt") = Round(CDbl(dsOdAmt.Tables("ApprRec").Rows(j).Item("CurrPendingAmt")), 2) + Round(CDbl(dsOdAmt.Tables("ApprRec").Rows(j).Item("PrevPendingAmt")), 2)
                 Next
+                End If
                 ' "-1" tells the caller the appropriation was stored in TBLCONTROL. A
                 ' single-column result instead clears both columns and returns its first cell.
                 ' With no tables or no rows the function ends without setting a return value, so

@@ -111,6 +111,7 @@ Partial Public Class OM_DepInstLdgr
                      strIFSC = dsCash.Tables("DEP_tInstLdgrHdr").Rows(0).Item("IFSC")
                      strAcctId = dsCash.Tables("DEP_tInstLdgrHdr").Rows(0).Item("AcctID")
                      AcctListStr = objDal.FunUpdIfsc(strUniqueID, strIFSC, strAcctId, strBankName, strBranchName)
+                     If AcctListStr(0) <> "-1" Then ListStr(0) = "0"
 
                   End If
                   ''End of added code for IFSC
@@ -279,7 +280,7 @@ Partial Public Class OM_DepInstLdgr
    ''' </summary>
    Private Function FnFetchForHDU(ByVal strXml As String) As String()
         Dim strResult(), strResultXNL() As String
-        Dim strResultTxnXML As String
+        Dim strResultTxnXML As String = "0"
         Dim dsCash As DataSet
         Dim strBusnDtlcl As String
         Dim intHdrCntlcl As Integer
@@ -358,7 +359,7 @@ Partial Public Class OM_DepInstLdgr
 
                                 ' "0" from FnGetTxnDetForEdit means the detail could not be built.
                                 ' Any other value is the detail XML and goes into BOXML.
-                                If strResultTxnXML <> "0" Then
+                                If strResultTxnXML <> "0" AndAlso strResultTxnXML <> "2" AndAlso strResultTxnXML <> "3" Then
                                     dsDep.Tables("TBLCONTROL").Rows(0).Item("BOXML") = strResultTxnXML
                                     strResult(0) = "-1"
                                 Else
@@ -371,6 +372,7 @@ Partial Public Class OM_DepInstLdgr
 
             Case "G"
                 strResult = objDraft.FnGetDraft(strUniqueID, strPKID)
+                If strResult(0) = "-1" AndAlso Not String.IsNullOrEmpty(strResult(1)) Then
                 ' The draft comes back with its markup escaped, once as &lt;/&gt; and once more as
                 ' &amp;lt;/&amp;gt;. Both forms are turned back into tags here so GetTagValue can
                 ' parse the text as XML. Other escapes such as a lone &amp; are left as they are.
@@ -393,6 +395,9 @@ Partial Public Class OM_DepInstLdgr
                 dsDep.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strPKID
                 If dsDep.Tables("TBLCONTROL").Columns.Contains("CusID") = True Then
                     dsDep.Tables("TBLCONTROL").Rows(0).Item("CusID") = GetTagValue(strResult(1), "CusID")
+                End If
+                Else
+                    strResult(0) = "0"
                 End If
         End Select
 

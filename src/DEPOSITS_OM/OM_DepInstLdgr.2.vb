@@ -131,6 +131,7 @@ Namespace DEPOSITS_OM
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", "Same Branch ID does not allow for ABB")
                             strResult(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                             strResult(0) = "0"
+                            objTxn.FuncCloseConnection(strUniqueID)
                             Return strResult
                         End If
                     End If

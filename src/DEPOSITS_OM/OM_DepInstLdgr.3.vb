@@ -70,7 +70,7 @@ Partial Public Class OM_DepInstLdgr
                 ' The overdraft amount is taken from the SB column only for an auto credit on
                 ' AOprtnID 320 with purpose "Auto". Otherwise it is 0, and that is the value later
                 ' written into OSAmt on an "MI" approval row.
-                If dsBOXml.Tables(0).Rows(0)("AutoCr") = "Y" And dsBOXml.Tables(0).Rows(0)("AOprtnID") = "320" And dsBOXml.Tables(0).Rows(0)("Purpose") = "Auto" Then
+                If dsBOXml.Tables.Count > 0 AndAlso (dsBOXml.Tables(0).Rows(0)("AutoCr") = "Y" And dsBOXml.Tables(0).Rows(0)("AOprtnID") = "320" And dsBOXml.Tables(0).Rows(0)("Purpose") = "Auto") Then
                     strOdAmt = dsBOXml.Tables(0).Rows(0)("SB")
                 Else
                     strOdAmt = 0
@@ -152,7 +152,7 @@ Partial Public Class OM_DepInstLdgr
                             ' Only the first ApprRec row is checked. When its GLHeadName is "MI",
                             ' OSAmt is overwritten. For example, SB = 1500 on an auto credit gives
                             ' OSAmt "1500", and any other entry gives "0".
-                            If dsOprDtls.Tables("ApprRec").Rows(0)("GLHeadName") = "MI" Then dsOprDtls.Tables("ApprRec").Rows(0)("OSAmt") = strOdAmt
+                            If dsOprDtls.Tables.Contains("ApprRec") AndAlso dsOprDtls.Tables("ApprRec").Rows(0)("GLHeadName") = "MI" Then dsOprDtls.Tables("ApprRec").Rows(0)("OSAmt") = strOdAmt
                             printXML = objTdll.FnDSToXML(dsOprDtls)
 
 
@@ -227,11 +227,13 @@ Partial Public Class OM_DepInstLdgr
                             ' report code.
                             strPrintXML(0) = "0"
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "Validation", objTdll.FNReadResource("V002", strLang, "MSG"), "")
+                            objTxn.FuncCloseConnection(strUniqueID)
                             strPrintXML(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                         End If
                     Else
                         strPrintXML(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V245", "Validation", objTdll.FNReadResource("V245", strLang, "MSG"), "")
+                        objTxn.FuncCloseConnection(strUniqueID)
                         strPrintXML(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                     End If
                 Else
@@ -239,6 +241,7 @@ Partial Public Class OM_DepInstLdgr
                     ' the end.
                     strPrintXML(0) = "0"
                     StrErrMsg = strPrintXML(1)
+                    objTxn.FuncCloseConnection(strUniqueID)
                 End If
             End If
             strPrintXML(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)

@@ -175,15 +175,14 @@ Partial Public Class OM_DepInstLdgr
                         ElseIf intSIRev <> 0 And dvApprRec.Table.DefaultView(intLoop8)("OptnTypeID") <> 1 And (dvApprRec.Table.DefaultView(intLoop8)("OverDueAmt") < 0 Or (dvApprRec.Table.DefaultView(intLoop8)("OSAmt") < 0 And dvApprRec.Table.DefaultView(intLoop8)("OptnTypeID") = 2)) Then
                             RowCurOprtn = DsXsInt.Tables(0).Rows(DsXsInt.Tables(0).Rows.Count - 1)
                             If dvApprRec.Table.DefaultView(intLoop8)("OptnTypeID") = 2 And dvApprRec.Table.DefaultView(intLoop8)("OSAmt") < 0 Then
-                                ' The negative amount is added without negating, so the total
-                                ' moves toward zero: a first amount of 125.46 plus an OSAmt of
-                                ' -20.00 leaves 105.46. The head column is overwritten with the
-                                ' negative value itself.
-                                RowCurOprtn("TxnAmount") = RowCurOprtn("TxnAmount") + Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OSAmt")), 2)
-                                RowCurOprtn(DsApp.Tables("ApprRec").Rows(intLoop1)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OSAmt")), 2)
+                                ' The negative amount is negated before it is added, so a first
+                                ' amount of 125.46 plus an OSAmt of -20.00 gives 145.46. The head
+                                ' column is set to the negated value.
+                                RowCurOprtn("TxnAmount") = RowCurOprtn("TxnAmount") + Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OSAmt")), 2) * -1
+                                RowCurOprtn(DsApp.Tables("ApprRec").Rows(intLoop1)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OSAmt")), 2) * -1
                             Else
-                                RowCurOprtn("TxnAmount") = RowCurOprtn("TxnAmount") + Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OverDueAmt")), 2)
-                                RowCurOprtn(DsApp.Tables("ApprRec").Rows(intLoop1)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OverDueAmt")), 2)
+                                RowCurOprtn("TxnAmount") = RowCurOprtn("TxnAmount") + Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OverDueAmt")), 2) * -1
+                                RowCurOprtn(DsApp.Tables("ApprRec").Rows(intLoop1)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(intLoop8)("OverDueAmt")), 2) * -1
 
                             End If
 

@@ -79,12 +79,12 @@ Namespace DEPOSITS_OM
                                 ' rounded to 2 places.
                                 DsApp.Tables(0).Rows(i).Item("OptnAmt") = (Math.Round(CDbl(DsApp.Tables(0).Rows(i).Item("OptnAmt")) + PenalAmt, 2))
                                 DsApp.Tables(0).Rows(i).Item("PendAmt") = (Math.Round(CDbl(DsApp.Tables(0).Rows(i).Item("PendAmt")) - PenalAmt, 2))
-                                If CDbl(DsApp.Tables(0).Rows(i).Item("CurrPendingAmt")) > PenalAmt Then
+                                If CDbl(DsApp.Tables(0).Rows(i).Item("CurrPendingAmt")) > Math.Max(PenalAmt - CDbl(DsApp.Tables(0).Rows(i).Item("PrevPendingAmt")), 0) Then
                                     ' This reads PrevPendingAmt before the step below lowers it,
                                     ' so the order of these two blocks matters. E.g. current 500,
                                     ' previous 200, penalty 300 gives current 400, then previous
                                     ' 0.
-                                    DsApp.Tables(0).Rows(i).Item("CurrPendingAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(i).Item("CurrPendingAmt")) - (PenalAmt - CDbl(DsApp.Tables(0).Rows(i).Item("PrevPendingAmt"))), 2)
+                                    DsApp.Tables(0).Rows(i).Item("CurrPendingAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(i).Item("CurrPendingAmt")) - Math.Max(PenalAmt - CDbl(DsApp.Tables(0).Rows(i).Item("PrevPendingAmt")), 0), 2)
                                 Else
                                     DsApp.Tables(0).Rows(i).Item("CurrPendingAmt") = 0
                                 End If

@@ -84,6 +84,8 @@ Namespace DEPOSITS_OM
                     dvApprop.Table.DefaultView.RowFilter = "AcctID='" & dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("AcctID") & "' and PrdID='" & dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("PrdID") & "' and BrID='" & dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("BrID") & "'"
                     If dvApprop.Table.DefaultView.Count = 0 And strArr(0) <> "0" Then
                         dsAppropTrans = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt(strUniqueID, dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("AcctID"), dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("PrdID"), dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("BrID"), dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("OprID"), strBusnDt, strBusnDt, strOprtnType), "")
+                        If dsAppropTrans.Tables.Count = 0 OrElse dsAppropTrans.Tables(0).Rows.Count = 0 Then Return Nothing
+                        If dsAppropTrans.Tables(0).Columns.Count = 1 Then Return dsAppropTrans.Tables(0).Rows(0).Item(0)
                         If tempAppXML = "" Then
                             tempAppXML = tempAppXML & objTdll.FnXMLInAttrFrmt(dsAppropTrans)
                         Else
@@ -146,11 +148,12 @@ Namespace DEPOSITS_OM
 
                                 strPenAmt = objDal.FnDEP_sGetPenalAmt(strUniqueID, strBrID, strPrdID, strAcctID, strBusnDt)
                                 If strPenAmt(0) = "-1" Then 'penalty amount applicable
-                                    ' The penalty amounts are written into dsAppropTrans in place.
-                                    ' The XML is then rebuilt with FnDSToXML, not with
+                                    ' The penalty amounts are written into the merged appropriation
+                                    ' set in place. The XML is then rebuilt with FnDSToXML, not with
                                     ' FnXMLInAttrFrmt.
-                                    Fn_DEP_sCalcPenalty(strUniqueID, dsDep, strPenAmt(1), dsAppropTrans)
-                                    tempAppXML = objTdll.FnDSToXML(dsAppropTrans)
+                                    dsActFetch = objTdll.FnXMLToDS(tempAppXML, "")
+                                    Fn_DEP_sCalcPenalty(strUniqueID, dsDep, strPenAmt(1), dsActFetch)
+                                    tempAppXML = objTdll.FnDSToXML(dsActFetch)
 
                                 End If
                             End If

@@ -180,6 +180,9 @@ Partial Public Class OM_DepInstLdgr
                         strRetVal(0) = "-1"
                         If StrVal(0) <> "0" Then
                             StrVal = objDal.FnUpdateUnauthTxn(strUniqueID, FnRtnXMLForApprvl)
+                            If StrVal(0) = "0" Then
+                                strRetVal(0) = "0"
+                            End If
                         End If
                         If StrVal(0) <> "0" Then
                             'UnAuth Depost Header and Posting 

@@ -329,12 +329,13 @@ Partial Public Class OM_DepInstLdgr
                         DsChrgAppr = FnAppendAdjChrgs(StrUnqID, DsChrg, IntCnt, Dview.Table.DefaultView.Item(0).Item("PrdID"), DsAppr)
                         ' ActualApp is overwritten on every pass, so only the XML from the last
                         ' charge remains.
-                        dsCus.Tables("TBLCONTROL").Rows(0)("ActualApp") = objTdll.FnDSToXML(DsChrgAppr)
+                        dsDep.Tables("TBLCONTROL").Rows(0)("ActualApp") = objTdll.FnDSToXML(DsChrgAppr)
                     Next
                 End If
             End If
 
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -382,8 +383,8 @@ Partial Public Class OM_DepInstLdgr
             Next
             Return DsPendAmt
         Catch Exp As Exception
-            ' On any error the function returns Nothing.
-            Exit Function
+            ' The exception is rethrown with its original stack trace.
+            Throw
         End Try
 
     End Function

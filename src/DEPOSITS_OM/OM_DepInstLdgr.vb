@@ -173,7 +173,7 @@ Namespace DEPOSITS_OM
             Try
                 ' This local hides the class field of the same name, so the product lookup below
                 ' never touches the field.
-                Dim dsDum As DataSet
+                Dim dsDum As New DataSet
                 dsDep = New DataSet
                 strTxnFlg = ""
                 objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, dsDep, StrErrMsg, XMLSchema)
@@ -202,7 +202,7 @@ Namespace DEPOSITS_OM
                                 dsDum = objTdll.FnXMLToDS(strResult(1))
                             End If
 
-                            If dsDep.Tables("DEP_tInstLdgrHdr").Columns.Contains("DDCID") Then
+                            If dsDep.Tables("DEP_tInstLdgrHdr").Columns.Contains("DDCID") AndAlso dsDum.Tables.Count <> 0 Then
                                 Dim strOPFeaturesResult(2) As String
                                 Dim dsOPFeatures As New DataSet
                                 strOPFeaturesResult = objDal.Fn_SAM_sSelIsDDCReq(strUniqueID, CStr(dsDum.Tables(0).Rows(0)("PrdID")))
@@ -234,6 +234,7 @@ Namespace DEPOSITS_OM
                                     Else
                                         FnTaskGroup(dsDep, "TXTDDCID", "n", "n", "n", "y", "y")
                                     End If
+                                    dsDep.Tables("TBLOMTASK").Rows.Add(dsDep.Tables("TBLOMTASK").NewRow())
                                 End If
                             End If
 
@@ -245,8 +246,8 @@ Namespace DEPOSITS_OM
                             dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("BrID") = strOprBrID
                             dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("CyID") = strCyID
                             ' With IsNewDataRow left False, this writes into the last TBLOMTASK
-                            ' row and replaces any instruction already there, such as the TXTDDCID
-                            ' one set above. Only focus to TXTAcctID is set; the other flags go
+                            ' row and replaces any instruction already there; the TXTDDCID one set
+                            ' above sits in an earlier row. Only focus to TXTAcctID is set; the other flags go
                             ' blank.
                             FnTaskGroup(dsDep, "TXTAcctID", Nothing, Nothing, Nothing, Nothing, Nothing, "TXTAcctID")
                             ' If the product lookup returned no tables, PrdID and AppropReq are

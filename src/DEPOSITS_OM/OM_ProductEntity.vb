@@ -368,7 +368,7 @@ Namespace DEPOSITS_OM
                     If StrLclRet(0) = "0" Then
                         strerrmsg = StrLclRet(1)
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = "0"
                         Return StrLclRet
                     End If
 
@@ -608,7 +608,7 @@ Namespace DEPOSITS_OM
                         ' The queue entry is removed only after the master and the interest
                         ' parameters are both saved, and in the same transaction.
                         If StrLclRet(0) = "-1" Then
-                            objuna.FnDeleteUnAuth(struniqueid, strscreen, strScrMnVal, stroprbrid)
+                            StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strscreen, strScrMnVal, stroprbrid)
                         End If
                         If StrLclRet(0) = "-1" Then
                             strMsgID = "P003"
@@ -796,6 +796,15 @@ Namespace DEPOSITS_OM
 
 
                             dssel.Tables.Add("TBLCONTROL")
+                            ' TBLCONTROL gets two rows, and only row 0 carries intparam and
+                            ' OprnBranch. The columns are added after the rows, so both rows
+                            ' start with DBNull in them.
+                            Dim row As DataRow = dssel.Tables("TBLCONTROL").NewRow()
+                            Dim row1 As DataRow = dssel.Tables("TBLCONTROL").NewRow()
+                            dssel.Tables("TBLCONTROL").Rows.Add(row)
+                            dssel.Tables("TBLCONTROL").Rows.Add(row1)
+                            dssel.Tables("TBLCONTROL").Columns.Add("intparam", Type.GetType("System.String"))
+                            dssel.Tables("TBLCONTROL").Columns.Add("OprnBranch", Type.GetType("System.String"))
 
                             strparam = ObjInt.FnGetPrdIntParam(struniqueid, strScrMnVal, "", "")
                             If strparam(0) = "-1" Then
@@ -901,15 +910,6 @@ Namespace DEPOSITS_OM
                                 End If
 
                                 strIntParamXml = objtll.FnXMLInEltFrmt(dsPrdDtl)
-                                ' TBLCONTROL gets two rows, and only row 0 carries intparam and
-                                ' OprnBranch. The columns are added after the rows, so both rows
-                                ' start with DBNull in them.
-                                Dim row As DataRow = dssel.Tables("TBLCONTROL").NewRow()
-                                Dim row1 As DataRow = dssel.Tables("TBLCONTROL").NewRow()
-                                dssel.Tables("TBLCONTROL").Rows.Add(row)
-                                dssel.Tables("TBLCONTROL").Rows.Add(row1)
-                                dssel.Tables("TBLCONTROL").Columns.Add("intparam", Type.GetType("System.String"))
-                                dssel.Tables("TBLCONTROL").Columns.Add("OprnBranch", Type.GetType("System.String"))
                                 dssel.Tables("TBLCONTROL").Rows(0)("intparam") = strIntParamXml
                             End If
 

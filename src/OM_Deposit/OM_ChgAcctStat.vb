@@ -211,7 +211,9 @@ Public Class OM_ChgAcctStat
                     End If
                     ' This point is reached only when the pending screen had no rows, or when the
                     ' queue lookup returned "6".
-                    StrErrMsg = StrLclRet(1)
+                    If Not strout(0) = "6" Then
+                        StrErrMsg = StrLclRet(1)
+                    End If
                     strout(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsnameval, StrErrMsg)
                     FnFetchFrmDB = strout
                     Exit Function
@@ -431,6 +433,9 @@ Public Class OM_ChgAcctStat
                                 StrLclRet = objbr.FnBrValidation(strMnuID, strscreenxml, strOPRTN, strUnqID, strLang, False, "", "", "", "", "")
                                 If StrLclRet(0) = -1 Then
                                     StrLclRet = objuna.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
+                                    If Not StrLclRet(0) = "-1" Then
+                                        ivalid_flag = "0"
+                                    End If
                                 Else
                                     If Not StrLclRet(0) = "-1" Then
                                         ivalid_flag = "0"
@@ -453,6 +458,7 @@ Public Class OM_ChgAcctStat
                         End If
                     Else
                         StrErrMsg = strUnAuth(1)
+                        ivalid_flag = "0"
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     StrLclRet(0) = ivalid_flag
@@ -518,6 +524,7 @@ Public Class OM_ChgAcctStat
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strMsgnum, "PROCESS", objTheDll.FNReadResource(strMsgnum, "en-US", "MSG"), "")
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID) : TxnFlag = False
+                        StrLclRet(0) = "0"
                         If Not StrLclRet(1) = "" Then
                             StrErrMsg = StrLclRet(1)
                         End If
@@ -531,6 +538,7 @@ Public Class OM_ChgAcctStat
                     intLvlNo = 0
                     objDATxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.dataReadCommitted) : TxnFlag = True
                     StrLclRet = objuna.FnReject(strUnqID, strMnuID, strScrMVal, stropbrid)
+                    Dim strRejRet As String() = StrLclRet
 
                     ds = objTheDll.FnXMLToDS(strscreenxml, "")
                     strXML = objTheDll.FnDSToXML(ds)
@@ -538,6 +546,10 @@ Public Class OM_ChgAcctStat
                     ' failure this block does neither commit nor rollback, and the Finally block
                     ' rolls the transaction back.
                     StrLclRet = objdal.FnUpdchgAcctStat(strMnuID, strUnqID, strXML, strDtTime, strUsrID, strrecstat, intLvlNo, strOPRTN, strLang)
+                    If Not strRejRet(0) = "-1" Then
+                        StrErrMsg = strRejRet(1)
+                        StrLclRet = strRejRet
+                    End If
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objTheDll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrLclRet(1) = StrErrMsg
@@ -643,6 +655,7 @@ Public Class OM_ChgAcctStat
                         Call objDATxn.FuncCommitTransaction(strUnqID) : TxnFlag = False
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID) : TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
             End Select

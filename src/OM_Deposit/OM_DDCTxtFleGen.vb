@@ -64,7 +64,7 @@ Public Class OM_DDCTxtFleGen
         Dim StrparamMsg As String
         Dim StrFolder As String
         Dim strFile As String
-        Dim SW1 As StreamWriter
+        Dim SW1 As StreamWriter = Nothing
         Try
             ' Reads DDDCNo, BrID and DDCNo from the first entity row. strScrMVal joins branch and
             ' number, so BrID "101" and DDCNo "55" give "101|55". OprBrID is replaced by the
@@ -104,10 +104,10 @@ Public Class OM_DDCTxtFleGen
                             If System.IO.Directory.Exists(temp) = True Then
                                 temp = ChkFilePath(temp)
                             Else
-                                ' A missing base folder returns status "-1" with the V136 text
+                                ' A missing base folder returns status "0" with the V136 text
                                 ' under code P036. The flag is still "Y", so the insert is rolled
                                 ' back.
-                                StrSucessMsg = objTDll.FNReadResource("V136", strLang, "MSG") : StrErrmsg = objXMLMsg.FuncAppendMessage(StrErrmsg, "P036", "PROCESS", StrSucessMsg) : StrLclRet(1) = StrErrmsg : StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrmsg) : Return StrLclRet
+                                StrSucessMsg = objTDll.FNReadResource("V136", strLang, "MSG") : StrErrmsg = objXMLMsg.FuncAppendMessage(StrErrmsg, "P036", "PROCESS", StrSucessMsg) : StrLclRet(1) = StrErrmsg : StrLclRet(0) = "0" : StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrmsg) : Return StrLclRet
                             End If
                             ' The path goes only into the returned screen XML, since the insert
                             ' has already run.
@@ -116,7 +116,12 @@ Public Class OM_DDCTxtFleGen
                                 ' With impersonation, the logon wraps only the file creation and
                                 ' write. The False argument overwrites any existing file of the
                                 ' same name.
-                                sam.Logon(THEMEPROCBS.Global_asax.MachineName) : SW1 = New StreamWriter(StrFolder, False) : SW1.Write(ds.GetXml()) : sam.Logoff()
+                                sam.Logon(THEMEPROCBS.Global_asax.MachineName)
+                                Try
+                                    SW1 = New StreamWriter(StrFolder, False) : SW1.Write(ds.GetXml())
+                                Finally
+                                    sam.Logoff()
+                                End Try
                             Else
                                 SW1 = New StreamWriter(StrFolder, False) : SW1.Write(ds.GetXml())
                             End If
@@ -142,6 +147,7 @@ Public Class OM_DDCTxtFleGen
             ' already set the flag to "N".
             If strtxnflag = "Y" Then objDATxn.FuncRollbackTransaction(strUnqID)
             objDATxn.FuncCloseConnection(strUnqID)
+            If SW1 IsNot Nothing Then SW1.Close()
         End Try
     End Function
 

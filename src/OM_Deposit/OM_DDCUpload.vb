@@ -88,6 +88,7 @@ Public Class OM_DDCUpload
             ' validation stopped before the upload ran.
             StrFTPRet = New String(2) {}
             StrResult = "-1"
+            StrApprove = ""
             FnAssgnEvToStr(strXml, ColnEntVar, Ds)
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, DsRtn, StrErrMsg, ScrXmlSchema)
             StrBrID = DsRtn.Tables(0).Rows(0)("BrID")
@@ -199,7 +200,7 @@ Public Class OM_DDCUpload
                         End If
                         ' Deleting the draft is part of the same transaction, so a failed delete
                         ' fails the whole save.
-                        If strOPRTN = "GC" Then
+                        If strOPRTN = "GC" AndAlso StrFTPRet(0) = "-1" Then
                             StrRet = objdraft.FnDeleteDraft(strUnqID, strPKID)
                             If StrRet(0) <> "-1" Then
                                 StrResult = "0"
@@ -209,7 +210,7 @@ Public Class OM_DDCUpload
                         ' Rows are queued for posting only when every earlier step succeeded.
                         ' Codes "0" and "1" from the insert are separate validation failures with
                         ' their own messages.
-                        If StrResult = "-1" Then
+                        If StrResult = "-1" AndAlso StrFTPRet(0) = "-1" Then
 
                             ' Insert In the to the Table Dep_tDDCUpLoad_Dtl for Posting
                             fs = New FileInfo(StrFileName)
@@ -272,7 +273,9 @@ Public Class OM_DDCUpload
                         End If
                     Else
                         StrTaskNm = StrFTPRet(1)
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrTaskNm, "VALIDATION", objTDll.FNReadResource(StrTaskNm, strlang, "MSG"))
+                        If StrTaskNm IsNot Nothing Then
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrTaskNm, "VALIDATION", objTDll.FNReadResource(StrTaskNm, strlang, "MSG"))
+                        End If
                         StrRet(0) = "0"
                     End If
 
@@ -327,6 +330,10 @@ Public Class OM_DDCUpload
                                 If StrUnRet(0) = "0" Then
                                     strTASKNAME = "Y"
                                     StrHist = "N"
+                                    DsBy = DsRtn.Copy
+                                    FnAssignToDS(DsBy, "LSTMODDT", strCrtdDtTime, "Dep_tDDCUpLoad")
+                                    FnAssignToDS(DsBy, "LSTMODBY", strCrtdBy, "Dep_tDDCUpLoad")
+                                    strScrChangXML = objTDll.FnDSToXML(DsBy)
                                     strLclRet = objDAL.Fn_DEP_sInsDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsBy, StrErrMsg), StrHist, AllowOverride, strOPRTN)
                                     If strLclRet(0) <> "-1" Then
                                         StrResult = "0"
@@ -349,7 +356,7 @@ Public Class OM_DDCUpload
                                 End If
                             End If
                         End If
-                        If StrResult = "-1" Then
+                        If StrResult = "-1" AndAlso StrFTPRet(0) = "-1" Then
                             ' Insert In the to the Table Dep_tDDCUpLoad_Dtl for Posting
                             fs = New FileInfo(StrFileName)
                             StrFileName = FnBrFilePath(ConfigurationSettings.AppSettings.Get("FTPDBFilePath"), fs.Name)
@@ -490,7 +497,7 @@ Public Class OM_DDCUpload
                             StrRet(0) = "-1"
                         Else
                             strMsg = "E001"
-                            StrRet(1) = "-1"
+                            StrRet(0) = "0"
                         End If
 
                     ElseIf StrTask(0) = "2" Then 'In BR  
@@ -525,7 +532,7 @@ Public Class OM_DDCUpload
 
                         objTxn.FuncRollbackTransaction(strUnqID)
                         strtxnflag = "N"
-                        StrRet(1) = "0"
+                        StrRet(0) = "0"
 
                     End If
 

@@ -460,10 +460,12 @@ Namespace OM_Deposits
 
                             Else
                                 StrRet(0) = "0"
+                                StrTrnsStrStatus = "0"
                                 strErrMsg = StrRet(1)
                             End If
                         Else
                             StrRet(0) = "0"
+                            StrTrnsStrStatus = "0"
                             strErrMsg = StrRet(1)
 
                         End If
@@ -488,6 +490,7 @@ Namespace OM_Deposits
 
 
                         strArrUnAuth = objuna.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
+                        StrLclRet = New String(2) {"0", "", ""}
 
                         ' "1" means the backend approved the pending entry. Its first column holds
                         ' the pending record XML, and every later column is copied onto that

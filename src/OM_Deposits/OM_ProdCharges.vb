@@ -613,6 +613,7 @@ Public Class OM_ProdCharges
                         'Transaction rollback in case of any failure
                         objDATxn.FuncRollbackTransaction(strunqid)
                         StrRet(0) = "0"
+                        StrLclRet(0) = "0"
                         TxnFlag = False
                     End If
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -996,6 +997,7 @@ Public Class OM_ProdCharges
                         TxnFlag = False
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
             End Select

@@ -797,7 +797,8 @@ Public Class OM_AuthoriseDetails
                     strMsgID = "V040"
                 ElseIf StrLclRet(0) = "5" Then
                     strMsgID = "P008"
-
+                Else
+                    strMsgID = "E001"
 
                 End If
                 strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, "en-US", "MSG"), "")

@@ -352,7 +352,8 @@ Namespace DEPOSITS_OM
                         ElseIf StrLclRet(0) = "5" Then
                             strMsgID = "P008"
                             StrLclRet(0) = "-1"
-
+                        Else
+                            strMsgID = "Err014"
                         End If
 
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, strLang, "MSG"), "")

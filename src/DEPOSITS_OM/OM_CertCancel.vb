@@ -114,7 +114,7 @@ Namespace DEPOSITS_OM
                     If StrLclRet(0) = "-1" Then
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V340", "VALIDATION", objtll.FNReadResource("V340", strLang, "MSG"), "")
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = "0"
                         Return StrLclRet
                     ElseIf StrLclRet(0) = "0" Then
                         StrLclRet(0) = "0"

@@ -779,7 +779,7 @@ Public Class OM_AuthoriseDetails
                     If StrLclRet(0) = "-1" Then
                         ' The pending record is removed only after the link and addresses are
                         ' written, on the same transaction key.
-                        objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
+                        StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
                     End If
                     If StrLclRet(0) = "-1" Then
                         strMsgID = "P003"

@@ -112,6 +112,16 @@ Public Class AuthoriseDetailsTests
         Assert.Equal({True, True, True}, {h.Contains("""Ravi Patel"""), h.Contains("Omar Khan"), h.Contains("9 Park Road")})
     End Sub
 
+    <Fact> Public Sub DirectModificationAddsAPersonWithTwoAddressLines()
+        Dim acct As String = OpenAccount()
+        Save("NC", acct, Grid(Person("", "Anil Joshi")))
+        Dim m As String = Om().FnFetchFrmDB(Keyed("M", acct))(1)
+        Dim two As String = Person("", "Rina Joshi", "2 Lake Road").Replace(" /&gt;&lt;/", " /&gt;&lt;ITEMDET AddTypeID='OFF' Addr1='8 Fort Street' City='Pune' STATUS='I' /&gt;&lt;/")
+        Dim r() As String = Om().FnSetToDB(Req(m, "evOprtnTag=MC", "TBLCONTROL.GrdAuthDet_GrdXml=" & Value(m, "TBLCONTROL.GrdAuthDet_GrdXml").Replace("</Newdataset>", "<ITEMDET " & two & " /></Newdataset>")))
+        Assert.Equal({"-1", "P001", "2 Lake Road:Y 8 Fort Street:Y"}, {r(0), Codes(r(1)).Last(), Addresses("Rina Joshi")})
+        Assert.Equal("0", Om().FnFetchFrmDB(Keyed("G", acct, "TBLCONTROLDEF.HDU_PK_ID=999"))(0))
+    End Sub
+
     <Fact> Public Sub PendingSignatoriesWinOnModifyAndCheckerApprovesThem()
         Dim acct As String = OpenAccount()
         Save("NC", acct, Grid(Person("", "Asha Menon", "4 Ring Road")), "evMnuId=AUTA")

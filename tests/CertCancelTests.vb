@@ -64,6 +64,16 @@ Public Class CertCancelTests
         Assert.Equal("V001", Codes(Om().FnFetchFrmDB(Req(x, "evOprtnTag=N", "DEP_tInstrCancDetl.ReceiptNo="))(1)).Single())
     End Sub
 
+    <Fact> Public Sub RefusalsAndMissingEntriesAnswerFailure()
+        Dim x As String = Receipt()
+        Dim r() As String = Save(x, "evOprtnTag=MC")
+        Assert.Equal({"0", "V407"}, {r(0), Codes(r(1)).Single()})
+        Save(x, "evOprtnTag=NC")
+        r = Save(x, "evOprtnTag=NC")
+        Assert.Equal({"0", "V340"}, {r(0), Codes(r(1)).Single()})
+        Assert.Equal({"0", "0"}, {"G", "H"}.Select(Function(t) Om().FnFetchFrmDB(Req(x, "evOprtnTag=" & t, "TBLCONTROLDEF.HDU_PK_ID=999"))(0)))
+    End Sub
+
     <Fact> Public Sub ModifyAndViewGiveTheCancellationAndADirectChangeKeepsHistory()
         Dim x As String = Receipt()
         Save(x, "evOprtnTag=NC")

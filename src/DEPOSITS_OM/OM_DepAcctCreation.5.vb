@@ -305,9 +305,9 @@ Partial Public Class OM_DepAcctCreation
                         End If
 
                         If strOPRTN <> "V" Then
-                            ' Outside view mode only NOSB sets HdnSettlemt, and always to "Y".
+                            ' Outside view mode SB sets HdnSettlemt to "N" and NOSB to "Y".
                             ' Other groups keep the request value.
-                            If strgroupID = "NOSB" Then
+                            If strgroupID = "SB" Or strgroupID = "NOSB" Then
                                 If strgroupID = "SB" Then
                                     dsOM.Tables("TBLCONTROL").Rows(0)("HdnSettlemt") = "N"
                                 Else
@@ -574,7 +574,7 @@ Partial Public Class OM_DepAcctCreation
                             End If
 
                             If strOPRTN <> "V" Then
-                                If strgroupID = "NOSB" Then
+                                If strgroupID = "SB" Or strgroupID = "NOSB" Then
                                     If strgroupID = "SB" Then
                                         dsOM.Tables("TBLCONTROL").Rows(0)("HdnSettlemt") = "N"
                                     Else

@@ -84,6 +84,7 @@ Public Class DepAcctCreationTests
         Assert.Equal("BR7", Value(r(1), "DEP_tDepAcctMst.AcctBrID"))
         Assert.Equal("2026-12-15", Value(r(1), "DEP_tDepAcctMst.DepEffDt"))
         Assert.Equal("INR", Value(r(1), "DEP_tDepAcctMst.AcctCyID"))
+        Assert.Contains("<CTLID>CBOSplAcctType</CTLID>", r(1))
     End Sub
 
     <Fact> Public Sub NewAccountGetsNextNumberChargesAndSlabRate()
@@ -179,6 +180,7 @@ Public Class DepAcctCreationTests
         Dim m As String = Om().FnFetchFrmDB(Keyed("M", acct, "evMnuId=DEPFDA"))(1)
         Assert.Equal("P001", Codes(Om().FnSetToDB(Req(m, "evOprtnTag=MC", "DEP_tDepAcctMst.DepAmt=30000"), False)(1)).Last())
         Assert.Equal({"10000", "Y"}, {Stored("DepAmt", acct), Stored("SendToEdit", acct)})
+        Assert.Equal("Y", Scalar("SELECT SendToEdit FROM SAM_tAddDetl WHERE PURPOSE='NOM' AND ID=@p0", Stored("NominID", acct, "DEP_tAcctNominLnk")))
         Assert.Equal("30000", Value(Om().FnFetchFrmDB(Keyed("M", acct, "evMnuId=DEPFDA"))(1), "DEP_tDepAcctMst.DepAmt"))
         Dim r() As String = Om().FnSetToDB(Keyed("R", acct, "evMnuId=DEPFDA", "evUsrId=CHECKER"), False)
         Assert.Equal({"-1", "P004"}, {r(0), Codes(r(1)).Single()})
@@ -270,6 +272,15 @@ Public Class DepAcctCreationTests
     <Fact> Public Sub GuardianIdFillsTheName()
         Dim r() As String = Om().FnCallFrmUIEvent(Req(Blank, "DEP_tAcctGuardLnk.GuardBrID=BR1", "DEP_tAcctGuardLnk.GuardID_DEP_tAcctGuardLnk=C200"), "TXTGuardID_DEP_tAcctGuardLnk", "TextChanged")
         Assert.Equal("Ravi Rao", Value(r(1), "CUS_tCusMst.MemLName"))
+    End Sub
+
+    <Fact> Public Sub GuardianIdOfNoCustomerIsRefused()
+        Dim r() As String = Om().FnCallFrmUIEvent(Req(Blank, "DEP_tAcctGuardLnk.GuardBrID=BR1", "DEP_tAcctGuardLnk.GuardID_DEP_tAcctGuardLnk=C999"), "TXTGuardID_DEP_tAcctGuardLnk", "TextChanged")
+        Assert.Equal({"0", "V023"}, {r(0), Codes(r(1)).Single()})
+    End Sub
+
+    <Fact> Public Sub ParameterPopupGetsTheMode()
+        Assert.Contains("argobject.stroprtntag= 'M' ;", Value(Om().FnCallFrmUIEvent(Req(Blank, "evOprtnTag=M"), "BTNintparam", "ServerClick")(1), "evOMSplValue"))
     End Sub
 
     <Fact> Public Sub PopupsGetParameterScriptAndRateWithSpecialRateAndDeviation()

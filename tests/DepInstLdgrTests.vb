@@ -1,3 +1,4 @@
+Imports System.Xml.Linq
 Imports OM_DEPOSITS.DEPOSITS_OM
 
 ''' <summary>The jobs of the instalment ledger, each through OM_DepInstLdgr as the page calls it.</summary>
@@ -83,18 +84,25 @@ Public Class DepInstLdgrTests
         Dim init() As String = Om().FnInitPage(Blank)
         Assert.Equal({"-1", "BR1", "HideDepAmt"}, {init(0), Value(init(1), "TBLCONTROL.OprBrID"), Value(init(1), "evTaskName")})
         Dim n() As String = Om().FnFetchFrmDB(Req(init(1), "evOprtnTag=N"))
-        Assert.Equal({"-1", "RD01", "1", "Y", "TXTAcctID"}, {n(0), Value(n(1), "DEP_tInstLdgrHdr.PrdID"), Value(n(1), "DEP_tInstLdgrHdr.InsGrpID"), Value(n(1), "TBLCONTROL.AppropReq"), Value(n(1), "TBLOMTASK.FOCUSTOCTRL")})
+        Assert.Equal({"-1", "RD01", "1", "Y"}, {n(0), Value(n(1), "DEP_tInstLdgrHdr.PrdID"), Value(n(1), "DEP_tInstLdgrHdr.InsGrpID"), Value(n(1), "TBLCONTROL.AppropReq")})
+        ' RD01 takes no DDC number: that field's row is hidden, and the focus to the account comes in a row of its own.
+        Assert.Equal({"TXTDDCID/y/", "TXTAcctID//TXTAcctID"}, XDocument.Parse(n(1)).Root.Elements("TBLOMTASK").Select(Function(t) t.Element("CTLID").Value & "/" & t.Element("ROWHIDE").Value & "/" & t.Element("FOCUSTOCTRL").Value).ToArray())
         Dim bad() As String = Om().FnFetchFrmDB(Req(init(1), "evOprtnTag=N", "evMnuId=DM131", "DEP_tInstLdgrHdr.OprID=RDCLS"))
         Assert.Equal({"0", "V031"}, {bad(0), Codes(bad(1)).Single()})
+        Sql("INSERT OR IGNORE INTO SAM_tMnuOprtn (MnuID, OprtnID) VALUES ('DM130','RDGONE')")
+        Assert.Equal("-1", Om().FnFetchFrmDB(Req(init(1), "evOprtnTag=N", "DEP_tInstLdgrHdr.OprID=RDGONE"))(0))
     End Sub
 
     <Fact> Public Sub AccountEnteredGivesDetailsDuesAndPenaltyOrItsStatus()
-        Dim x As String = Entered("DM130", Opened())
+        Dim acct As String = Opened()
+        Dim x As String = Entered("DM130", acct)
         Assert.Equal({"Main branch", "1000", "ShowDepAmt|HideKeyFlds"}, {Value(x, "DEP_tInstLdgrHdr.DBrID"), Value(x, "TBLCONTROL.DepAmt"), Value(x, "evTaskName")})
         Assert.StartsWith("Customer L", Value(x, "DEP_tInstLdgrHdr.DAcctID"))
         ' Four instalments due by 2026-12-15, none paid; penalty 1.5% of 1000 for 3 + 2 + 1 months late.
         Assert.Contains("<OverDueAmt>4000</OverDueAmt>", Value(x, "TBLCONTROL.ActualApp"))
         Assert.Contains("<OverDueAmt>90</OverDueAmt>", Value(x, "TBLCONTROL.ActualApp"))
+        ' A second account entered keeps the first one's dues.
+        Assert.Contains("<AcctID>" & acct & "</AcctID>", Value(Om().FnCallFrmUIEvent(Req(x, "DEP_tInstLdgrHdr.AcctID=" & Opened()), "TXTAcctID", "TextChanged")(1), "TBLCONTROL.ActualApp"))
         Dim r() As String = Om().FnCallFrmUIEvent(Req(x, "DEP_tInstLdgrHdr.AcctID=999"), "TXTAcctID", "TextChanged")
         Assert.Equal({"0", "V830"}, {r(0), Codes(r(1)).Single()})
     End Sub
@@ -161,6 +169,10 @@ Public Class DepInstLdgrTests
         ' Four instalments of 1000 due before the group on each account.
         Assert.Contains("AcctID=""" & a1 & """ OptnName=""Instalment"" PrdID=""RD01"" BrID=""BR1"" OptnTypeID=""2"" OverDueAmt=""4000"" PendAmt=""1000"" OptnAmt=""3000""", app)
         Assert.Contains("AcctID=""" & a2 & """ OptnName=""Instalment"" PrdID=""RD01"" BrID=""BR1"" OptnTypeID=""2"" OverDueAmt=""4000"" PendAmt=""3000"" OptnAmt=""1000""", app)
+        ' 3500 clears the 3000 due before this month and leaves 500 of this month's 1000.
+        Dim a3 As String = Opened()
+        Dim g3 As String = Value(Posted("DM130", a3, Grid(a3, 3500, 90))(1), "DEP_tInstLdgrHdr.InsGrpID")
+        Assert.Contains("PendAmt=""500"" OptnAmt=""3500"" CurrDueAmt=""1000"" CurrPendingAmt=""500""", Value(Om().FnFetchFrmDB(Keyed("V", g3))(1), "TBLCONTROL.ActualApp"))
     End Sub
 
     <Fact> Public Sub CheckerRejectsAndViewAndHistoryShowIt()

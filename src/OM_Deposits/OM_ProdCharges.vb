@@ -683,6 +683,7 @@ Public Class OM_ProdCharges
                     objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.REPEATABLEREAD)
                     TxnFlag = True
                     StrRetUn = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
+                    StrLclRet = New String(2) {"0", "", ""}
 
                     strRecModStatus = "Y"
                     If StrRetUn(0) = "1" Then

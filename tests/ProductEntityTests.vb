@@ -160,4 +160,12 @@ Public Class ProductEntityTests
         Dim xml As String = New OM_ProductEntity().FnRtnListItem("PrdTopLvl", Page("L1"))
         Assert.Contains("<PrdID>L1</PrdID>", xml)
     End Sub
+
+    <Fact> Public Sub RefusedModifyFailsAndProductWithoutInterestParametersOpens()
+        Save(Page("M2", "evOprtnTag=NC"))
+        Assert.Equal("0", Save(Page("M2", "evOprtnTag=MC", "SAM_tProductMst.PrdDesc="))(0))
+        Sql("DELETE FROM SAM_tPrdIntParam WHERE PrdID='M2'")
+        Dim m() As String = Fetch(Page("M2", "evOprtnTag=M"))
+        Assert.Equal({"-1", "Product M2"}, {m(0), Value(m(1), "SAM_tProductMst.PrdDesc")})
+    End Sub
 End Class

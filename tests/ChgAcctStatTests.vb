@@ -94,4 +94,13 @@ Public Class ChgAcctStatTests
         Assert.Null(Tests.ServicingAccounts.Queued(acct))
         Assert.Equal("V099", Codes(New OM_ChgAcctStat().FnDeleteFrmDB(Keyed("D", acct))(1)).Single())
     End Sub
+
+    <Fact> Public Sub RefusalsFailAndAChangeFromAnotherBranchIsNoticed()
+        Dim r() As String = Freeze("999", "Y")
+        Assert.Equal({"0", "V002"}, {r(0), Codes(r(1)).Single()})
+        Dim acct As String = OpenAcct("FD01")
+        Freeze(acct, "Y", "evBrId=BR2")
+        Assert.Contains("P009", Codes(New OM_ChgAcctStat().FnFetchFrmDB(Keyed("M", acct))(1)))
+        Assert.Equal("0", New OM_ChgAcctStat().FnSetToDB(Keyed("A", acct, "evBrId=BR2"), "False")(0))
+    End Sub
 End Class

@@ -97,4 +97,15 @@ Public Class ChangeROITests
         Assert.Equal("10000|10666.02|N", Stored("FD01", acct))
         Assert.Equal({"2026-12-15|6.5"}, Rates("FD01", acct))
     End Sub
+
+    <Fact> Public Sub RefusedSaveAndOwnApprovalFail()
+        Dim acct As String = Revised("FD01")
+        Dim screen As New OM_ChangeROI()
+        Dim m As String = screen.FnFetchFrmDB(Keyed("M", "FD01", acct), False)(1)
+        Dim r() As String = Save(m, "MC", "DEP_tDepAcctMst.AcctID=999")
+        Assert.Equal({"0", "V002"}, {r(0), Codes(r(1)).Single()})
+        Save(m, "MC")
+        Dim a() As String = screen.FnSetToDB(Keyed("A", "FD01", acct), "False")
+        Assert.Equal({"0", "P014"}, {a(0), String.Join(" ", Codes(a(1)))})
+    End Sub
 End Class

@@ -153,4 +153,9 @@ Public Class ProdChargesTests
     <Fact> Public Sub SlabListIsEmptyBeforeAnySlabIsDefined()
         Assert.DoesNotContain("SlabID", New OM_ProdCharges().FnRtnListItem("Amount", Page("L1")))
     End Sub
+
+    <Fact> Public Sub DeletingAnUnknownChargeSetFails()
+        Dim r() As String = New OM_ProdCharges().FnDeleteFrmDB(Page("X3", "evOprtnTag=D"))
+        Assert.Equal({"0", "V017"}, {r(0), Codes(r(1)).Single()})
+    End Sub
 End Class

@@ -404,7 +404,9 @@ Public Class OM_DDCUpload
                         End If
                     Else
                         StrTaskNm = StrFTPRet(1)
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrTaskNm, "VALIDATION", objTDll.FNReadResource(StrTaskNm, strlang, "MSG"))
+                        If StrTaskNm IsNot Nothing Then
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrTaskNm, "VALIDATION", objTDll.FNReadResource(StrTaskNm, strlang, "MSG"))
+                        End If
                         StrRet(0) = "0"
                     End If
 

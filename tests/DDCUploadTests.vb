@@ -126,6 +126,26 @@ Public Class DDCUploadTests
         Assert.Contains("V871", Codes(r(1)))
     End Sub
 
+    <Fact> Public Sub FileThatCannotBeSentKeepsTheDraftAndQueuesNothing()
+        Dim sl As String = Value(Upload("DDCUPL", Ddc, "2026-12-15", "resent.xml", A1, "10")(1), "Dep_tDDCUpLoad.SLNo")
+        File.Delete(Path.Combine("DDC", "BR1", "Upload", "resent.xml"))
+        Sql("INSERT INTO FRW_tDraft (MnuID, ScrMnVal, ScrXML) VALUES ('DDCUPL', 'resent', '<DETAIL/>')")
+        Dim pk As String = Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")
+        Dim r() As String = Om().FnSetToDB(Req(Om().FnFetchFrmDB(Keyed(""))(1), "evOprtnTag=GC", "Dep_tDDCUpLoad.FileName=resent.xml", "TBLCONTROLDEF.HDU_PK_ID=" & pk), False)
+        Assert.Equal({"0", "V871", "1", ""}, {r(0), Codes(r(1)).Single(), Scalar("SELECT COUNT(*) FROM FRW_tDraft WHERE HDU_PK_ID=@p0", pk), Lines(CStr(CInt(sl) + 1))})
+    End Sub
+
+    <Fact> Public Sub OneScreenServesSavesAndApprovalsInTurn()
+        Dim page As OM_DDCUpload = Om()
+        CollFile("turn.xml", A1, "10")
+        Assert.Equal("P020", Codes(page.FnSetToDB(Req(page.FnFetchFrmDB(Keyed(""))(1), "evMnuId=DDCUPLA", "evOprtnTag=NC", "Dep_tDDCUpLoad.FileName=turn.xml"), False)(1)).Single())
+        Assert.Equal("P006", Codes(page.FnSetToDB(Req(page.FnFetchFrmDB(Keyed(""))(1), "evOprtnTag=NC", "Dep_tDDCUpLoad.FileName=turn.xml"), False)(1)).Single())
+        Dim u As String = page.FnFetchFrmDB(Req(Blank, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.DDC.Queued("DDCUPL")))(1)
+        Assert.Equal("-1", page.FnSetToDB(Req(u, "evOprtnTag=A", "evUsrId=CHECKER"), False)(0))
+        Dim r() As String = page.FnSetToDB(Req(u, "evOprtnTag=A", "evUsrId=CHECKER"), False)
+        Assert.Equal({"0", "V040"}, {r(0), Codes(r(1)).Single()})
+    End Sub
+
     <Fact> Public Sub UIEventNamesTheTaskOfTheParentFlag()
         Assert.Equal("TopLevel D", Value(Om().FnCallFrmUIEvent(Req(Blank, "Dep_tDDCUpLoad.IsParent=True"), "CHKIsParent", "CheckedChanged")(1), "evTASKNAME"))
     End Sub

@@ -30,4 +30,14 @@ Public Class DDCTxtFleGenTests
         Dim r() As String = New OM_DDCTxtFleGen().FnSetToDB(Req(Ent, "evMnuId=DDCGEN", "evOprtnTag=E", "DEP_tDDCEntity.DDCNo=999"), "False")
         Assert.Equal({"0", "V002"}, {r(0), Codes(r(1)).Single()})
     End Sub
+
+    <Fact> Public Sub MissingDownloadFolderIsAFailure()
+        Directory.Move("DDC", "DDC.off")
+        Try
+            Dim r() As String = New OM_DDCTxtFleGen().FnSetToDB(Req(Ent, "evMnuId=DDCGEN", "evOprtnTag=E", "DEP_tDDCEntity.DDCNo=" & Collector()), "False")
+            Assert.Equal({"0", "P036"}, {r(0), Codes(r(1)).Single()})
+        Finally
+            Directory.Move("DDC.off", "DDC")
+        End Try
+    End Sub
 End Class

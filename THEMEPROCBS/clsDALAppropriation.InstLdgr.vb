@@ -22,7 +22,7 @@ Namespace THEMEPROCBS.DALAppropriation
                     Dim dbl As Double = Math.Round(CDbl(l("TxnAmt")), 2), dblPrev As Double = CDbl(r("PrevPendingAmt")), dblCurr As Double = CDbl(r("CurrPendingAmt"))
                     r("OptnAmt") = dbl
                     r("PrevPendingAmt") = If(dbl <= dblPrev, dblPrev - dbl, 0)
-                    r("CurrPendingAmt") = If(dbl <= dblPrev, dblCurr, If(dbl <= dblCurr, dblCurr - dbl, 0))
+                    r("CurrPendingAmt") = If(dbl <= dblPrev, dblCurr, If(dbl - dblPrev <= dblCurr, dblCurr - dbl + dblPrev, 0))
                 Next
             Next
             Return New StrManip().FnXMLInAttrFrmt(ds)

@@ -169,10 +169,11 @@ Public Class DepInstLdgrTests
         ' Four instalments of 1000 due before the group on each account.
         Assert.Contains("AcctID=""" & a1 & """ OptnName=""Instalment"" PrdID=""RD01"" BrID=""BR1"" OptnTypeID=""2"" OverDueAmt=""4000"" PendAmt=""1000"" OptnAmt=""3000""", app)
         Assert.Contains("AcctID=""" & a2 & """ OptnName=""Instalment"" PrdID=""RD01"" BrID=""BR1"" OptnTypeID=""2"" OverDueAmt=""4000"" PendAmt=""3000"" OptnAmt=""1000""", app)
-        ' 3500 clears the 3000 due before this month and leaves 500 of this month's 1000.
-        Dim a3 As String = Opened()
-        Dim g3 As String = Value(Posted("DM130", a3, Grid(a3, 3500, 90))(1), "DEP_tInstLdgrHdr.InsGrpID")
-        Assert.Contains("PendAmt=""500"" OptnAmt=""3500"" CurrDueAmt=""1000"" CurrPendingAmt=""500""", Value(Om().FnFetchFrmDB(Keyed("V", g3))(1), "TBLCONTROL.ActualApp"))
+        ' 3500 clears the 3000 due before this month and leaves 500 of this month's 1000, on the first row and on a later one.
+        Dim a3 As String = Opened(), a4 As String = Opened()
+        Dim g3 As String = Value(Posted("DM130", a3, Grid(a3, 3500, 90).Replace("</NewDataSet>", "") & Grid(a4, 3500, 0).Replace("<NewDataSet>", "").Replace("InsGrpSlNo=""1"" HdrUnqID=""1""", "InsGrpSlNo=""2"" HdrUnqID=""2"""))(1), "DEP_tInstLdgrHdr.InsGrpID")
+        Dim app3 As String = Value(Om().FnFetchFrmDB(Keyed("V", g3))(1), "TBLCONTROL.ActualApp")
+        Assert.Equal(2, app3.Split({"PendAmt=""500"" OptnAmt=""3500"" CurrDueAmt=""1000"" CurrPendingAmt=""500"""}, StringSplitOptions.None).Length - 1)
     End Sub
 
     <Fact> Public Sub CheckerRejectsAndViewAndHistoryShowIt()

@@ -834,7 +834,7 @@ Public Class OM_RenewalDetails
                 ' Opens the interest-parameter dialog on HDNintparameters and writes the dialog's
                 ' result back into that field.
                 strTempLink = "&lt;script language='javascript'&gt;var objAdd=new Object(); var argobject=new Object();" & _
-                "argobject.stroprtntag= ' + strmode + ' ; " & _
+                "argobject.stroprtntag= '" & strOPRTN & "' ; " & _
                 "argobject.str=document.getElementById('HDNintparameters').value; " & _
                 "argobject.param='A'; " & _
                 "objAdd=window.showModalDialog('/Includes/IntParam.aspx',argobject, " & _

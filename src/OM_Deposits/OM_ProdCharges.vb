@@ -613,6 +613,7 @@ Public Class OM_ProdCharges
                         'Transaction rollback in case of any failure
                         objDATxn.FuncRollbackTransaction(strunqid)
                         StrRet(0) = "0"
+                        StrLclRet(0) = "0"
                         TxnFlag = False
                     End If
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -682,6 +683,7 @@ Public Class OM_ProdCharges
                     objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.REPEATABLEREAD)
                     TxnFlag = True
                     StrRetUn = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
+                    StrLclRet = New String(2) {"0", "", ""}
 
                     strRecModStatus = "Y"
                     If StrRetUn(0) = "1" Then
@@ -996,6 +998,7 @@ Public Class OM_ProdCharges
                         TxnFlag = False
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
             End Select

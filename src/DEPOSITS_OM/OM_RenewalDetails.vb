@@ -786,11 +786,11 @@ Public Class OM_RenewalDetails
                     FnTaskGroup(dsOM, "BTNMaturityAmt", "y", , , , , , True)
                 End If
                 If strOPRTN <> "V" Then
-                    Dim tmptestingxml As Object
-                    tmptestingxml = objTTDepr.FnDSToXML(dsOM)
-                    tmptestingxml = Replace(CType(tmptestingxml, String), "&lt;", "<")
-                    tmptestingxml = Replace(CType(tmptestingxml, String), "&gt;", ">")
-                    strIntRate = objDAL.FnGetROI_Renewal(strUnqID, strprid, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepEffDt"), 0, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdMnth"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdDays"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepAmt"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDev"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDevPerc"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PrdSplRateID"), tmptestingxml)
+                    Dim RoiXML As Object
+                    RoiXML = objTTDepr.FnDSToXML(dsOM)
+                    RoiXML = Replace(CType(RoiXML, String), "&lt;", "<")
+                    RoiXML = Replace(CType(RoiXML, String), "&gt;", ">")
+                    strIntRate = objDAL.FnGetROI_Renewal(strUnqID, strprid, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepEffDt"), 0, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdMnth"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdDays"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepAmt"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDev"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDevPerc"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PrdSplRateID"), RoiXML)
                 Else
                     strIntRate = objparam.FnGetAcctROI(strUnqID, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("BrID"), strprid, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("AcctID"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepEffDt"))
                 End If

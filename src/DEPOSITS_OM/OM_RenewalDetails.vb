@@ -173,7 +173,7 @@ Public Class OM_RenewalDetails
             dsperiodOd = New DataSet
             dsacct = New DataSet
             dsperiodid = New DataSet
-            Dim RoiXML As Object
+            Dim RoiXML As String
             Dim strNewMatDt As String
             Select Case strOPRTN
                 Case "N"
@@ -259,8 +259,8 @@ Public Class OM_RenewalDetails
                         ' &lt; and &gt; back makes it nested markup in the XML given to the rate
                         ' lookup.
                         RoiXML = objTTDepr.FnDSToXML(dsOM)
-                        RoiXML = Replace(CType(RoiXML, String), "&lt;", "<")
-                        RoiXML = Replace(CType(RoiXML, String), "&gt;", ">")
+                        RoiXML = Replace(RoiXML, "&lt;", "<")
+                        RoiXML = Replace(RoiXML, "&gt;", ">")
                         ' Rate lookup keyed on product, effective date, term, amount and the
                         ' deviation fields. A failed lookup or a result with no tables leaves ROI
                         ' at "0.00".
@@ -786,10 +786,10 @@ Public Class OM_RenewalDetails
                     FnTaskGroup(dsOM, "BTNMaturityAmt", "y", , , , , , True)
                 End If
                 If strOPRTN <> "V" Then
-                    Dim RoiXML As Object
+                    Dim RoiXML As String
                     RoiXML = objTTDepr.FnDSToXML(dsOM)
-                    RoiXML = Replace(CType(RoiXML, String), "&lt;", "<")
-                    RoiXML = Replace(CType(RoiXML, String), "&gt;", ">")
+                    RoiXML = Replace(RoiXML, "&lt;", "<")
+                    RoiXML = Replace(RoiXML, "&gt;", ">")
                     strIntRate = objDAL.FnGetROI_Renewal(strUnqID, strprid, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepEffDt"), 0, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdMnth"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdDays"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepAmt"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDev"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDevPerc"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PrdSplRateID"), RoiXML)
                 Else
                     strIntRate = objparam.FnGetAcctROI(strUnqID, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("BrID"), strprid, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("AcctID"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepEffDt"))

@@ -1342,7 +1342,6 @@ Public Class OM_RenewalDetails
             Dim dt_TBLCONTROLDEF As New DataTable("TBLCONTROLDEF")
             Dim dt_TBLOMTASK As New DataTable("TBLOMTASK")
             Dim dt_tAcctBaln As New DataTable("DEP_tAcctBaln")
-            Dim objDALs As THEMEPROCBS.DEPOSITS_DAL.DAL_RenewalDetails = objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             ' Set so the Catch block closes the connection; no transaction is begun here.
             strTxnFlg = "Y"

@@ -350,7 +350,6 @@ Public Class OM_DataIntegrity
             Dim strAcName As String
             Dim strPrdType As String
 
-            Dim objDeposits As THEMEPROCBS.DEPOSITS_DAL.DAL_DataIntegrity = objDAL
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
 
             ' The account name is always passed empty; no account is read from the form.

@@ -623,7 +623,6 @@ Namespace DEPOSITS_OM
                 Dim dtTBLCONTROL As DataTable = New DataTable("TBLCONTROL")
                 Dim dtTBLCONTROLDEF As DataTable = New DataTable("TBLCONTROLDEF")
                 Dim strDDCNoVal, strBrIDVal, strCusIDVal As String
-                Dim objDALDetl As DAL_DDCEnty = objDAL
                 Dim drTBLCONTROLnew As System.Data.DataRow
 
                 objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
@@ -650,7 +649,7 @@ Namespace DEPOSITS_OM
                 ' The main table is read when modify found no pending entry ("0"), and always in
                 ' view mode, where StrColn is still unset.
                 If (strOPRTN = "M" And (StrColn(0) = "0")) Or Not (strOPRTN = "M") Then   'condition if any expection occur when fetching from unauth & oprtn is M
-                    StrColn = objDALDetl.FnsDEPSelDDCEnty(strUnqID, strOPRTN, strDDCNoVal, strBrIDVal, 0) 'fetch from dataentity 
+                    StrColn = objDAL.FnsDEPSelDDCEnty(strUnqID, strOPRTN, strDDCNoVal, strBrIDVal, 0) 'fetch from dataentity 
                     If StrColn(0) = "-1" Then
                         dsDetl = objTTDepr.FnXMLToDS(StrColn(1), "")
                         dtDDCEntity = New DataTable

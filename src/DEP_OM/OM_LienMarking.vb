@@ -435,7 +435,7 @@ Public Class OM_LienMarking
 
         Try
             Dim StrApprvRet(2) As String
-            Dim strMaxid As String = "-1"
+            Dim strSaveSts As String = "-1"
             Dim dsITMDET As New DataSet
             Dim StrUnAuthRet() As String
             FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
@@ -511,7 +511,7 @@ Public Class OM_LienMarking
                             StrLclRet = objdal.FnDEP_sLienDet_Ins(strunqid, strXML, AllowOverride, strgroupid)
                             StrErrMsg = StrLclRet(1)
                             If StrLclRet(0) <> "-1" Then
-                                strMaxid = "0"
+                                strSaveSts = "0"
                             End If
                             '--------------------------------------
 
@@ -541,34 +541,34 @@ Public Class OM_LienMarking
 
                                         StrUnAuthRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strItmDetXml)
                                         If StrUnAuthRet(0) <> "-1" Then
-                                            strMaxid = "0"
+                                            strSaveSts = "0"
                                         End If
                                     Else
-                                        strMaxid = "0"
+                                        strSaveSts = "0"
                                     End If
                                 Else
 
                                     StrUnAuthRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strItmDetXml)
 
                                     If StrUnAuthRet(0) <> "-1" Then
-                                        strMaxid = "0"
+                                        strSaveSts = "0"
                                     End If
                                 End If
                             Else
                                 StrUnAuthRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strItmDetXml)
                                 If StrUnAuthRet(0) <> "-1" Then
-                                    strMaxid = "0"
+                                    strSaveSts = "0"
                                 End If
                             End If
 
                             If strmode = "GC" Then
                                 StrLclRet = objdraft.FnDeleteDraft(strunqid, strPKID)
                                 If StrLclRet(0) <> "-1" Then
-                                    strMaxid = "0"
+                                    strSaveSts = "0"
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P027", "validation", objthedll.FNReadResource("P027", strlang, "MSG"), "")
                                 End If
                             End If
-                            If strMaxid = "-1" Then
+                            If strSaveSts = "-1" Then
                                 objDATxn.FuncCommitTransaction(strunqid)
                                 StrLclRet(0) = -1
 
@@ -634,7 +634,7 @@ Public Class OM_LienMarking
                                 StrLclRet = objdal.FnDEP_sLienDet_Upd(strunqid, XMLStr, AllowOverride, strgroupid)
 
                                 If StrLclRet(0) <> "-1" Then
-                                    strMaxid = "0"
+                                    strSaveSts = "0"
                                     StrErrMsg = StrLclRet(1)
                                 End If
 
@@ -655,7 +655,7 @@ Public Class OM_LienMarking
                                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                                     StrLclRet = objdal.FnDEP_sLienDet_Ins(strunqid, XMLStr, AllowOverride, strgroupid)
                                     If StrLclRet(0) <> "-1" Then
-                                        strMaxid = "0"
+                                        strSaveSts = "0"
                                         StrErrMsg = StrLclRet(1)
                                     End If
 
@@ -678,23 +678,23 @@ Public Class OM_LienMarking
 
                                                 StrUnAuthRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strItmDetXml)
                                                 If StrUnAuthRet(0) <> "-1" Then
-                                                    strMaxid = "0"
+                                                    strSaveSts = "0"
                                                 End If
                                             Else
-                                                strMaxid = "0"
+                                                strSaveSts = "0"
                                             End If
                                         Else
 
                                             StrUnAuthRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strItmDetXml)
 
                                             If StrUnAuthRet(0) <> "-1" Then
-                                                strMaxid = "0"
+                                                strSaveSts = "0"
                                             End If
                                         End If
                                     Else
                                         StrUnAuthRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strItmDetXml)
                                         If StrUnAuthRet(0) <> "-1" Then
-                                            strMaxid = "0"
+                                            strSaveSts = "0"
                                         End If
                                     End If
 
@@ -704,7 +704,7 @@ Public Class OM_LienMarking
                                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                                     StrLclRet = objdal.FnDEP_sLienDet_Ins(strunqid, XMLStr, AllowOverride, strgroupid)
                                     If StrLclRet(0) <> "-1" Then
-                                        strMaxid = "0"
+                                        strSaveSts = "0"
                                         StrErrMsg = StrLclRet(1)
                                     End If
                                     dsnew = objthedll.FnXMLToDS(strItmDetXml, "")
@@ -717,13 +717,13 @@ Public Class OM_LienMarking
                                     If StrLclRet(0) = "-1" Then
                                         StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strItmDetXml, strUsrID, strDtTime)
                                         If StrLclRet(0) <> "-1" Then
-                                            strMaxid = "0"
+                                            strSaveSts = "0"
                                         End If
                                     End If
                                 End If
 
                             End If
-                            If strMaxid = "-1" Then
+                            If strSaveSts = "-1" Then
                                 objDATxn.FuncCommitTransaction(strunqid)
                                 TxnFlag = False
                                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")

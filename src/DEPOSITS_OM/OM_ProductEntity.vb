@@ -581,10 +581,10 @@ Namespace DEPOSITS_OM
 
                         objdal.ScrXmlSchema = _ScrXmlSchema
 
-                        Dim approveY As String = "N"
+                        Dim strAppSts As String = "N"
                         Dim IsAppr As String = "Y"
 
-                        StrLclRet = objdal.FuncupdProductMst(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsMod, strerrmsg), allowoverride, approveY, IsAppr)
+                        StrLclRet = objdal.FuncupdProductMst(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsMod, strerrmsg), allowoverride, strAppSts, IsAppr)
 
                         If StrLclRet(0) = "-1" Then
 

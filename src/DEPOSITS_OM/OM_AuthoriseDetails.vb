@@ -1558,7 +1558,7 @@ Public Class OM_AuthoriseDetails
             Dim dsTmp As New DataSet
             Dim inti As Integer
 
-            Dim dttabphbk As DataTable = New DataTable
+            Dim dtAdds As DataTable = New DataTable
             Dim strApp() As String = New String(2) {}
             dsTmp = objtll.FnXMLToDS(strAddsXml, "")
             If (Oprtn = "NC" Or Oprtn = "GC") Then
@@ -1581,8 +1581,8 @@ Public Class OM_AuthoriseDetails
                     FnAssignToDS(dsTmp, "SUBID", SubID)
 
                     ' A copy is added because a DataTable can belong to only one DataSet.
-                    dttabphbk = dsTmp.Tables(0).Copy
-                    dsAdds.Tables.Add(dttabphbk)
+                    dtAdds = dsTmp.Tables(0).Copy
+                    dsAdds.Tables.Add(dtAdds)
                 Else
                     FnAssignToDS(dsTmp, "LSTAPPRVDBY", "")
                     FnAssignToDS(dsTmp, "LSTAPPRVDDT", "")
@@ -1599,8 +1599,8 @@ Public Class OM_AuthoriseDetails
                     FnAssignToDS(dsTmp, "ID", KeyFldID)
                     FnAssignToDS(dsTmp, "SUBID", SubID)
 
-                    dttabphbk = dsTmp.Tables(0).Copy
-                    dsAdds.Tables.Add(dttabphbk)
+                    dtAdds = dsTmp.Tables(0).Copy
+                    dsAdds.Tables.Add(dtAdds)
 
 
                 End If
@@ -1623,8 +1623,8 @@ Public Class OM_AuthoriseDetails
 
                     End If
                 Next
-                dttabphbk = dsTmp.Tables(0).Copy
-                dsAdds.Tables.Add(dttabphbk)
+                dtAdds = dsTmp.Tables(0).Copy
+                dsAdds.Tables.Add(dtAdds)
 
 
             ElseIf Oprtn = "A" Then
@@ -1632,8 +1632,8 @@ Public Class OM_AuthoriseDetails
                 FnAssignToDSApp(dsTmp, "PURPOSE", Purp)
                 FnAssignToDSApp(dsTmp, "ID", KeyFldID)
                 FnAssignToDSApp(dsTmp, "SUBID", SubID)
-                dttabphbk = dsTmp.Tables(0).Copy
-                dsAdds.Tables.Add(dttabphbk)
+                dtAdds = dsTmp.Tables(0).Copy
+                dsAdds.Tables.Add(dtAdds)
 
             End If
         Catch ex As Exception

@@ -277,7 +277,7 @@ Public Class OM_IntRoutine
             ' Transaction numbering is reinitialised twice: here with run flag "N" before the
             ' routine, and again with "Y" after it. Both calls use the same key, so they fall
             ' inside any transaction begun above.
-            If strCHKBx.ToString = "Y" Then
+            If strCHKBx = "Y" Then
                 Dim StrTXNRun As String = "N"
                 strArrTxnID = ObjDAL.FnFAS_sReInitializeTXNID(strUnqID, strToBrID, strTxnDt, StrTXNRun)
             End If
@@ -328,7 +328,7 @@ Public Class OM_IntRoutine
                 strArrRes = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strPrdID, strTxnDt, strValueDt, strTxnDt, strUsrID)
             End If
 
-            If strCHKBx.ToString = "Y" Then
+            If strCHKBx = "Y" Then
                 Dim StrTXNRun As String = "Y"
                 strArrTxnID = ObjDAL.FnFAS_sReInitializeTXNID(strUnqID, strToBrID, strTxnDt, StrTXNRun)
             End If

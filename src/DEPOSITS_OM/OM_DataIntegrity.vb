@@ -341,7 +341,7 @@ Public Class OM_DataIntegrity
         Try
 
             Dim StrFnInitRes(2) As String 'The XML returned and the Result string   XMLstr
-            Dim arrAmtPayDesc(2) As String
+            Dim arrDIDetails(2) As String
             Dim dsCharges As New DataSet
             Dim objds As New DataSet
             Dim StrFnSetRes(2) As String
@@ -363,13 +363,13 @@ Public Class OM_DataIntegrity
 
                 ' The branch comes from the session value evBrId, not from the form's OprBrID
                 ' column.
-                arrAmtPayDesc = objDAL.FnDIDetails(strUnqID, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId"), strAcName, strPrdType, strCurDate, strASOnDate)
+                arrDIDetails = objDAL.FnDIDetails(strUnqID, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBrId"), strAcName, strPrdType, strCurDate, strASOnDate)
 
                 ' A "-1" in element 0 from FnDIDetails means details were found. Element 1 then
                 ' holds the grid XML, and evTaskName switches to ShowGrid. Otherwise the caller's
                 ' XML is echoed back unchanged and the grid stays hidden.
-                If arrAmtPayDesc(0) = "-1" Then
-                    dsOM.Tables("TBLCONTROL").Rows(0)("DGrdDID") = arrAmtPayDesc(1)
+                If arrDIDetails(0) = "-1" Then
+                    dsOM.Tables("TBLCONTROL").Rows(0)("DGrdDID") = arrDIDetails(1)
                     objBnkSysGen.FnChngEntColValues(ColnEntVar, "evTaskName", "ShowGrid")
                     StrFnInitRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 Else

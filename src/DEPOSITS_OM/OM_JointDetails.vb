@@ -450,10 +450,10 @@ Public Class OM_JointDetails
                     dsGrdDtls.Tables(0).Columns.Remove("JNADD")
                     dsom.Tables("TBLCONTROL").Rows(0).Item("GrdJointDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdDtls)
                     objdal.ScrXmlSchema = _ScrXmlSchema
-                    Dim i, j As String
-                    i = "N"
-                    j = "Y"
-                    StrLclRet = objdal.FuncUpdJointDet(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), allowoverride, i, j)
+                    Dim strapprovalrecstatus, strsendstatus As String
+                    strapprovalrecstatus = "N"
+                    strsendstatus = "Y"
+                    StrLclRet = objdal.FuncUpdJointDet(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), allowoverride, strapprovalrecstatus, strsendstatus)
                     ' The queue entry is deleted only after the table update succeeds, inside the
                     ' same transaction, so a rollback also restores it.
                     If StrLclRet(0) = "-1" Then objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)

@@ -140,7 +140,6 @@ Public Class OM_RenewalDetails
         Try
             Dim dsperiodid, dsbrName, dsparam, dsperiodOd, dsacct As DataSet
             Dim ChangeIDt, BusnsDt1 As Date, BusnsDt As String
-            Dim strtmpIntPrmID As String
             Dim PerdDyn, PerdMth As Integer
             Dim strDescFld() As String
             Dim AcctMVal, strMatDt As String
@@ -190,8 +189,7 @@ Public Class OM_RenewalDetails
                         ' fnCalMaturityAmt and FnInsUpdDepMst read them back from there.
                         strAccparam = objparam.FnGetActIntParam(strUnqID, AcctMVal, strRnewprid, "")
                         dsparam = objTTDepr.FnXMLToDS(strAccparam(1), "")
-                        strtmpIntPrmID = objTTDepr.FnXMLInEltFrmt(dsparam)
-                        dsOM.Tables("TBLCONTROL").Rows(0).Item("intparameters") = strtmpIntPrmID
+                        dsOM.Tables("TBLCONTROL").Rows(0).Item("intparameters") = objTTDepr.FnXMLInEltFrmt(dsparam)
 
                         ' Odinterest Allow Period Setup 
                         strperiodid = objDAL.FnSelODIntPeriod(strUnqID, strprid)

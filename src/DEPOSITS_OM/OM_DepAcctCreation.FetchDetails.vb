@@ -60,8 +60,6 @@ Partial Public Class OM_DepAcctCreation
             Dim dsDDCNo As DataSet
             Dim iPrsn As Integer
 
-            Dim objDALDep As THEMEPROCBS.DEPOSITS_DAL.DAL_DepAcctCreation = objDAL
-
             ' This fills dsOM and ColnEntVar from the request. The key reads below use the first
             ' DEP_tDepAcctMst row, which throws if that table is empty.
             objXMLMsg.FuncGetXMLString(XMLstr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)

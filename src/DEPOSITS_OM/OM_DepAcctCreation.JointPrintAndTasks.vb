@@ -200,7 +200,7 @@ Partial Public Class OM_DepAcctCreation
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "Validation", objTTDepr.FNReadResource("V002", strLang, "MSG"), "")
                 StrVal(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             End If
-            Return StrVal 'Bug No :Mfz00000740'
+            Return StrVal
         Finally
             objTxn.FuncCloseConnection(strUnqID)
 
@@ -220,7 +220,7 @@ Partial Public Class OM_DepAcctCreation
                     ' Blank or whitespace values become the literal text "Null", so a report
                     ' parameter reads "Name=Null" rather than "Name=".
                     If IsDBNull(FieldValue) OrElse Len(Trim(FieldValue)) = 0 Then FieldValue = "Null"
-                    Return FieldValue 'Bug No :Mfz00000740'
+                    Return FieldValue
                 End If
             Next
         Catch ex As Exception

@@ -128,9 +128,9 @@ Partial Public Class OM_DepAcctCreation
         Try
 
             dsOM = New DataSet
-            Dim colParamVal As New Collection
+            Dim colPrmNames As New Collection
             Dim dsLstItems As New DataSet
-            Dim objcolPrmName As New Collection
+            Dim colPrmValues As New Collection
             objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
             strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
             strMnuID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
@@ -151,13 +151,13 @@ Partial Public Class OM_DepAcctCreation
                 dsLstItems = objTTDepr.FnXMLToDS(strschrge(1), "")
                 dsOM.Tables("DEP_tDepAcctMst").Rows(0)("PrdID") = dsLstItems.Tables(0).Rows(0)("PrdID")
                 strLstPrdID = dsOM.Tables("DEP_tDepAcctMst").Rows(0)("PrdID") 'getting the productid from the product call.
-                ' The parameter name goes into colParamVal and its value into objcolPrmName. Both
-                ' are filled in step, so name and value share an index when passed at 174.
-                colParamVal.Add("@P_PrdID", , , )
-                objcolPrmName.Add(strLstPrdID, , , )
+                ' The parameter name goes into colPrmNames and its value into colPrmValues. Both
+                ' are filled in step, so name and value share an index when passed below.
+                colPrmNames.Add("@P_PrdID", , , )
+                colPrmValues.Add(strLstPrdID, , , )
             End If
             objDALBSy.FuncInitComp()
-            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, objcolPrmName, colParamVal)
+            dsOM = objDALBSy.FnRtnListItem(strUnqID, purpose, colPrmValues, colPrmNames)
             Return objTTDepr.FnDSToXML(dsOM)
         Catch
             Throw

@@ -271,7 +271,7 @@ Partial Public Class OM_DepAcctCreation
                         strprid = dsOM.Tables("DEP_tDepAcctMst").Rows(0)("PrdID")
                         CBOINTTYPE = dsOM.Tables("DEP_tDepAcctMst").Rows(0)("CBOINTTYPE")
                         ' The caller's strUnqID is replaced here, so every call below in this
-                        ' branch uses the connection opened at 275.
+                        ' branch uses the connection opened just below.
                         strUnqID = strUsrID & strMnuID & strDatetime ''Create Unique ID
                         strConn = objBConfg.GetCnStr()
                         objTxn.FuncCreateConnection(strUnqID, strConn)
@@ -334,10 +334,7 @@ Partial Public Class OM_DepAcctCreation
                             ' stored in element format in the "param" column.
                             strAccparam = objparam.FnGetPrdIntParam(strUnqID, strprid, "", CBOINTTYPE)
                             dsSplParams = objTTDepr.FnXMLToDS(strAccparam(1), "")
-                            Dim strTmp As String
-
-                            strTmp = objTTDepr.FnXMLInEltFrmt(dsSplParams)
-                            dsOM.Tables("TBLCONTROL").Rows(0)("param") = strTmp
+                            dsOM.Tables("TBLCONTROL").Rows(0)("param") = objTTDepr.FnXMLInEltFrmt(dsSplParams)
 
 
                             ''' GET CHARGE  NAMES FOR THIS ACCOUNT

@@ -279,7 +279,6 @@ Namespace DEPOSITS_OM
 
             Dim dsAppropCifs As DataSet, dsAppropTrans As DataSet
             Dim j As Integer
-            Dim strStuff As String
             Try
 
 
@@ -315,7 +314,6 @@ Namespace DEPOSITS_OM
 
             Dim dsAppropCifs As DataSet, dsAppropTrans As DataSet
             Dim j As Integer
-            Dim strStuff As String
             Try
 
 

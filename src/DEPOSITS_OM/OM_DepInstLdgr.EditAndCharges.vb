@@ -86,8 +86,8 @@ Partial Public Class OM_DepInstLdgr
                 End If
             End If
 
-            sttResult = DirectCast(objDal.Func_DEP_sFetchRecdStat(Me.strUniqueID, strOprBrID, _
-                                                                   intInsGrp, strBusnDt, strIDHFetch), String())
+            sttResult = objDal.Func_DEP_sFetchRecdStat(Me.strUniqueID, strOprBrID, _
+                                                                   intInsGrp, strBusnDt, strIDHFetch)
 
             ' A status answer with no rows is treated the same as "0", and the list is not loaded.
             If sttResult(0) <> "0" Then
@@ -109,8 +109,8 @@ Partial Public Class OM_DepInstLdgr
             If sttResult(0) <> "0" Then
                 ' The result grid is reset before any rows are added.
                 Call FnInitResultDS()
-                sttResult = DirectCast(objDal.Func_DEP_sInstLdgr_SEL(Me.strUniqueID, strMnuId, strOprBrID, _
-                                        stroprID, strBusnDt, CStr(intInsGrp), strTxnIDHFetch, strJVNo, strIDHFetch), String())
+                sttResult = objDal.Func_DEP_sInstLdgr_SEL(Me.strUniqueID, strMnuId, strOprBrID, _
+                                        stroprID, strBusnDt, CStr(intInsGrp), strTxnIDHFetch, strJVNo, strIDHFetch)
 
                 dsDum = objTdll.FnXMLToDS(sttResult(1), "")
 

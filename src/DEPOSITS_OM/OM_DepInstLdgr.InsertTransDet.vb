@@ -318,7 +318,7 @@ Partial Public Class OM_DepInstLdgr
     Private Function Print(ByVal dsBoxml As DataSet)
         Dim i As Integer
         Dim j As Integer
-        Dim DisplayedData As String = ""
+        Dim strUrl As String = ""
         Dim arrParamOrder() As String
         Dim arrParamField() As String
         Dim arrParamTblName() As String
@@ -367,9 +367,9 @@ Partial Public Class OM_DepInstLdgr
                         arrParamOrder(j) = arrParamOrder(j) + "=" + ds.Tables(0).Rows(j).Item("ParamValue")
                 End Select
             Next
-            DisplayedData = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, arrParamOrder, Nothing, Nothing)
+            strUrl = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, arrParamOrder, Nothing, Nothing)
             arrStr(0) = "-1"
-            Return DisplayedData
+            Return strUrl
         Else
         End If
     End Function

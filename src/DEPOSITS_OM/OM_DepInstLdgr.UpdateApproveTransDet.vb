@@ -46,7 +46,7 @@ Partial Public Class OM_DepInstLdgr
             Dim strparam As String
             Dim FirstInstAuto As String
 
-            Dim strCounter As Integer
+            Dim intCounter As Integer
             Dim strCounterTmp As String
             Dim DDCChkArr(2) As String
 
@@ -124,14 +124,14 @@ Partial Public Class OM_DepInstLdgr
                     End If
                     DsAcct = New DataSet
                     DsAcct = objTdll.FnXMLToDS(strBsnsXML, "")
-                    For strCounter = 0 To DsAcct.Tables(0).Rows.Count - 1
-                        If DsAcct.Tables(0).Rows(strCounter)("Purpose") = "Auto" Then
+                    For intCounter = 0 To DsAcct.Tables(0).Rows.Count - 1
+                        If DsAcct.Tables(0).Rows(intCounter)("Purpose") = "Auto" Then
                             ' An Auto row takes its AutoCr from the row after it, so an Auto row
                             ' must never be the last row. Otherwise the index runs past the table
                             ' and throws.
-                            DsAcct.Tables(0).Rows(strCounter)("AutoCr") = DsAcct.Tables(0).Rows(strCounter + 1)("AutoCr")
-                            DsAcct.Tables(0).Rows(strCounter)("GrdRecStatus") = "I"
-                            DsAcct.Tables(0).Rows(strCounter)("GrdRecStatus") = "I"
+                            DsAcct.Tables(0).Rows(intCounter)("AutoCr") = DsAcct.Tables(0).Rows(intCounter + 1)("AutoCr")
+                            DsAcct.Tables(0).Rows(intCounter)("GrdRecStatus") = "I"
+                            DsAcct.Tables(0).Rows(intCounter)("GrdRecStatus") = "I"
                         End If
                     Next
 

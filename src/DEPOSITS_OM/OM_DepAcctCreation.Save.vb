@@ -23,7 +23,7 @@ Namespace DEPOSITS_OM
         Private Function FnInsUpdDepMst(ByVal strUnqID As String, ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As String()
 
 
-            Dim dsCommonParam, dsAppGrdDet, dsNomGrdDet, dsGrdDet, dsGrdCopy, DSNomTot As DataSet
+            Dim dsCommonParam, dsAppGrdDet, dsNomGrdDet, dsGrdDet, dsGrdCopy, dsCalcMatAmt As DataSet
             Dim strNomAcctID, strQuery, strPrName As String
             Dim drCharge As DataRow
 
@@ -31,14 +31,14 @@ Namespace DEPOSITS_OM
             Dim RecCnt, RowCnt As Integer
             Dim strXml As String
 
-            Dim strCustNumCodeID, strAcctID As String
+            Dim strChargeIDs, strAcctID As String
             Dim strBrID, strPrdCyID, strDepAmt, strNomineeLNm, strPerdDays, strPerdMnths As String
 
             Dim strApprStatus(), strReturn(), strRetResult() As String
             Dim strArrCharges() As String
             Dim strRateType As String
             Dim strIntParam, strIntDev, strIntDevPerc, strSplRateID, strMatDt, strdepdt, _
-                  strInstlDt, strInstallAmt, strOldAmt, strTotAmt As String
+                  strIntAmt, strInstallAmt, strOldAmt, strTotAmt As String
 
             Dim Query As DataSet
             Dim Tempdt As DataTable
@@ -55,7 +55,7 @@ Namespace DEPOSITS_OM
                 ReDim strReturn(2)
                 Tempdt = New DataTable
                 dsParame = New DataSet
-                DSNomTot = New DataSet
+                dsCalcMatAmt = New DataSet
                 DSRepaySch = New DataSet
                 DSIntParam = New DataSet
                 dsOprTemp = New DataSet
@@ -170,18 +170,18 @@ Namespace DEPOSITS_OM
                         ' Interest is only calculated for the "ONE" repayment frequency. For any
                         ' other frequency the maturity amount is set to the deposit amount.
                         If Query.Tables(0).Rows(0)("IntRepayFreq") = "ONE" Then
-                            DSNomTot = objIRC.FnCalcMatAmt(strUnqID, strXml, strMatDt, strLogDt, strLogDt, strUsrID, "ONSCR")
+                            dsCalcMatAmt = objIRC.FnCalcMatAmt(strUnqID, strXml, strMatDt, strLogDt, strLogDt, strUsrID, "ONSCR")
                             ' A result without an INTEREST column is treated as a failure whose
                             ' first cell is a message code looked up in the resources. This return
                             ' happens before the transaction begins, so there is nothing to roll
                             ' back.
-                            If DSNomTot.Tables(0).Columns.Contains("INTEREST") Then
-                                strInstlDt = DSNomTot.Tables(0).Rows(0)("INTEREST")
-                                dsOM.Tables(0).Rows(0)("MatAmt") = CDbl(strInstlDt) + CDbl(strOldAmt)
+                            If dsCalcMatAmt.Tables(0).Columns.Contains("INTEREST") Then
+                                strIntAmt = dsCalcMatAmt.Tables(0).Rows(0)("INTEREST")
+                                dsOM.Tables(0).Rows(0)("MatAmt") = CDbl(strIntAmt) + CDbl(strOldAmt)
 
                             Else
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, DSNomTot.Tables(0).Rows(0)(0), "Validation", _
-                                                                            objTTDepr.FNReadResource(DSNomTot.Tables(0).Rows(0)(0), strLang, "MSG"), "")
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsCalcMatAmt.Tables(0).Rows(0)(0), "Validation", _
+                                                                            objTTDepr.FNReadResource(dsCalcMatAmt.Tables(0).Rows(0)(0), strLang, "MSG"), "")
                                 strReturn(1) = StrErrMsg
                                 strReturn(0) = "0"
                                 strReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -210,20 +210,20 @@ Namespace DEPOSITS_OM
                         ''replacing the &gt; with > for calculate matamt purpose
                         strXml = Replace(strXml, "&gt;", ">")
 
-                        DSNomTot = objIRC.FnCalcMatAmt(strUnqID, strXml, strMatDt, strLogDt, strLogDt, strUsrID, "ONSCR")
-                        If DSNomTot.Tables(0).Columns.Contains("INTEREST") Then
-                            strInstlDt = DSNomTot.Tables(0).Rows(0)("INTEREST")
+                        dsCalcMatAmt = objIRC.FnCalcMatAmt(strUnqID, strXml, strMatDt, strLogDt, strLogDt, strUsrID, "ONSCR")
+                        If dsCalcMatAmt.Tables(0).Columns.Contains("INTEREST") Then
+                            strIntAmt = dsCalcMatAmt.Tables(0).Rows(0)("INTEREST")
                             dsOM.Tables(0).Rows(0)("MatAmt") = ""
                             ' For example, with a total of 6000 and INTEREST of 420, MatAmt
                             ' becomes 6420 and DepAmt becomes 6000. A fixed deposit follows the
                             ' same rule: 10000 plus 850.25 of interest gives 10850.25.
-                            dsOM.Tables(0).Rows(0)("MatAmt") = CDbl(strInstlDt) + CDbl(strTotAmt)
+                            dsOM.Tables(0).Rows(0)("MatAmt") = CDbl(strIntAmt) + CDbl(strTotAmt)
                             dsOM.Tables(0).Rows(0)("DepAmt") = strTotAmt
                             strRetResult(0) = "-1"
 
                         Else
-                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, DSNomTot.Tables(0).Rows(0)(0), "Validation", _
-                                                                        objTTDepr.FNReadResource(DSNomTot.Tables(0).Rows(0)(0), strLang, "MSG"), "")
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsCalcMatAmt.Tables(0).Rows(0)(0), "Validation", _
+                                                                        objTTDepr.FNReadResource(dsCalcMatAmt.Tables(0).Rows(0)(0), strLang, "MSG"), "")
                             strReturn(1) = StrErrMsg
                             strReturn(0) = "0"
                             strReturn(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
@@ -472,15 +472,15 @@ Namespace DEPOSITS_OM
 
                     ''102223 Multiple Addr Integration Ends
 
-                    strCustNumCodeID = dsOM.Tables("Dep_tAcctCharges").Rows(0)("ChargeID")
+                    strChargeIDs = dsOM.Tables("Dep_tAcctCharges").Rows(0)("ChargeID")
 
                     ' ChargeID in the first charge row holds a pipe-separated list. For example,
                     ' "C01|C05" becomes two rows. The incoming charge table is replaced so that
                     ' only these rows are inserted, each with the same approval stamps as the
                     ' account.
-                    If strCustNumCodeID <> "" Then
+                    If strChargeIDs <> "" Then
 
-                        strArrCharges = Split(strCustNumCodeID, "|")
+                        strArrCharges = Split(strChargeIDs, "|")
                         ''Hdr Line Added to avoid the Insertion of further ROWS
                         dsOpr.Tables.Remove("Dep_tAcctCharges")
 
@@ -761,11 +761,11 @@ Namespace DEPOSITS_OM
 
 
                         ''More than one charge added to a type
-                        strCustNumCodeID = dsOM.Tables("Dep_tAcctCharges").Rows(0)("ChargeID")
+                        strChargeIDs = dsOM.Tables("Dep_tAcctCharges").Rows(0)("ChargeID")
                         ' Only the auto-approved modification rebuilds the charge rows. The
                         ' pending path below sends the charge table as received.
-                        If strCustNumCodeID <> "" Then
-                            strArrCharges = Split(strCustNumCodeID, "|")
+                        If strChargeIDs <> "" Then
+                            strArrCharges = Split(strChargeIDs, "|")
                             ''Hdr Line Added to avoid the Insertion of further ROWS
                             dsOpr.Tables.Remove("Dep_tAcctCharges")
 

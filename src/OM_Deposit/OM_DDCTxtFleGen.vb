@@ -93,7 +93,7 @@ Public Class OM_DDCTxtFleGen
                             ' -1 and throws. The time is cut at the first ".", and double spaces
                             ' and colons become "_". BrID "101", DDCNo "55" and "10:30:15.250"
                             ' give "101_55_10_30_15.Xml".
-                            i = InStr(strDtTime, ".") : strDtTime = Left(strDtTime, i - 1) : Dim strf As String = StrBrid + "_" + StrDDCNo + "_" + Replace(Replace(Replace(strDtTime, "  ", "_"), ":", "_"), ".", "_") + ".Xml" : strFile = strf
+                            i = InStr(strDtTime, ".") : strDtTime = Left(strDtTime, i - 1) : strFile = StrBrid + "_" + StrDDCNo + "_" + Replace(Replace(Replace(strDtTime, "  ", "_"), ":", "_"), ".", "_") + ".Xml"
                             ' Rejects names that could leave the Download folder. The throw rolls
                             ' back the insert.
                             If Not IsPlainName(strFile) Then Throw New ArgumentException("Invalid file name.", "strXml")

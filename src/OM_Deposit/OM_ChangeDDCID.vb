@@ -153,12 +153,12 @@ Namespace OM_Deposit
                     Case "G"
                         strpkid = CType(dsobj.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID"), String)
                         strdrft = objDrafts.FnGetDraft(strUnqID, strpkid)
-                        ds = objTTDepr.FnXMLToDS(CStr(strdrft(1)), "")
+                        ds = objTTDepr.FnXMLToDS(strdrft(1), "")
                         If ds.Tables.Count > 0 Then
                             If ds.Tables(0).Rows.Count > 0 Then
                                 dsdrft = objTTDepr.FnXMLToDS(CType(ds.Tables(0).Rows(0).Item(0), String), "")
                                 dsdrft.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strpkid
-                                temp(1) = CStr(objXMLMsg.FuncSetXMLString(ColnEntVar, dsdrft, StrErrMsg))
+                                temp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsdrft, StrErrMsg)
                                 temp(0) = "-1"
                             End If
                         End If

@@ -603,7 +603,6 @@ Namespace OM_Deposit
         Public Function FnFetchHDU(ByVal strunqid As String, ByVal xmlstr As String) As String()
             Dim strdrft(2) As String
             Dim ds_tstamp As New DataSet
-            Dim XMLretstr As String
             Try
                 Call objXMLMsg.FuncGetXMLString(xmlstr, ColnEntVar, dsobj, StrErrMsg, XMLSchema)
                 ' For G, a successful draft fetch returns the XML of the request as parsed here,
@@ -611,8 +610,7 @@ Namespace OM_Deposit
                 If strOPRTN = "G" Then
                     strdrft = objDrafts.FnGetDraft(strunqid, strpkid)
                     If strdrft(0) = "-1" Then
-                        XMLretstr = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
-                        strdrft(1) = XMLretstr
+                        strdrft(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     End If
                 ElseIf strOPRTN = "U" Then
                     ' Pending entries are looked up by strpkid, which FnAssgnEvToStr takes from

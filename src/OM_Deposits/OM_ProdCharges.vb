@@ -125,7 +125,7 @@ Public Class OM_ProdCharges
                                     'RecModified Status
                                     StrLclRet = objdal.FnFetchRecStat(strunqid, strprdid, strcyid, strchrgid)
                                     If StrLclRet(0) = "1" Then
-                                        dsSendToEditStatus = objthedll.FnXMLToDS(CType(StrLclRet(1), String), "")
+                                        dsSendToEditStatus = objthedll.FnXMLToDS(StrLclRet(1), "")
                                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evRecModifiedStatus", dsSendToEditStatus.Tables(0).Rows(0).Item("SendToEdit"))
                                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedBy", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModBy"))
                                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModDt"))
@@ -162,7 +162,7 @@ Public Class OM_ProdCharges
                                     Dim dsSendToEditStatus As New DataSet
                                     StrLclRet = objdal.FnFetchRecStat(strunqid, strprdid, strcyid, strchrgid)
                                     If StrLclRet(0) = "1" Then
-                                        dsSendToEditStatus = objthedll.FnXMLToDS(CType(StrLclRet(1), String), "")
+                                        dsSendToEditStatus = objthedll.FnXMLToDS(StrLclRet(1), "")
                                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evRecModifiedStatus", dsSendToEditStatus.Tables(0).Rows(0).Item("SendToEdit"))
                                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedBy", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModBy"))
                                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModDt"))
@@ -207,7 +207,7 @@ Public Class OM_ProdCharges
                     strPKID = dsobj.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
                     Dim strUnAuthRet() As String
                     strUnAuthRet = objuna.FnGETUnAuth(strunqid, strPKID)
-                    dsobj = objthedll.FnXMLToDS(CType(strUnAuthRet(1), String), "")
+                    dsobj = objthedll.FnXMLToDS(strUnAuthRet(1), "")
                     Dim dsUnAuth As New DataSet
                     dsUnAuth = objthedll.FnXMLToDS(CType(dsobj.Tables(0).Rows(0).Item(0), String), "")
                     'RecModified Status
@@ -218,7 +218,7 @@ Public Class OM_ProdCharges
                     Dim dsSendToEditStatus As New DataSet
                     StrLclRet = objdal.FnFetchRecStat(strunqid, strprdid, strcyid, strchrgid)
                     If StrLclRet(0) = "1" Then
-                        dsSendToEditStatus = objthedll.FnXMLToDS(CType(StrLclRet(1), String), "")
+                        dsSendToEditStatus = objthedll.FnXMLToDS(StrLclRet(1), "")
                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evRecModifiedStatus", dsSendToEditStatus.Tables(0).Rows(0).Item("SendToEdit"))
                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedBy", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModBy"))
                         objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModDt"))
@@ -280,7 +280,7 @@ Public Class OM_ProdCharges
                         StrLclRet = objdal.FnFetchRecStat(strunqid, strprdid, strcyid, strchrgid)
                         If StrLclRet(0) = "1" Then
 
-                            dsSendToEditStatus = objthedll.FnXMLToDS(CType(StrLclRet(1), String), "")
+                            dsSendToEditStatus = objthedll.FnXMLToDS(StrLclRet(1), "")
 
                             objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evRecModifiedStatus", dsSendToEditStatus.Tables(0).Rows(0).Item("SendToEdit"))
 
@@ -335,7 +335,7 @@ Public Class OM_ProdCharges
                         Dim dsSendToEditStatus As New DataSet
                         StrLclRet = objdal.FnFetchRecStat(strunqid, strprdid, strcyid, strchrgid)
                         If StrLclRet(0) = "1" Then
-                            dsSendToEditStatus = objthedll.FnXMLToDS(CType(StrLclRet(1), String), "")
+                            dsSendToEditStatus = objthedll.FnXMLToDS(StrLclRet(1), "")
                             objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evRecModifiedStatus", dsSendToEditStatus.Tables(0).Rows(0).Item("SendToEdit"))
                             objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedBy", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModBy"))
                             objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evModifiedDate", dsSendToEditStatus.Tables(0).Rows(0).Item("LstModDt"))
@@ -1100,7 +1100,7 @@ Public Class OM_ProdCharges
 
             For Ctr = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmName <> "" Then
-                    DSet.Tables(0).Rows(Ctr).Item(ItmName) = CType(ItmVal.ToString, String)
+                    DSet.Tables(0).Rows(Ctr).Item(ItmName) = ItmVal.ToString
                 End If
             Next
         Catch ex As Exception
@@ -1115,7 +1115,7 @@ Public Class OM_ProdCharges
                 DSet.Tables(0).Columns.Add(ItmName, System.Type.GetType("System.String"))
             End If
 
-            DSet.Tables(0).Rows(RowID).Item(ItmName) = CType(ItmVal.ToString, String)
+            DSet.Tables(0).Rows(RowID).Item(ItmName) = ItmVal.ToString
 
         Catch ex As Exception
             Throw

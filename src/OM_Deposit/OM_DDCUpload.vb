@@ -78,8 +78,8 @@ Public Class OM_DDCUpload
         ' decides between commit and rollback.
         Dim StrResult As String
         Dim StrFTPRet As String()
-        Dim StrTaskNm As String
-        Dim strLstModBy, LSTMODBY, strTASKNAME As String
+        Dim StrFTPMsgCd As String
+        Dim strSendToEdit, strApproved, strTASKNAME As String
         Dim strMsg As String
         Dim strtmprel, strMsgVal As String
 
@@ -272,9 +272,9 @@ Public Class OM_DDCUpload
                             End If
                         End If
                     Else
-                        StrTaskNm = StrFTPRet(1)
-                        If StrTaskNm IsNot Nothing Then
-                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrTaskNm, "VALIDATION", objTDll.FNReadResource(StrTaskNm, strlang, "MSG"))
+                        StrFTPMsgCd = StrFTPRet(1)
+                        If StrFTPMsgCd IsNot Nothing Then
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrFTPMsgCd, "VALIDATION", objTDll.FNReadResource(StrFTPMsgCd, strlang, "MSG"))
                         End If
                         StrRet(0) = "0"
                     End If
@@ -314,12 +314,12 @@ Public Class OM_DDCUpload
                             If StrAppRet(0) = "0" Then
 
                                 'modify in main table
-                                strLstModBy = "Y"
-                                LSTMODBY = "N"
+                                strSendToEdit = "Y"
+                                strApproved = "N"
                                 DsBy = Ds.Copy
                                 FnAssignToDS(DsBy, "LSTMODDT", strCrtdDtTime, "Dep_tDDCUpLoad")
                                 FnAssignToDS(DsBy, "LSTMODBY", strCrtdBy, "Dep_tDDCUpLoad")
-                                strLclRet = objDAL.FN_DEP_sUPDDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsBy, StrErrMsg), AllowOverride, strLstModBy, LSTMODBY, strOPRTN)
+                                strLclRet = objDAL.FN_DEP_sUPDDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsBy, StrErrMsg), AllowOverride, strSendToEdit, strApproved, strOPRTN)
                                 If strLclRet(0) <> "-1" Then
                                     StrResult = "0"
                                 End If
@@ -345,7 +345,7 @@ Public Class OM_DDCUpload
                                 Else
                                     ' LSTMODDT and LSTMODBY are stamped on DsRtn before it is
                                     ' stored, so the approver sees who made the change.
-                                    LSTMODBY = "N"
+                                    strApproved = "N"
                                     FnAssignToDS(DsRtn, "LSTMODDT", strCrtdDtTime, "Dep_tDDCUpLoad")
                                     FnAssignToDS(DsRtn, "LSTMODBY", strCrtdBy, "Dep_tDDCUpLoad")
                                     strScrChangXML = objTDll.FnDSToXML(DsRtn)
@@ -403,9 +403,9 @@ Public Class OM_DDCUpload
                             End If
                         End If
                     Else
-                        StrTaskNm = StrFTPRet(1)
-                        If StrTaskNm IsNot Nothing Then
-                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrTaskNm, "VALIDATION", objTDll.FNReadResource(StrTaskNm, strlang, "MSG"))
+                        StrFTPMsgCd = StrFTPRet(1)
+                        If StrFTPMsgCd IsNot Nothing Then
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrFTPMsgCd, "VALIDATION", objTDll.FNReadResource(StrFTPMsgCd, strlang, "MSG"))
                         End If
                         StrRet(0) = "0"
                     End If

@@ -434,17 +434,17 @@ Public Class OM_DDCUpload
                     ' roll back with their own message.
                     If StrTask(0) = "1" Then   'Success scenario 
                         'checking if BR is Success
-                        Dim strDLSTSPLIT As DataSet
-                        Dim strDLSTSPLIT_INITIAL As DataSet
+                        Dim DsApprRes As DataSet
+                        Dim DsApprScr As DataSet
                         ' The first cell of the approval result holds the original screen XML. The
                         ' remaining columns carry the approval fields that are laid over it.
-                        strDLSTSPLIT = objTDll.FnXMLToDS(StrTask(1))
-                        strDLSTSPLIT_INITIAL = objTDll.FnXMLToDS(strDLSTSPLIT.Tables(0).Rows(0).Item(0))
-                        DsOne = strDLSTSPLIT_INITIAL.Copy()
+                        DsApprRes = objTDll.FnXMLToDS(StrTask(1))
+                        DsApprScr = objTDll.FnXMLToDS(DsApprRes.Tables(0).Rows(0).Item(0))
+                        DsOne = DsApprScr.Copy()
                         ' The loop starts at 1 because column 0 is the screen XML itself, not a
                         ' field.
-                        For i As Int32 = 1 To strDLSTSPLIT.Tables(0).Columns.Count - 1
-                            FnAssignToDSApp(DsOne, strDLSTSPLIT.Tables(0).Columns(i).ToString(), strDLSTSPLIT.Tables(0).Rows(0).Item(i), "Dep_tDDCUpLoad")
+                        For i As Int32 = 1 To DsApprRes.Tables(0).Columns.Count - 1
+                            FnAssignToDSApp(DsOne, DsApprRes.Tables(0).Columns(i).ToString(), DsApprRes.Tables(0).Rows(0).Item(i), "Dep_tDDCUpLoad")
                         Next
                         objDAL.ScrXmlSchema = ScrXmlSchema
                         Dim APPROVED, sendtoedit As String
@@ -578,7 +578,7 @@ Public Class OM_DDCUpload
 
         ' Loads the screen for new entry, modify, unauthorised, history and view. It only reads,
         ' so it opens a connection but never a transaction.
-        Dim DsBrand, DsTmp As DataSet
+        Dim DsDesc, DsTmp As DataSet
         Dim StrDescRet() As String
         Dim DsObj As DataSet
         Dim DsOut As DataSet
@@ -586,7 +586,7 @@ Public Class OM_DDCUpload
         Try
 
             StrDescRet = New String(2) {}
-            DsBrand = New DataSet
+            DsDesc = New DataSet
             FnAssgnEvToStr(strXml, ColnEntVar, Ds)
             objXMLMsg.FuncGetXMLString(strXml, ColnEntVar, DsRtn, StrErrMsg, ScrXmlSchema)
             StrBrID = DsRtn.Tables(0).Rows(0)("BrID")
@@ -629,18 +629,18 @@ Public Class OM_DDCUpload
                         ' screen dataset lacks them. Only the first row is used.
                         StrDescRet = objDAL.Fn_DEP_sUpLoadDesc(strUnqID, StrBrID, StrDDCID)
                         If StrDescRet(0) = "-1" Then
-                            DsBrand = objTDll.FnXMLToDS(StrDescRet(1))
-                            DsBrand.Tables(0).TableName = "Dep_tDDCUpLoad"
-                            DsBrand.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
-                            DsBrand.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
+                            DsDesc = objTDll.FnXMLToDS(StrDescRet(1))
+                            DsDesc.Tables(0).TableName = "Dep_tDDCUpLoad"
+                            DsDesc.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
+                            DsDesc.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
                             If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DBrID") = False Then
                                 DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DBrID")
                             End If
                             If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DDDCID") = False Then
                                 DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DDDCID")
                             End If
-                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
-                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
+                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
+                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
                         End If
                         StrRet(0) = "-1"
                     End If
@@ -690,18 +690,18 @@ Public Class OM_DDCUpload
                                 StrRet(0) = "-1"
                                 StrDescRet = objDAL.Fn_DEP_sUpLoadDesc(strUnqID, StrBrID, StrDDCID)
                                 If StrDescRet(0) = "-1" Then
-                                    DsBrand = objTDll.FnXMLToDS(StrDescRet(1))
-                                    DsBrand.Tables(0).TableName = "Dep_tDDCUpLoad"
-                                    DsBrand.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
-                                    DsBrand.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
+                                    DsDesc = objTDll.FnXMLToDS(StrDescRet(1))
+                                    DsDesc.Tables(0).TableName = "Dep_tDDCUpLoad"
+                                    DsDesc.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
+                                    DsDesc.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
                                     If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DBrID") = False Then
                                         DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DBrID")
                                     End If
                                     If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DDDCID") = False Then
                                         DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DDDCID")
                                     End If
-                                    DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
-                                    DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
+                                    DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
+                                    DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
                                 End If
                             Else
                                 StrRet(0) = "0"
@@ -742,18 +742,18 @@ Public Class OM_DDCUpload
                     StrRet(0) = "-1"
                     StrDescRet = objDAL.Fn_DEP_sUpLoadDesc(strUnqID, StrBrID, StrDDCID)
                     If StrDescRet(0) = "-1" Then
-                        DsBrand = objTDll.FnXMLToDS(StrDescRet(1))
-                        DsBrand.Tables(0).TableName = "Dep_tDDCUpLoad"
-                        DsBrand.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
-                        DsBrand.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
+                        DsDesc = objTDll.FnXMLToDS(StrDescRet(1))
+                        DsDesc.Tables(0).TableName = "Dep_tDDCUpLoad"
+                        DsDesc.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
+                        DsDesc.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
                         If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DBrID") = False Then
                             DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DBrID")
                         End If
                         If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DDDCID") = False Then
                             DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DDDCID")
                         End If
-                        DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
-                        DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
+                        DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
+                        DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
                     End If
 
                 Case "H"
@@ -789,18 +789,18 @@ Public Class OM_DDCUpload
                         StrRet(0) = "-1"
                         StrDescRet = objDAL.Fn_DEP_sUpLoadDesc(strUnqID, StrBrID, StrDDCID)
                         If StrDescRet(0) = "-1" Then
-                            DsBrand = objTDll.FnXMLToDS(StrDescRet(1))
-                            DsBrand.Tables(0).TableName = "Dep_tDDCUpLoad"
-                            DsBrand.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
-                            DsBrand.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
+                            DsDesc = objTDll.FnXMLToDS(StrDescRet(1))
+                            DsDesc.Tables(0).TableName = "Dep_tDDCUpLoad"
+                            DsDesc.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
+                            DsDesc.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
                             If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DBrID") = False Then
                                 DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DBrID")
                             End If
                             If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DDDCID") = False Then
                                 DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DDDCID")
                             End If
-                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
-                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
+                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
+                            DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
                         End If
                     End If
 
@@ -850,18 +850,18 @@ Public Class OM_DDCUpload
                             StrRet(0) = "-1"
                             StrDescRet = objDAL.Fn_DEP_sUpLoadDesc(strUnqID, StrBrID, StrDDCID)
                             If StrDescRet(0) = "-1" Then
-                                DsBrand = objTDll.FnXMLToDS(StrDescRet(1))
-                                DsBrand.Tables(0).TableName = "Dep_tDDCUpLoad"
-                                DsBrand.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
-                                DsBrand.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
+                                DsDesc = objTDll.FnXMLToDS(StrDescRet(1))
+                                DsDesc.Tables(0).TableName = "Dep_tDDCUpLoad"
+                                DsDesc.Tables("Dep_tDDCUpLoad").Columns("BrName").ColumnName = "DBrID"
+                                DsDesc.Tables("Dep_tDDCUpLoad").Columns("DDCName").ColumnName = "DDDCID"
                                 If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DBrID") = False Then
                                     DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DBrID")
                                 End If
                                 If DsRtn.Tables("Dep_tDDCUpLoad").Columns.Contains("DDDCID") = False Then
                                     DsRtn.Tables("Dep_tDDCUpLoad").Columns.Add("DDDCID")
                                 End If
-                                DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
-                                DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsBrand.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
+                                DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DBrID")
+                                DsRtn.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID") = DsDesc.Tables("Dep_tDDCUpLoad").Rows(0)("DDDCID")
                             End If
                         Else
                             StrRet(0) = "0"

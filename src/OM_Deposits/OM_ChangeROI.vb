@@ -693,10 +693,10 @@ Namespace OM_Deposits
         Private Function fnMatAmtCalc(ByRef ds As DataSet, ByVal StrOprtn As String) As String()
             Try
 
-                Dim strGroupID, strDepAmt, StrMaxMinParam, NewDSParam, StrChangeSet As String
-                Dim dsgrouID, dsOMdtls, dsIntParam, dsDepAmt As New DataSet
+                Dim strGroupID, strDepAmt, StrMaxMinParam, NewDSParam, strROIXml As String
+                Dim dsgrouID, dsOMdtls, dsIntParam, dsROI As New DataSet
                 Dim strArrChangeROI() As String
-                Dim strDAmt, strROI, strInt, strMatDt, strMatAmt, strParamVal As String
+                Dim strDAmt, strInstallAmt, strInt, strMatDt, strMatAmt, strParamVal As String
                 Dim dtCol As DataColumn
 
                 ' This is the class-level StrRet array, and it is returned as is, so a caller that
@@ -723,18 +723,18 @@ Namespace OM_Deposits
 
                     ds.Tables("TBLCONTROL").Rows(0).Item("ROI") = dsOMdtls.Tables("TBLCONTROL").Rows(0).Item("ROI")
 
-                    strChangeSet = ds.Tables("TBLCONTROL").Rows(0).Item("ROI")
+                    strROIXml = ds.Tables("TBLCONTROL").Rows(0).Item("ROI")
 
-                    dsDepAmt = objTheDll.FnXMLToDS(strChangeSet, "")
+                    dsROI = objTheDll.FnXMLToDS(strROIXml, "")
                     ' ROI holds XML in attribute form. Switching every column to element mapping
                     ' and parsing again lets GROSSROI and NetROI be read as plain column values.
-                    For Each dtCol In dsDepAmt.Tables(0).Columns
+                    For Each dtCol In dsROI.Tables(0).Columns
                         dtCol.ColumnMapping = Data.MappingType.Element
                     Next
-                    strChangeSet = dsDepAmt.Tables(0).DataSet.GetXml
-                    dsDepAmt = objTheDll.FnXMLToDS(strChangeSet, "")
-                    ds.Tables("TBLCONTROL").Rows(0).Item("GROSSROI") = dsDepAmt.Tables(0).Rows(0).Item("GROSSROI")
-                    ds.Tables("TBLCONTROL").Rows(0).Item("NetROI") = dsDepAmt.Tables(0).Rows(0).Item("NetROI")
+                    strROIXml = dsROI.Tables(0).DataSet.GetXml
+                    dsROI = objTheDll.FnXMLToDS(strROIXml, "")
+                    ds.Tables("TBLCONTROL").Rows(0).Item("GROSSROI") = dsROI.Tables(0).Rows(0).Item("GROSSROI")
+                    ds.Tables("TBLCONTROL").Rows(0).Item("NetROI") = dsROI.Tables(0).Rows(0).Item("NetROI")
 
                     ''Calculation of ROI and Setting parameter values Ends  ///
                     ''Calculating Mat Date, Mateft and Once Date Starts ///////                   
@@ -805,8 +805,8 @@ Namespace OM_Deposits
                             ' Total deposited is installment times months: 500 x 24 = 12000. With
                             ' INTEREST 1320.40, MatAmt becomes 13320.4 and the screen DepAmt
                             ' becomes 12000.
-                            strROI = dsOMdtls.Tables(0).Rows(0).Item("InstallAmt")
-                            dsOMdtls.Tables(0).Rows(0).Item("DepAmt") = strROI
+                            strInstallAmt = dsOMdtls.Tables(0).Rows(0).Item("InstallAmt")
+                            dsOMdtls.Tables(0).Rows(0).Item("DepAmt") = strInstallAmt
                             strMatAmt = dsOMdtls.Tables(0).Rows(0).Item("InstallAmt") * dsOMdtls.Tables(0).Rows(0).Item("PerdMnth")
                             NewDSParam = objTheDll.FnDSToXML(dsOMdtls)
                             NewDSParam = Replace(NewDSParam, "&lt;", "<")

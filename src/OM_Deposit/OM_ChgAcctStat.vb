@@ -164,14 +164,14 @@ Public Class OM_ChgAcctStat
                     Else
                         Dim j As DataTable
                         Dim strmsg1 As String()
-                        Dim strDt As DataSet
+                        Dim dsAcct As DataSet
                         strmsg1 = objdal.FnGetData(strUnqID, Strbrid, stracctid, strprdid)
-                        strDt = New DataSet
+                        dsAcct = New DataSet
                         j = New DataTable
-                        strDt = objTheDll.FnXMLToDS(strmsg1(1), "")
+                        dsAcct = objTheDll.FnXMLToDS(strmsg1(1), "")
                         If strmsg1(0) = "1" Then
-                            strDt.Tables(0).TableName = "DEP_tDepAcctMst"
-                            j = strDt.Tables(0).Copy()
+                            dsAcct.Tables(0).TableName = "DEP_tDepAcctMst"
+                            j = dsAcct.Tables(0).Copy()
                             ' A DataSet cannot hold two tables with the same name, so the
                             ' request's DEP_tDepAcctMst table is removed before the database copy
                             ' is added. The copy is needed because a DataTable can belong to only
@@ -181,8 +181,8 @@ Public Class OM_ChgAcctStat
                             ' The stored freeze flag and date are kept in TBLCONTROL. The checkbox
                             ' handler can then restore the original date when the user toggles the
                             ' flag back.
-                            dsobj.Tables("TBLCONTROL").Rows(0).Item("PrevStatus") = strDt.Tables("DEP_tDepAcctMst").Rows(0).Item("Freezed")
-                            dsobj.Tables("TBLCONTROL").Rows(0).Item("PrevDate") = strDt.Tables("DEP_tDepAcctMst").Rows(0).Item("FreezedDt")
+                            dsobj.Tables("TBLCONTROL").Rows(0).Item("PrevStatus") = dsAcct.Tables("DEP_tDepAcctMst").Rows(0).Item("Freezed")
+                            dsobj.Tables("TBLCONTROL").Rows(0).Item("PrevDate") = dsAcct.Tables("DEP_tDepAcctMst").Rows(0).Item("FreezedDt")
                             Call objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, stropbrid, "Y", "N")
                             Dim dtRetVal2 As New DataSet
                             StrLclRet = objdal.FnFetchRecStat(strUnqID, Strbrid, strprdid, stracctid)

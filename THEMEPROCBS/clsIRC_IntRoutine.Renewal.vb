@@ -107,7 +107,7 @@ Namespace THEMEPROCBS
 
         ''' <summary>The date as the database keeps it (yyyy-MM-dd); "" for an empty one.</summary>
         Friend Shared Function FnIso(ByVal strDate As String) As String
-            Return If(Trim(Convert.ToString(strDate)) = "", "", FnDate(strDate).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))
+            Return If(Trim(strDate) = "", "", FnDate(strDate).ToString("yyyy-MM-dd", CultureInfo.InvariantCulture))
         End Function
     End Class
 End Namespace

@@ -19,10 +19,10 @@ Namespace THEMEPROCBS.DALAppropriation
                 "AND InsGrpSlNo>(SELECT MIN(InsGrpSlNo) FROM DEP_tInstLdgrDetl WHERE PrdID=@p0 AND BusnDt=@p1 AND InsGrpID=@p2 AND OprBrID=@p3) GROUP BY BrID, AcctID, OptnTypeID", Args).Tables(0).Rows
                 For Each r As DataRow In ds.Tables("ApprRec").Rows
                     If r("BrID") <> l("BrID") OrElse r("AcctID") <> l("AcctID") OrElse r("OptnTypeID") <> l("OptnTypeID") Then Continue For
-                    Dim dbl As Double = Math.Round(CDbl(l("TxnAmt")), 2), dblPrev As Double = CDbl(r("PrevPendingAmt")), dblCurr As Double = CDbl(r("CurrPendingAmt"))
-                    r("OptnAmt") = dbl
-                    r("PrevPendingAmt") = If(dbl <= dblPrev, dblPrev - dbl, 0)
-                    r("CurrPendingAmt") = If(dbl <= dblPrev, dblCurr, If(dbl - dblPrev <= dblCurr, dblCurr - dbl + dblPrev, 0))
+                    Dim dblPaid As Double = Math.Round(CDbl(l("TxnAmt")), 2), dblPrev As Double = CDbl(r("PrevPendingAmt")), dblCurr As Double = CDbl(r("CurrPendingAmt"))
+                    r("OptnAmt") = dblPaid
+                    r("PrevPendingAmt") = If(dblPaid <= dblPrev, dblPrev - dblPaid, 0)
+                    r("CurrPendingAmt") = If(dblPaid <= dblPrev, dblCurr, If(dblPaid - dblPrev <= dblCurr, dblCurr - dblPaid + dblPrev, 0))
                 Next
             Next
             Return New StrManip().FnXMLInAttrFrmt(ds)

@@ -1124,6 +1124,7 @@ Public Class OM_FRWprdIRDetl
 
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
 

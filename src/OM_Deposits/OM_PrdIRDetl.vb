@@ -834,7 +834,7 @@ Public Class OM_PrdIRDetl
                     If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid) : TxnFlag = False
                     Else
-                        objDATxn.FuncRollbackTransaction(strunqid) : TxnFlag = False
+                        objDATxn.FuncRollbackTransaction(strunqid) : StrRet(0) = "0" : TxnFlag = False
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

@@ -662,8 +662,8 @@ Public Class OM_FRWprdIRDetl
                         StrRet(0) = "0"
                         TxnFlag = False
                     End If
-                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
-                    FnSetToDB = StrLclRet
+                    StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                    FnSetToDB = StrRet
 
                 Case "NF"
                     ' When new draft button is clicked

@@ -527,8 +527,8 @@ Public Class OM_PrdIRDetl
                         objDATxn.FuncRollbackTransaction(strunqid)
                         StrRet(0) = "0" : TxnFlag = False
                     End If
-                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
-                    Return StrLclRet
+                    StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                    Return StrRet
                 Case "NF"
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.tvRepeatableRead)
                     TxnFlag = True

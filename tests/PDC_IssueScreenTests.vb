@@ -48,8 +48,8 @@ Public Class PDC_IssueScreenTests
     End Function
 
     ''' <summary>A new lot saved (NC) on the menu; its PDCReceiptRefNo.</summary>
-    Private Shared Function Saved(ByVal menu As String) As String
-        Dim n As String = Generated(menu)(1)
+    Private Shared Function Saved(ByVal menu As String, ByVal ParamArray sets() As String) As String
+        Dim n As String = Generated(menu, sets)(1)
         Assert.Equal("-1", Om().FnSetToDB(Req(n, "evOprtnTag=NC"), False)(0))
         Return Value(n, "SAM_tPDC.PDCReceiptRefNo")
     End Function
@@ -126,14 +126,15 @@ Public Class PDC_IssueScreenTests
     End Sub
 
     <Fact> Public Sub ModificationWaitsForCheckerAndHistoryListLeadsToTheOldCheques()
-        Dim ref As String = Saved("PDC01")
+        Dim ref As String = Saved("PDC01", "SAM_tPDC.DraweeBranch=Pune <Camp>")
         Dim m As String = Om().FnFetchFrmDB(Keyed("M", ref))(1)
         Dim r() As String = Om().FnSetToDB(Req(m, "evOprtnTag=MC", "TBLCONTROL.Details_GrdXml=" & Value(m, "TBLCONTROL.Details_GrdXml").Replace("Amount=""1000""", "Amount=""1200""")), False)
         Assert.Equal({"-1", "P001"}, {r(0), Codes(r(1)).Single()})
         Assert.Equal({"Y", "6000"}, {Lot("SendToEdit", ref), Lot("TotalChequeAmount", ref)})
         Dim u As String = Om().FnFetchFrmDB(Keyed("U", ref, "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Queued(ref)))(1)
         Assert.Equal("-1", Om().FnSetToDB(Req(u, "evOprtnTag=A", "evUsrId=CHECKER"), False)(0))
-        Assert.Equal({"N", "7200", "1200"}, {Lot("SendToEdit", ref), Lot("TotalChequeAmount", ref), Scalar("SELECT MAX(Amount) FROM SAM_tPDCDetl WHERE PDCReceiptRefNo=@p0", ref)})
+        Assert.Equal({"N", "7200", "1200", "Pune <Camp>"}, {Lot("SendToEdit", ref), Lot("TotalChequeAmount", ref), Scalar("SELECT MAX(Amount) FROM SAM_tPDCDetl WHERE PDCReceiptRefNo=@p0", ref),
+                                                    Scalar("SELECT MAX(DraweeBranch) FROM SAM_tPDCDetl WHERE PDCReceiptRefNo=@p0", ref)})
         Dim pk As String = XElement.Parse(Om().FnRtnListItem("PDCHist", Blank)).Elements("PDCHist").Single(Function(e) e.Element("PDCReceiptRefNo").Value = ref).Element("HDU_PK_ID").Value
         Dim h() As String = Om().FnFetchFrmDB(Keyed("H", ref, "TBLCONTROLDEF.HDU_PK_ID=" & pk))
         Assert.Equal({"-1", "6000"}, {h(0), Value(h(1), "SAM_tPDC.TotalChequeAmount")})
@@ -160,8 +161,8 @@ Public Class PDC_IssueScreenTests
     End Sub
 
     <Fact> Public Sub CheckerRejectsNewLotWhichCanThenNotBeModified()
-        Dim ref As String = Saved("PDC02")
-        Dim r() As String = Om().FnSetToDB(Keyed("R", ref, "evMnuId=PDC02", "evUsrId=CHECKER"), False)
+        Dim ref As String = Saved("PDC02", "SAM_tPDC.DraweeBranch=Pune <Camp>")
+        Dim r() As String = Om().FnSetToDB(Keyed("R", ref, "evMnuId=PDC02", "evUsrId=CHECKER", "SAM_tPDC.DraweeBranch=Pune <Camp>"), False)
         Assert.Equal({"-1", "P004"}, {r(0), Codes(r(1)).Single()})
         Assert.Equal({"N", "Y", "N"}, {Lot("Approve", ref), Lot("Reject", ref), Lot("SendToEdit", ref)})
         Assert.Null(Queued(ref))

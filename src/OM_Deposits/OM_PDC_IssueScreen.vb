@@ -139,8 +139,6 @@ Public Class OM_PDC_IssueScreen
                     Dim strPDCAmt(2) As String
                     Dim dsPDCAmt As New DataSet
                     BrID = dsPDC.Tables("SAM_tPDC").Rows(0).Item("BrID")
-                    strxml = Replace(strxml, "&gt;", ">")
-                    strxml = Replace(strxml, "&lt;", "<")
 
                     StrLclRet = objdal.Fn_checkValidacct(strunqid, StrOprBrID, strPrdID, strAcctID)
                     If StrLclRet(0) = "0" Then
@@ -156,8 +154,6 @@ Public Class OM_PDC_IssueScreen
 
                     If dsPDC.Tables("TBLCONTROL").Rows(0).Item("Multi_Bank") = "Y" Then
                         BrID = dsPDC.Tables("SAM_tPDC").Rows(0).Item("BrID")
-                        strxml = Replace(strxml, "&gt;", ">")
-                        strxml = Replace(strxml, "&lt;", "<")
                         StrLclRet = objdal.FnInsertPDC1(strunqid, BrID, strxml, strOPRTN)
                         If StrLclRet(0) = "-1" Then
                             StrFetchRet = objdal.FngetPdc(strunqid, BrID)
@@ -181,8 +177,6 @@ Public Class OM_PDC_IssueScreen
                         End If
                     Else
                         BrID = dsPDC.Tables("SAM_tPDC").Rows(0).Item("BrID")
-                        strxml = Replace(strxml, "&gt;", ">")
-                        strxml = Replace(strxml, "&lt;", "<")
                         StrLclRet = objdal.FnInsertPDC1(strunqid, BrID, strxml, strOPRTN)
                         If StrLclRet(0) = "-1" Then
                             StrFetchRet = objdal.FngetPdc(strunqid, BrID)
@@ -516,8 +510,6 @@ Public Class OM_PDC_IssueScreen
                     strxml = objtheysdll.FnDSToXML(ds)
                     intReceiptRefNo = ds.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo")
                     intReceiptRefNo = FuncGenCodeChk(strunqid, intReceiptRefNo, "PDCIssue", strBrID)
-                    strxml = Replace(strxml, "&gt;", ">")
-                    strxml = Replace(strxml, "&lt;", "<")
                     TxnFlag = True
                     StrLclRet = objdal.FnUpdate(strunqid, strxml)
                     If StrLclRet(0) = "0" Then
@@ -541,8 +533,6 @@ Public Class OM_PDC_IssueScreen
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     strxml = objthedll.FnDSToXML(ds)
-                    strxml = Replace(strxml, "&gt;", ">")
-                    strxml = Replace(strxml, "&lt;", "<")
                     strBrID = ds.Tables("SAM_tPDC").Rows(0).Item("BrID")
                     StrLclRet = objdal.FnupdatePDC(strunqid, strBrID, strxml, strmode)
                     If StrLclRet(0) = "-1" Then
@@ -568,8 +558,6 @@ Public Class OM_PDC_IssueScreen
                     FnAssignToDS(ds, "CrtdBy", strUsrID)
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     strxml = objthedll.FnDSToXML(ds)
-                    strxml = Replace(strxml, "&gt;", ">")
-                    strxml = Replace(strxml, "&lt;", "<")
 
                     strApprove = objuna.FnApprove(strunqid, strMnuID, strScrMnVal, strBrID, strUsrID, strDtTime)
                     If strApprove(0) = "1" Then
@@ -620,8 +608,6 @@ Public Class OM_PDC_IssueScreen
                     FnAssignToDS(ds, "CrtdBy", strUsrID)
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                     strxml = objthedll.FnDSToXML(ds)
-                    strxml = Replace(strxml, "&gt;", ">")
-                    strxml = Replace(strxml, "&lt;", "<")
                     StrLclRet = objdal.FnInsertPDC1(strunqid, strBrID, strxml, strmode)
                     If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)

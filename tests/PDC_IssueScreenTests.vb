@@ -91,6 +91,7 @@ Public Class PDC_IssueScreenTests
     <Fact> Public Sub MakerSavesLotAtOnceUnlessAChequeIsBeyondSixMonths()
         Dim n As String = Generated("PDC01")(1)
         Dim ref As String = Value(n, "SAM_tPDC.PDCReceiptRefNo")
+        Dim twin As String = Generated("PDC02")(1)
         Dim far() As String = Om().FnSetToDB(Req(n, "evOprtnTag=NC", "TBLCONTROL.Details_GrdXml=" & Value(n, "TBLCONTROL.Details_GrdXml").Replace("2027-06-10", "2027-06-16")), False)
         Assert.Equal({"0", "V007"}, {far(0), Codes(far(1)).Single()})
         Assert.Null(Lot("Approve", ref))
@@ -98,6 +99,13 @@ Public Class PDC_IssueScreenTests
         Assert.Equal({"-1", "P006"}, {r(0), Codes(r(1)).Single()})
         Assert.Equal({"Y", "6000", "6"}, {Lot("Approve", ref), Lot("TotalChequeAmount", ref), Scalar("SELECT COUNT(*) FROM SAM_tPDCDetl WHERE PDCReceiptRefNo=@p0", ref)})
         Assert.Null(Queued(ref))
+        ' The twin was offered the same number, taken meanwhile: it is stored, queued and approved under the next one.
+        r = Om().FnSetToDB(Req(twin, "evOprtnTag=NC"), False)
+        Dim ref2 As String = Value(r(1), "SAM_tPDC.PDCReceiptRefNo")
+        Assert.Equal({"-1", CStr(CInt(ref) + 1), "6000"}, {r(0), ref2, Lot("TotalChequeAmount", ref2)})
+        Dim u As String = Om().FnFetchFrmDB(Keyed("U", ref2, "evMnuId=PDC02", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Queued(ref2)))(1)
+        Assert.Equal("-1", Om().FnSetToDB(Req(u, "evOprtnTag=A", "evUsrId=CHECKER"), False)(0))
+        Assert.Equal("Y", Lot("Approve", ref2))
     End Sub
 
     <Fact> Public Sub LotOnCheckerMenuWaitsUntilAnotherUserApprovesIt()

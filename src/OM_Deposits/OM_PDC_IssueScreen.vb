@@ -507,9 +507,13 @@ Public Class OM_PDC_IssueScreen
 
                     objbl.ScrXmlSchema = _ScrXmlSchema
                     objbl.ScrXmlCaption = _ScrXmlCaption
-                    strxml = objtheysdll.FnDSToXML(ds)
                     intReceiptRefNo = ds.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo")
                     intReceiptRefNo = FuncGenCodeChk(strunqid, intReceiptRefNo, "PDCIssue", strBrID)
+                    ds.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo") = intReceiptRefNo
+                    dsobj.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo") = intReceiptRefNo
+                    strscreenxml = objthedll.FnDSToXML(dsobj)
+                    strScrMnVal = strAcctID & "|" & intReceiptRefNo
+                    strxml = objtheysdll.FnDSToXML(ds)
                     TxnFlag = True
                     StrLclRet = objdal.FnUpdate(strunqid, strxml)
                     If StrLclRet(0) = "0" Then

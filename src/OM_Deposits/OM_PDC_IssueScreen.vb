@@ -575,6 +575,7 @@ Public Class OM_PDC_IssueScreen
                         Else
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
+                            StrLclRet(0) = "0"
                         End If
                         If StrLclRet(0) = "-1" Then
                             strMsgCode = "P003"

@@ -69,6 +69,7 @@ Public Class SplRateDetlTests
         Assert.Equal("P014", Codes(Save(Page("2026-02-01", "evOprtnTag=A", "evMnuId=SRA"))(1)).Single())
         Assert.Equal("P003", Codes(Save(Page("2026-02-01", "evOprtnTag=A", "evMnuId=SRA", "evUsrId=CHECKER"))(1)).Single())
         Assert.Equal("CHECKER", Stored("LstApprvdBy", "2026-02-01"))
+        Assert.Equal("0", Save(Page("2026-02-01", "evOprtnTag=A", "evMnuId=SRA", "evUsrId=CHECKER"))(0))
         Assert.Null(Pending("2026-02-01"))
     End Sub
 
@@ -82,6 +83,7 @@ Public Class SplRateDetlTests
         Save(Req(q(1), "evOprtnTag=MC", "SAM_tPrdSPLRates.SplRate=2.75"))
         Assert.Contains("2.75", Scalar("SELECT ScrXML FROM FRW_tUnAuth WHERE HDU_PK_ID=@p0", Pending("2026-03-01")))
         Assert.Equal("P004", Codes(Save(Page("2026-03-01", "evOprtnTag=R", "evMnuId=SRA", "evUsrId=CHECKER"))(1)).Single())
+        Assert.Equal("0", Save(Page("2026-03-01", "evOprtnTag=R", "evMnuId=SRA", "evUsrId=CHECKER"))(0))
         Assert.Equal("N", Stored("SendToEdit", "2026-03-01"))
         Assert.Equal("1", Stored("SplRate", "2026-03-01"))
     End Sub

@@ -524,6 +524,7 @@ Public Class OM_SplRateDetl
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strauthallow, "PROCESS", objthedll.FNReadResource(strauthallow, strlang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsAuthModify_Non_Prod_New, StrErrMsg)
@@ -607,6 +608,7 @@ Public Class OM_SplRateDetl
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
 
 

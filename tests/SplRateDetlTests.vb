@@ -106,6 +106,7 @@ Public Class SplRateDetlTests
         Assert.Null(Pending("2026-05-01"))
         Save(Page("2026-05-01", "evOprtnTag=NC"))
         Assert.Equal("V099", Codes(New OM_SplRateDetl().FnDeleteFrmDB(Page("2026-05-01", "evOprtnTag=D"))(1)).Single())
+        Assert.Equal("0", New OM_SplRateDetl().FnDeleteFrmDB(Page("2026-05-01", "evOprtnTag=D"))(0))
         Assert.Equal("Y", Stored("Approve", "2026-05-01"))
     End Sub
 

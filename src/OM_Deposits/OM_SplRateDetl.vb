@@ -751,6 +751,7 @@ Public Class OM_SplRateDetl
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrRet(0) = "0"
                     End If
             End Select
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

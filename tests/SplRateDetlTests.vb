@@ -52,6 +52,7 @@ Public Class SplRateDetlTests
     <Fact> Public Sub MakerSavesModifiesAndViewsWithHistory()
         Assert.Equal("P020", Codes(Save(Page("2026-01-01", "evOprtnTag=NC"))(1)).Single())
         Assert.Equal(Scalar("SELECT LastVal FROM ADM_tSeqNos WHERE Purpose='SRID'"), Stored("SRID", "2026-01-01"))
+        Assert.ThrowsAny(Of Exception)(Function() Save(Page("2026-01-01", "evOprtnTag=NC")))
         Assert.Equal("V003", Codes(Fetch(Page("2026-01-01"))(1)).Single())
         Dim m() As String = Fetch(Page("2026-01-01", "evOprtnTag=M", "SAM_tPrdSPLRates.SplRate="))
         Assert.Equal("1", Value(m(1), "SAM_tPrdSPLRates.SplRate"))

@@ -618,6 +618,7 @@ Public Class OM_SplRateDetl
             Return StrRet
 
         Catch exp As Exception
+            Throw
         Finally
             If (TxnFlag) Then
 

@@ -83,6 +83,7 @@ Public Class SplRateDetlTests
         Assert.Equal("2.5", Value(q(1), "SAM_tPrdSPLRates.SplRate"))
         Save(Req(q(1), "evOprtnTag=MC", "SAM_tPrdSPLRates.SplRate=2.75"))
         Assert.Contains("2.75", Scalar("SELECT ScrXML FROM FRW_tUnAuth WHERE HDU_PK_ID=@p0", Pending("2026-03-01")))
+        Assert.Equal("0", Save(Page("2026-03-02", "evOprtnTag=MC", "evMnuId=SRA"))(0))
         Assert.Equal("P004", Codes(Save(Page("2026-03-01", "evOprtnTag=R", "evMnuId=SRA", "evUsrId=CHECKER"))(1)).Single())
         Assert.Equal("0", Save(Page("2026-03-01", "evOprtnTag=R", "evMnuId=SRA", "evUsrId=CHECKER"))(0))
         Assert.Equal("N", Stored("SendToEdit", "2026-03-01"))

@@ -471,6 +471,7 @@ Public Class OM_SplRateDetl
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrLclRet(0) = "0"
                     End If
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strlang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)

@@ -1166,6 +1166,7 @@ Public Class OM_RenewalDetails
                 ' P006 is shown when the record waits for approval and P020 when it was approved
                 ' at once. Element 2 carries the approve flag.
                 strMsg = objDAL.FnAutoRenewal(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsNewData, StrErrMsg), "", True)
+                Dim strRnwRet As String = strMsg(0)
                 If strMsg(0) = "-1" Then
                     If arrAcctExists(0) = "-1" Then
                         strMsg(0) = "-1"
@@ -1203,14 +1204,15 @@ Public Class OM_RenewalDetails
                 strprd = dsOM.Tables("TBLCONTROL").Rows(0).Item("RPrdId")
                 strparam = objTTDepr.FnXMLInEltFrmt(dsparam)
                 ' For NC and GC, strMsg from here on holds the result of FnInsActIntParam. That
-                ' call stores the stamped parameters under the account ID, and its result decides
-                ' the steps and the commit below.
+                ' call stores the stamped parameters under the account ID, and its result, "0" when
+                ' FnAutoRenewal failed, decides the steps and the commit below.
                 strMsg = objparam.FnGetPrdIntParam(strUnqID, strprd, "", "")
                 dsRatePrd = New DataSet
                 dsRatePrd = objTTDepr.FnXMLToDS(strMsg(1), "")
                 strrateXML = objTTDepr.FnDSToXML(dsRatePrd)
                 strbasrat = dsRatePrd.Tables(0).Rows(0)("IntRateType")
                 strMsg = objparam.FnInsActIntParam(strUnqID, strBrID, strprd, strparam, strrateXML, tmpval, strApprove)
+                If strRnwRet <> "-1" Then strMsg(0) = "0"
                 dsbackup = dsOM.Copy
                 strroi = dsOM.Tables(0).Rows(0).Item("DepAmt")
                 ' strEff is the day before the old maturity date; maturity on the 15th gives the
@@ -1266,6 +1268,7 @@ Public Class OM_RenewalDetails
                     FnAssignDS(dsNewData, "DEP_tDepAcctMst", "LSTMODDT", strDatetime)
                     FnAssignDS(dsNewData, "DEP_tDepAcctMst", "LSTMODBY", strUsrID)
                 End If
+                Dim strRnwRet As String = strMsg(0)
 
                 strNewData = objTTDepr.FnDSToXML(dsNewData)
                 strMsg = objbr.FnBrValidation(strMnuID, strNewData, strOPRTN, strUnqID, strLang, AllowOverride, _XMLSchema, strLogDt, strUsrID, "", "")
@@ -1276,6 +1279,7 @@ Public Class OM_RenewalDetails
                     objTxn.FuncCloseConnection(strUnqID)
                     Return strMsg
                 End If
+                If strRnwRet <> "-1" Then strMsg(0) = "0"
             End If
 
             ' The pending copy is written only when FnChkApprv reports "-1"; with "0" nothing is

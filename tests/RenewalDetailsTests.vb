@@ -219,11 +219,13 @@ Public Class RenewalDetailsTests
     <Fact> Public Sub DeleteRemovesAPendingRenewalButNotAnAuthorisedOne()
         Dim acct As String = OpenFD()
         Dim r As String = Renewed(acct, "evMnuId=RNWA")(1)
-        Assert.Equal("P002", Codes(Om().FnDeleteFrmDB(Req(r, "evOprtnTag=D"))(1)).Last())
+        Dim d() As String = Om().FnDeleteFrmDB(Req(r, "evOprtnTag=D"))
+        Assert.Equal({"-1", "P002"}, {d(0), Codes(d(1)).Last()})
         Assert.Null(Stored("AcctID", acct))
         Assert.Null(Queued(acct))
         r = Renewed(acct)(1)
-        Assert.Equal("V099", Codes(Om().FnDeleteFrmDB(Req(r, "evOprtnTag=D", "evMnuId=RNWA"))(1)).Last())
+        d = Om().FnDeleteFrmDB(Req(r, "evOprtnTag=D", "evMnuId=RNWA"))
+        Assert.Equal({"0", "V099"}, {d(0), Codes(d(1)).Last()})
         Assert.Equal("Y", Stored("Approve", acct))
     End Sub
 

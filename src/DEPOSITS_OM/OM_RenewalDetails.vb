@@ -594,8 +594,7 @@ Public Class OM_RenewalDetails
     ''' <summary>
     ''' Removes a renewal and its pending copy inside one transaction. Either FnsRenewalApproveChk
     ''' or, failing that, FnsRenewalSendtoEditChk must return "-1". Otherwise V099 is added and
-    ''' nothing is deleted. Element 0 of the result is set to "-1" at the start and not changed, so
-    ''' the outcome is carried by the messages in element 1.
+    ''' nothing is deleted. Element 0 of the result is "-1" only when the delete was committed.
     ''' </summary>
     Public Function FnDeleteFrmDB(ByVal XMLStr As String, Optional ByVal blnAllowOverride As String = "false")
         Dim strmsg(2), StrKeyVal(2) As String
@@ -684,6 +683,7 @@ Public Class OM_RenewalDetails
                 blnTxnStarted = False
             End If
             strmsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+            StrKeyVal(0) = strmsg(0)
             StrKeyVal(1) = strmsg(1)
 
             Return StrKeyVal

@@ -54,6 +54,10 @@ Public Class ChangeROITests
         Assert.Contains("IntCalcType=""CMP""", Value(r(1), "TBLCONTROL.param"))
         r = New OM_ChangeROI().FnFetchFrmDB(Keyed("M", "FD01", "999"), False)
         Assert.Equal({"0", "V002"}, {r(0), Codes(r(1)).Single()})
+        Dim big As String = Revised("FD01")
+        Sql("UPDATE DEP_tDepAcctMst SET DepAmt='150000' WHERE PrdID='FD01' AND AcctID=@p0", big)
+        r = New OM_ChangeROI().FnFetchFrmDB(Keyed("M", "FD01", big), False)
+        Assert.Equal({"-1", "0.00"}, {r(0), Value(r(1), "TBLCONTROL.ROI")})
     End Sub
 
     <Fact> Public Sub MakerSavesNewRateAndCheckerOpensAndApprovesIt()
@@ -107,5 +111,8 @@ Public Class ChangeROITests
         Save(m, "MC")
         Dim a() As String = screen.FnSetToDB(Keyed("A", "FD01", acct), "False")
         Assert.Equal({"0", "P014"}, {a(0), String.Join(" ", Codes(a(1)))})
+        Sql("UPDATE DEP_tDepAcctMst SET DepAmt='150000' WHERE PrdID='FD01' AND AcctID=@p0", acct)
+        r = Save(screen.FnFetchFrmDB(Keyed("M", "FD01", acct), False)(1), "MC")
+        Assert.Equal({"0", "V741"}, {r(0), Codes(r(1)).Single()})
     End Sub
 End Class

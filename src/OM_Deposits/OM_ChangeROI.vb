@@ -725,6 +725,9 @@ Namespace OM_Deposits
 
                     strROIXml = ds.Tables("TBLCONTROL").Rows(0).Item("ROI")
 
+                    ' ROI is the plain text "0.00" when no rate was found (see fnROICalc); it is not
+                    ' XML, so GROSSROI and NetROI are then left as they are.
+                    If strROIXml <> "0.00" Then
                     dsROI = objTheDll.FnXMLToDS(strROIXml, "")
                     ' ROI holds XML in attribute form. Switching every column to element mapping
                     ' and parsing again lets GROSSROI and NetROI be read as plain column values.
@@ -735,6 +738,7 @@ Namespace OM_Deposits
                     dsROI = objTheDll.FnXMLToDS(strROIXml, "")
                     ds.Tables("TBLCONTROL").Rows(0).Item("GROSSROI") = dsROI.Tables(0).Rows(0).Item("GROSSROI")
                     ds.Tables("TBLCONTROL").Rows(0).Item("NetROI") = dsROI.Tables(0).Rows(0).Item("NetROI")
+                    End If
 
                     ''Calculation of ROI and Setting parameter values Ends  ///
                     ''Calculating Mat Date, Mateft and Once Date Starts ///////                   

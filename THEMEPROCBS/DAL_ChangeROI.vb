@@ -64,8 +64,8 @@ Namespace THEMEPROCBS.DAL_Deposits
         ''' Writes a rate change of the account the XML names, as DAL_SAMCommon.FnChgAcct does (strMode "Y"
         ''' the maker's, "N" the checker's approval, "R" a rejection; history when strHistReq is "Y"). Applied,
         ''' the account takes MatAmt, DepAmt, IntDev, IntDevPerc and PrdSplRateID, and the rate of TBLCONTROL.ROI
-        ''' (as clsintparam.FnGetROI gives it) is its rate from the date of the change. "-1"; "0" with (1) V017
-        ''' when the account is not stored.
+        ''' (as clsintparam.FnGetROI gives it; none is written when it is "0.00", no rate found) is its rate from
+        ''' the date of the change. "-1"; "0" with (1) V017 when the account is not stored.
         ''' </summary>
         Public Function FnupdInstEnt(ByVal strMnuID As String, ByVal strKey As String, ByVal strXML As String, ByVal strDateTime As String, ByVal strUsrID As String, ByVal strMode As String,
                                      ByVal strHistReq As String, ByVal strOprtn As String, ByVal strLang As String, ByVal AllowOverride As Boolean, ByVal strCaption As String, ByVal strLogDt As String,
@@ -73,7 +73,7 @@ Namespace THEMEPROCBS.DAL_Deposits
             Dim ds As DataSet = objManip.FnXMLToDS(strXML, "")
             Dim mst As DataRow = ds.Tables("DEP_tDepAcctMst").Rows(0)
             Dim Cell As Func(Of String, String) = Function(c) BL_ProductEntity.FnCell(mst, c)
-            Dim dsROI As DataSet = objManip.FnXMLToDS(BL_ProductEntity.FnCell(ds.Tables("TBLCONTROL").Rows(0), "ROI"), "")
+            Dim dsROI As DataSet = objManip.FnXMLToDS(If(BL_ProductEntity.FnCell(ds.Tables("TBLCONTROL").Rows(0), "ROI") = "0.00", "", BL_ProductEntity.FnCell(ds.Tables("TBLCONTROL").Rows(0), "ROI")), "")
             Dim Keys() As Object = {mst("BrID"), mst("PrdID"), mst("AcctID"), Left(strDateTime, 10)}
             Dim n As Integer = New DAL_SAMCommon().FnChgAcct(strKey, strMnuID, strMode, mst, strUsrID, strDateTime, strHistReq = "Y", {"DEP_tAcctRateDetl"},
                                                              Sub()

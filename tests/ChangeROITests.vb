@@ -75,6 +75,12 @@ Public Class ChangeROITests
         Assert.Equal({"2026-12-15|6.5", "2026-12-17|7"}, Rates("FD01", acct))
         Dim v() As String = New OM_ChangeROI().FnFetchFrmDB(Keyed("V", "FD01", acct), False)
         Assert.Equal({"-1", "7", "A"}, {v(0), Value(v(1), "TBLCONTROL.OldROI"), Value(v(1), "evRecAuthStatus")})
+        Dim mly As String = Revised("FD01")
+        Sql("UPDATE DEP_tDepAcctMst SET DepAmt='150000' WHERE PrdID='FD01' AND AcctID=@p0", mly)
+        Sql("UPDATE DEP_tAcctIntParam SET IntRepayFreq='MLY' WHERE PrdID='FD01' AND AcctID=@p0", mly)
+        Assert.Equal("P001", Codes(Save(New OM_ChangeROI().FnFetchFrmDB(Keyed("M", "FD01", mly), False)(1), "MC")(1)).Single())
+        Assert.Equal("P003", Codes(Save(Keyed("A", "FD01", mly), "A", "evUsrId=CHECKER")(1)).Single())
+        Assert.Equal({"150000|150000|N", "2026-12-15|6.5"}, {Stored("FD01", mly), Rates("FD01", mly).Single()})
     End Sub
 
     <Fact> Public Sub DirectRateChangeOfRdKeepsHistoryShownByH()

@@ -84,6 +84,10 @@ Partial Public Class OM_DepInstLdgr
                         End If
 
                     End If
+                    ' As in FnFetchAppropDet, a fetch with no table or no rows ends here and a
+                    ' single-column result returns its value; the stored appropriation stays as it is.
+                    If dsOdAmt.Tables.Count = 0 OrElse dsOdAmt.Tables(0).Rows.Count = 0 Then Return Nothing
+                    If dsOdAmt.Tables(0).Columns.Count = 1 Then Return dsOdAmt.Tables(0).Rows(0).Item(0)
                     For j = 0 To dsOdAmt.Tables("ApprRec").Rows.Count - 1
                         ' Negative overdue is read from Tables(0) but cleared in ApprRec, so
                         ' ApprRec must be the first table returned.

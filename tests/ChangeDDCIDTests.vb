@@ -88,6 +88,23 @@ Public Class ChangeDDCIDTests
         Assert.Equal({"0", "V038"}, {d(0), Codes(d(1)).Single()})
     End Sub
 
+    <Fact> Public Sub ApproveAndRejectWorkInTheCallersConnection()
+        Dim txn As New TTDataAccess.FRW.TTDataAccess.DAComCon, key As String = "CHECKERDDCCHG"
+        Dim acct As String = Account(Customer(), Ddc1), rej As String = Account(Customer(), Ddc1)
+        Change(acct, Ddc2)
+        Dim chk As OM_ChangeDDCID = Om()
+        Dim u As String = chk.FnFetchFrmDB(Keyed(acct, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.DDC.Queued("DDCCHG")))(1)
+        txn.FuncCreateConnection(key, New THEMEPROCBSFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
+        Dim a() As String = chk.FnApprove(key, u, "2026-12-15 10:00:00", "CHECKER")
+        Change(rej, Ddc2)
+        Dim chkRej As OM_ChangeDDCID = Om()
+        u = chkRej.FnFetchFrmDB(Keyed(rej, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.DDC.Queued("DDCCHG")))(1)
+        Dim r() As String = chkRej.FnReject(key, u, "2026-12-15 10:00:00", "CHECKER", "R")
+        txn.FuncCloseConnection(key)
+        Assert.Equal({"-1", "P003", Ddc2, "N", Nothing}, {a(0), Codes(a(1)).Last(), Collects(acct), Scalar("SELECT SendToEdit FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", acct), Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|DD01|" & acct)})
+        Assert.Equal({"-1", "P004", Ddc1, "N", Nothing}, {r(0), Codes(r(1)).Last(), Collects(rej), Scalar("SELECT SendToEdit FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", rej), Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|DD01|" & rej)})
+    End Sub
+
     <Fact> Public Sub DraftIsSavedResavedAndReopened()
         Dim acct As String = Account(Customer(), Ddc1)
         Dim x As String = Om().FnFetchFrmDB(Keyed(acct, "evOprtnTag=M"))(1)

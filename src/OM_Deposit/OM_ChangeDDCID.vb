@@ -1056,7 +1056,7 @@ Namespace OM_Deposit
                     retstr = objTTDepr.FnDSToXML(dset_ds)
                     objDAL.ScrXmlSchema = XMLSchema
                     retstr = objXMLMsg.FuncSetXMLString(ColnEntVar, dset_ds, StrErrMsg)
-                    StrLclRet = FnUpdMstDDCID(StrUnqID, retstr)
+                    StrLclRet = objDAL.FnUpdDDCID(StrUnqID, retstr, strLogDt, strUsrID, strLcEdit)
                     Dim retvaldel() As String
                     'Start Delete Code
 
@@ -1134,7 +1134,7 @@ Namespace OM_Deposit
                     objDAL.ScrXmlSchema = XMLSchema
 
                     strScrXML2 = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
-                    StrLclRet = FnUpdMstDDCID(StrUnqID, strScrXML2)
+                    StrLclRet = objDAL.FnUpdDDCID(StrUnqID, strScrXML2, strLogDt, strUsrID, strEDIT)
 
                     If StrLclRet(0) <> "-1" Then retval = "0"
                 End If

@@ -1099,6 +1099,7 @@ Namespace OM_Deposit
                     objTxn.FuncRollbackTransaction(StrUnqID)
                     strTxnFlg = False
                 End If
+                Throw
             Finally
                 If (strTxnFlg = True) Then
                     objTxn.FuncRollbackTransaction(StrUnqID)
@@ -1159,6 +1160,7 @@ Namespace OM_Deposit
                     objTxn.FuncRollbackTransaction(StrUnqID)
                     strTxnFlg = False
                 End If
+                Throw
             Finally
 
             End Try

@@ -140,6 +140,8 @@ Public Class LienMarkingTests
         m = Fetch(Keyed("M", acct))(1)
         Assert.Equal("Y", Value(m, "evRecModifiedStatus"))
         Assert.Contains("6000", Value(m, "TBLCONTROL.GrdLienDetails_GrdXml"))
+        Dim other() As String = Fetch(Keyed("M", acct, "evBrId=BR2"))
+        Assert.Equal({"6", "P010"}, {other(0), Codes(other(1)).Single()})
         Dim r() As String = Save(m, "R", "evUsrId=CHECKER")
         Assert.Equal({"-1", "P004"}, {r(0), Codes(r(1)).Single()})
         Assert.Equal({"5000|Y|N|N", "700|N|Y|N"}, Liens(acct, "LienAmt, Approve, Reject, SendToEdit"))

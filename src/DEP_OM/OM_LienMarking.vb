@@ -113,6 +113,7 @@ Public Class OM_LienMarking
                         If StrRet(0) = "6" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", strlang, "MSG"), "")
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
+                            Return StrRet
                         ElseIf StrRet(0) <> "0" Then
                             dsItmDet = objthedll.FnXMLToDS(StrRet(1), "")
                             ds = objthedll.FnXMLToDS(dsItmDet.Tables(0).Rows(0)(0), "")

@@ -193,7 +193,8 @@ Public Class LienMarkingTests
 
     <Fact> Public Sub DeleteRemovesWhatIsNotAuthorisedOnly()
         Dim acct As String = Marked("LIEN")
-        Assert.Equal("V099", Codes(New OM_LienMarking().FnDeleteFrmDB(Keyed("D", acct))(1)).Single())
+        Dim d() As String = New OM_LienMarking().FnDeleteFrmDB(Keyed("D", acct))
+        Assert.Equal({"0", "V099"}, {d(0), Codes(d(1)).Single()})
         Save(Fetch(Keyed("M", acct))(1), "MC", "TBLCONTROL.GrdLienDetails_GrdXml=" & Grid(Nothing, "|L2|700|NI"))
         Assert.Equal("P002", Codes(New OM_LienMarking().FnDeleteFrmDB(Keyed("D", acct))(1)).Single())
         Assert.Equal({"5000|N"}, Liens(acct, "LienAmt, SendToEdit"))

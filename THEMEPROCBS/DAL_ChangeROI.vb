@@ -73,7 +73,8 @@ Namespace THEMEPROCBS.DAL_Deposits
             Dim ds As DataSet = objManip.FnXMLToDS(strXML, "")
             Dim mst As DataRow = ds.Tables("DEP_tDepAcctMst").Rows(0)
             Dim Cell As Func(Of String, String) = Function(c) BL_ProductEntity.FnCell(mst, c)
-            Dim dsROI As DataSet = objManip.FnXMLToDS(If(BL_ProductEntity.FnCell(ds.Tables("TBLCONTROL").Rows(0), "ROI") = "0.00", "", BL_ProductEntity.FnCell(ds.Tables("TBLCONTROL").Rows(0), "ROI")), "")
+            Dim strROI As String = BL_ProductEntity.FnCell(ds.Tables("TBLCONTROL").Rows(0), "ROI")
+            Dim dsROI As DataSet = objManip.FnXMLToDS(If(strROI = "0.00", "", strROI), "")
             Dim Keys() As Object = {mst("BrID"), mst("PrdID"), mst("AcctID"), Left(strDateTime, 10)}
             Dim n As Integer = New DAL_SAMCommon().FnChgAcct(strKey, strMnuID, strMode, mst, strUsrID, strDateTime, strHistReq = "Y", {"DEP_tAcctRateDetl"},
                                                              Sub()

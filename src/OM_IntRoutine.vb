@@ -219,8 +219,9 @@ Public Class OM_IntRoutine
 
     ''' <summary>
     ''' Runs the selected routine and commits or rolls back on its status. Element 0 is "-1" on
-    ''' success, and element 1 becomes the reply XML. If an exception is caught, the transaction is
-    ''' rolled back, the connection is closed, and Nothing is returned instead of rethrowing.
+    ''' success, and element 1 becomes the reply XML. The connection is closed after the commit or
+    ''' rollback; if an exception is caught, the transaction is rolled back, the connection is closed,
+    ''' and the exception is rethrown.
     ''' </summary>
     Function FnExecute(ByVal StrXML As String) As String()
         Dim strArrRes() As String
@@ -344,6 +345,7 @@ Public Class OM_IntRoutine
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strArrRes(1), "Error", objTTDepr.FNReadResource(strArrRes(1), strLang, "MSG"), "")
                 objTxn.FuncRollbackTransaction(strUnqID)
             End If
+            objTxn.FuncCloseConnection(strUnqID)
             ' Element 1 is replaced here. From now on it carries the screen XML with the appended
             ' messages, no longer the routine's status code.
             strArrRes(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
@@ -354,6 +356,7 @@ Public Class OM_IntRoutine
 
             objTxn.FuncRollbackTransaction(strUnqID)
             objTxn.FuncCloseConnection(strUnqID)
+            Throw
 
         End Try
     End Function

@@ -338,6 +338,8 @@ Public Class OM_SplRateDetl
                         StrErrMsg = StrLclRet(1)
                         If StrLclRet(0) = "-1" Then
                             StrRet(0) = "-1"
+                        Else
+                            StrChklimit = "0"
                         End If
                         strscreenxml = objthedll.FnDSToXML(dsScrhead_Parent)
                         If _ParentMnuId <> "" Then
@@ -376,7 +378,11 @@ Public Class OM_SplRateDetl
                         FnAssignToDS(dsAuth_Table, "LSTAPPRVDDT", StrdtTime)
                         strXMLOrg = objthedll.FnDSToXML(dsAuth_Table)
                         StrLclRet = objdal.FnInsPrdDetail(strunqid, strMnuID, strXMLOrg, StrdtTime, strUsrID, strDBStatus, strDBModStatus, "Y", AllowOverride, strmode, strlang)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strlang, "MSG"), "")
+                        If StrLclRet(0) = "-1" Then
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strlang, "MSG"), "")
+                        Else
+                            StrChklimit = "0"
+                        End If
                     End If
 
                     If strmode = "GC" Then

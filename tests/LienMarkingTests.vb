@@ -146,6 +146,7 @@ Public Class LienMarkingTests
         Assert.Equal({"-1", "P004"}, {r(0), Codes(r(1)).Single()})
         Assert.Equal({"5000|Y|N|N", "700|N|Y|N"}, Liens(acct, "LienAmt, Approve, Reject, SendToEdit"))
         Assert.Null(Tests.ServicingAccounts.Queued(acct))
+        Assert.ThrowsAny(Of Exception)(Function() Save(Keyed("R", acct, "evUsrId=CHECKER"), "R"))
     End Sub
 
     <Fact> Public Sub DirectNewLiensAreAuthorisedWithNothingQueued()

@@ -908,7 +908,7 @@ Public Class OM_LienMarking
             End Select
 
         Catch ex As Exception
-
+            Throw
         Finally
             If TxnFlag = True Then
                 'Rollback All Transaction -- Only when the Transaction Blocks Open and 

@@ -1055,6 +1055,7 @@ Public Class OM_LienMarking
 
 
         Catch ex As Exception
+            Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid) 'Close the Connection
         End Try
@@ -1220,6 +1221,7 @@ Public Class OM_LienMarking
             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             objDATxn.FuncCloseConnection(strunqid)
         End Try

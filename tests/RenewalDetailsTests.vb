@@ -117,6 +117,8 @@ Public Class RenewalDetailsTests
         Assert.Contains("IntParam.aspx", Value(Om().FnCallFrmUIEvent(n, "BTNintparam", "ServerClick")(1), "evOMSplValue"))
         m = Om().FnCallFrmUIEvent(Proposed(OpenFD(), "TBLCONTROL.RPrdID=77"), "BTNMaturityAmt", "ServerClick")
         Assert.Equal({"0", "V277"}, {m(0), Codes(m(1)).Single()})
+        m = Om().FnCallFrmUIEvent(Req(n, "DEP_tDepAcctMst.PerdMnth=72"), "BTNMaturityAmt", "ServerClick")
+        Assert.Equal({"0", "V741"}, {m(0), Codes(m(1)).Single()})
     End Sub
 
     <Fact> Public Sub RenewalSavedAtOnceClosesTheOldDepositIntoTheNewAccount()
@@ -141,6 +143,8 @@ Public Class RenewalDetailsTests
         Assert.Equal({"0", "V002"}, {r(0), Codes(r(1)).Last()})
         Assert.Null(Stored("AcctID", acct))
         Assert.Null(Scalar("SELECT ClrBaln FROM DEP_tAcctBaln WHERE PrdID='FD1' AND AcctID=@p0", acct))
+        r = Om().FnSetToDB(Req(Proposed(acct), "evOprtnTag=NC", "DEP_tDepAcctMst.PerdMnth=72"), False)
+        Assert.Equal({"0", "V741", Nothing}, {r(0), Codes(r(1)).Last(), Stored("AcctID", acct)})
     End Sub
 
     <Fact> Public Sub CheckerOpensAndApprovesPendingRenewalWhichPaysOverdueInterest()

@@ -409,8 +409,8 @@ Public Class OM_RenewalDetails
 
     ''' <summary>
     ''' Recomputes the maturity amount on a trimmed copy of DSOM and writes only MatAmt back.
-    ''' Returns "-1" with the amount. If the product and interest settings are refused, returns "0"
-    ''' with the message text in element 1.
+    ''' Returns "-1" with the amount. If the product and interest settings are refused, or the
+    ''' calculation gives a message code, returns "0" with the message text in element 1.
     ''' </summary>
     Private Function fnCalMaturityAmt(ByVal DSOM As DataSet, ByVal strUnqID As String, ByVal strPrid As String, ByVal stroldacct As String, ByVal strBrID As String, ByVal strbusndt As String, ByRef StrErrMsg As String) As String()
         Dim dsold, dsinstdet, dsinst, dsnew, dsnew1, dsIntParam As DataSet
@@ -486,9 +486,11 @@ Public Class OM_RenewalDetails
                     strOptn(0) = "-1"
                     strOptn(1) = CStr(DSOM.Tables(0).Rows(0)("MatAmt"))
                 Else
-                    ' Without an INTEREST column, the first cell is taken as a message code and
-                    ' looked up in the resources.
+                    ' Without an INTEREST column, the first cell is taken as a message code,
+                    ' looked up in the resources and returned with "0".
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, dsnew1.Tables(0).Rows(0)(0), "Validation", objTTDepr.FNReadResource(dsnew1.Tables(0).Rows(0)(0), strLang, "MSG"), "")
+                    strOptn(0) = "0"
+                    strOptn(1) = StrErrMsg
                 End If
             End If
         Else

@@ -94,6 +94,7 @@ Public Class RenewalDetailsTests
     <Fact> Public Sub PastTheGracePeriodTheNewTermRunsFromTheBusinessDate()
         Dim r As String = Proposed(OpenFD(), "evBusnsDt=2027-01-20")
         Assert.Equal({"20-01-2028", "10666.02", "94.97"}, {Value(r, "DEP_tDepAcctMst.MatDt"), Value(r, "DEP_tDepAcctMst.DepAmt"), Value(r, "DEP_tDepAcctMst.ODInterest")})
+        Assert.Equal("20-01-2028", Value(Proposed(OpenFD(), "evBusnsDt=20-01-2027"), "DEP_tDepAcctMst.MatDt"))
     End Sub
 
     <Fact> Public Sub KeyCheckRefusesMissingUnknownUnmaturedOrRenewedDeposits()

@@ -228,11 +228,11 @@ Public Class OM_RenewalDetails
                             If DateDiff("d", GDate, GDDate) <= IntVald Then
                                 dsacct.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt") = strMatDt
                                 dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt") = strMatDt
-                                BusnsDt1 = dsacct.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt")
+                                BusnsDt1 = Convert.ToDateTime(dsacct.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt"), Cinfo)
                                 BusnsDt = BusnsDt1.ToString("dd-MM-yyyy")
                             Else
                                 dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt") = strMatDt
-                                BusnsDt1 = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
+                                BusnsDt1 = Convert.ToDateTime(objBSyGen.FnRtnEntColValue(ColnEntVar, "evBusnsDt"), Cinfo)
                                 BusnsDt = BusnsDt1.ToString("dd-MM-yyyy")
                             End If
                             ' New maturity = base date + PerdMnth months + PerdDays days, months

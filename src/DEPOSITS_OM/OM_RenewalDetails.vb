@@ -1885,7 +1885,7 @@ Public Class OM_RenewalDetails
                                 dsIntRate = New DataSet
                                 dsIntRate = objTTDepr.FnXMLToDS(strIntRate(1), "")
                                 HDNROI = objTTDepr.FnXMLInAttrFrmt(dsIntRate)
-                                If dsIntRate.Tables(0).Rows.Count > 0 Then
+                                If dsIntRate.Tables.Count > 0 AndAlso dsIntRate.Tables(0).Rows.Count > 0 Then
                                     If dsIntRate.Tables.Count > 0 Then
                                         dsOM.Tables("TBLCONTROL").Rows(0).Item("ROI") = HDNROI
                                     Else

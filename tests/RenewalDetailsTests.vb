@@ -185,6 +185,7 @@ Public Class RenewalDetailsTests
 
     <Fact> Public Sub ModifiedRenewalKeepsHistoryShownByH()
         Dim acct As String = OpenFD()
+        Assert.Equal({"0", "V015"}, {Om().FnFetchFrmDB(Keyed("M", acct))(0), Codes(Om().FnFetchFrmDB(Keyed("M", acct))(1)).Last()})
         Dim intparam As String = Value(Renewed(acct)(1), "TBLCONTROL.intparameters")
         Dim m() As String = Om().FnFetchFrmDB(Keyed("M", acct))
         Assert.Equal({"-1", Stored("AcctID", acct), "N"}, {m(0), Value(m(1), "DEP_tDepAcctMst.AcctID"), Value(m(1), "evRecModifiedStatus")})
@@ -203,6 +204,7 @@ Public Class RenewalDetailsTests
         Renewed(acct, "evMnuId=RNWA")
         Assert.Equal({"0", "P019"}, {Om().FnFetchFrmDB(Keyed("V", acct))(0), Codes(Om().FnFetchFrmDB(Keyed("V", acct))(1)).Last()})
         acct = OpenFD()
+        Assert.Equal({"0", "P019"}, {Om().FnFetchFrmDB(Keyed("V", acct))(0), Codes(Om().FnFetchFrmDB(Keyed("V", acct))(1)).Last()})
         Renewed(acct)
         Dim v() As String = Om().FnFetchFrmDB(Keyed("V", acct))
         Assert.Equal({"-1", "10666.02", "A"}, {v(0), Value(v(1), "DEP_tDepAcctMst.DepAmt"), Value(v(1), "evRecAuthStatus")})

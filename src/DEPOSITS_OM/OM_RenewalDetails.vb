@@ -1417,7 +1417,7 @@ Public Class OM_RenewalDetails
             Dim dtold As DataSet
             dtold = New DataSet
             ' For "M" the record status (SendToEdit, LstModBy, LstModDt) goes to the session
-            ' values. If it cannot be read, V015 is added.
+            ' values. If it cannot be read, V015 is added and element 0 is "0".
             If strOPRTN = "M" Then
                 Retval = objDAL.FnFetchRecStatus(strUnqID, dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("BrID"), dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("PrdID"), dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("AcctID"))
                 If Retval(0) = "-1" Then
@@ -1428,6 +1428,7 @@ Public Class OM_RenewalDetails
                 Else
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V015", "VALIDATION", objTTDepr.FNReadResource("V015", strLang, "MSG"), "")
                     Retval(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    strRetval(0) = "0"
                     strRetval(1) = Retval(1)
                 End If
             End If
@@ -1441,8 +1442,7 @@ Public Class OM_RenewalDetails
                 FntaskgroupPB(dsOM)
             End If
             ' For "V" only a record with Approve "Y" is shown; otherwise P019 is added and element
-            ' 0 is "0". If the status cannot be read at all, P019 is returned with element 0
-            ' unset.
+            ' 0 is "0", also when the status cannot be read at all.
             If strOPRTN = "V" Then
                 Retval = objDAL.FnFetchViewRecStatus(strUnqID, dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("BrID"), dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("PrdID"), stroldacct)
                 If Retval(0) = "-1" Then
@@ -1460,6 +1460,7 @@ Public Class OM_RenewalDetails
                 Else
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "VALIDATION", objTTDepr.FNReadResource("P019", strLang, "MSG"), "")
                     Retval(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    strRetval(0) = "0"
                     strRetval(1) = Retval(1)
                     Return strRetval
                 End If

@@ -69,6 +69,8 @@ Public Class ChangeDDCIDTests
         Dim acct As String = Account(Customer(), Ddc1)
         Assert.Equal("-1", Change(acct, Ddc2, "DDCCHGA")(0))
         Assert.Equal({Ddc2, "AUTO"}, {Collects(acct), Scalar("SELECT LstApprvdBy FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", acct)})
+        Assert.Equal("P001", Codes(Om().FnSetToDB(Keyed(acct, "evOprtnTag=NC", "evMnuId=DDCCHGA", "DEP_tInstLdgrHdr.DDCID=" & Ddc1), False)(1)).Single())
+        Assert.Equal(Ddc1, Collects(acct))
     End Sub
 
     <Fact> Public Sub UnknownCollectorStopsTheSave()

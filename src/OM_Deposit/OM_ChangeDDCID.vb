@@ -794,11 +794,9 @@ Namespace OM_Deposit
                 objBL.ScrXmlCaption = strCaption
                 temp = objBL.FnRecordValdtion(StrUnqID, xmlstr)
 
-                ' Only "0" from record validation stops processing; any other code goes on. NC
-                ' passes through this function but is not in the list below, so it returns the
-                ' validation result alone.
+                ' Only "0" from record validation stops processing; any other code goes on.
                 If temp(0) <> "0" Then
-                    If strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Or strOPRTN = "GC" Then
+                    If strOPRTN = "NC" Or strOPRTN = "MC" Or strOPRTN = "A" Or strOPRTN = "R" Or strOPRTN = "GC" Then
                         temp = FnUpdMstDDCID(StrUnqID, xmlstr, AllowOverride)
                     End If
                 End If
@@ -841,7 +839,7 @@ Namespace OM_Deposit
                 ' strLogDt argument.
                 strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
                 strKeyID = dsobj.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
-                If strOPRTN = "MC" Or strOPRTN = "GC" Then
+                If strOPRTN = "NC" Or strOPRTN = "MC" Or strOPRTN = "GC" Then
                     sedit = "Y"
                     ' The approval check runs before the transaction begins, so it is not part of
                     ' the rollback.

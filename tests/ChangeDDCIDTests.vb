@@ -113,6 +113,7 @@ Public Class ChangeDDCIDTests
         Dim acct As String = Account(Customer(), Ddc1)
         Dim x As String = Om().FnFetchFrmDB(Keyed(acct, "evOprtnTag=M"))(1)
         Assert.Equal("P005", Codes(Om().FnSetToDB(Req(x, "evOprtnTag=NF", "DEP_tInstLdgrHdr.DDCID=" & Ddc2), False)(1)).Single())
+        Assert.False(New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKERDDCCHG2026-12-1510:00:00"))
         Dim pk As String = Scalar("SELECT MAX(HDU_PK_ID) FROM FRW_tDraft")
         Om().FnSetToDB(Req(x, "evOprtnTag=GF", "TBLCONTROLDEF.HDU_PK_ID=" & pk, "DEP_tInstLdgrHdr.DDCID=77"), False)
         Dim g() As String = Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=G", "TBLCONTROLDEF.HDU_PK_ID=" & pk))

@@ -218,6 +218,8 @@ Namespace OM_Deposit
 
             Catch Ex As Exception
                 Throw
+            Finally
+                Call objTxn.FuncCloseConnection(strUnqID)
             End Try
 
         End Function

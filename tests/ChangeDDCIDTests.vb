@@ -46,6 +46,8 @@ Public Class ChangeDDCIDTests
         Dim acct As String = Account(Customer(), Ddc1)
         Dim r() As String = Om().FnFetchFrmDB(Keyed(acct))
         Assert.Equal({"-1", Ddc1}, {r(0), Value(r(1), "DEP_tInstLdgrHdr.DDCID")})
+        r = Om().FnFetchFrmDB(Keyed(acct & " "))
+        Assert.Equal({"0", "P019"}, {r(0), Codes(r(1)).Single()})
         Assert.Equal({"V002"}, Codes(Om().FnFetchFrmDB(Keyed("999"))(1)))
         Assert.Equal({"V001"}, Codes(Om().FnFetchFrmDB(Keyed(""))(1)))
     End Sub

@@ -578,7 +578,7 @@ Namespace OM_Deposit
 
                     End If
                     ' The outcome follows the last call that set StrLclRet. "6" returns "0" with
-                    ' P009, and any code other than "-1" or "6" returns both entries as Nothing.
+                    ' P009, and any code other than "-1" or "6" returns "0" with the messages so far.
                     If StrLclRet(0) = "-1" Then
                         temp_tstamp(0) = "-1"
                         temp_tstamp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
@@ -587,6 +587,8 @@ Namespace OM_Deposit
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "VALIDATION", objTTDepr.FNReadResource("P009", strLang, "MSG"), "")
                         temp_tstamp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     Else
+                        temp_tstamp(0) = "0"
+                        temp_tstamp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     End If
                 End With
                 Return temp_tstamp

@@ -954,9 +954,9 @@ Namespace OM_Deposit
                         temp1 = objDAL.FnUpdDDCID(strunqid, xmlstr, strLogDt, strUsrID, sedit)
 
                         ' The pending entry is deleted only after the main update succeeds. The
-                        ' commit below looks at the main update result only, not at the delete.
+                        ' commit below needs both the main update and the delete to succeed.
                         If temp1(0) = "-1" Then
-                            Rtn = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stroprbrid)
+                            temp1 = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, stroprbrid)
                         End If
                         If temp1(0) = "-1" Then
                             ExeStatus = "P003"
@@ -1069,7 +1069,7 @@ Namespace OM_Deposit
                         ExeStatus = "E001"
                     End If
 
-                    ' Unlike the A branch of FnUpdMstDDCID, this commits only when both the main
+                    ' As the A branch of FnUpdMstDDCID, this commits only when both the main
                     ' update and the deletion of the pending entry returned "-1".
                     If (StrLclRet(0) = "-1" And retvaldel(0) = "-1") Then
                         objTxn.FuncCommitTransaction(StrUnqID)

@@ -109,6 +109,8 @@ Public Class ChangeDDCIDTests
         Assert.Equal({"-1", "P004", Ddc1, "N", Nothing}, {r(0), Codes(r(1)).Last(), Collects(rej), Scalar("SELECT SendToEdit FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", rej), Scalar("SELECT HDU_PK_ID FROM FRW_tUnAuth WHERE ScrMnVal=@p0", "BR1|DD01|" & rej)})
         Assert.Throws(Of InvalidOperationException)(Function() chk.FnApprove(key, u, "2026-12-15 10:00:00", "CHECKER"))
         Assert.Throws(Of InvalidOperationException)(Function() chkRej.FnReject(key, u, "2026-12-15 10:00:00", "CHECKER", "R"))
+        Assert.Throws(Of InvalidOperationException)(Function() Om().FnApprove(key, u, "2026-12-15 10:00:00", "CHECKER"))
+        Assert.Throws(Of InvalidOperationException)(Function() Om().FnReject(key, u, "2026-12-15 10:00:00", "CHECKER", "R"))
     End Sub
 
     <Fact> Public Sub DraftIsSavedResavedAndReopened()

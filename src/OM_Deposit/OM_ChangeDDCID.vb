@@ -1097,13 +1097,13 @@ Namespace OM_Deposit
                 Return StrLclRet
 
             Catch ex As Exception
-                If (strTxnFlg = True) Then
+                If (strTxnFlg = "True") Then
                     objTxn.FuncRollbackTransaction(StrUnqID)
                     strTxnFlg = False
                 End If
                 Throw
             Finally
-                If (strTxnFlg = True) Then
+                If (strTxnFlg = "True") Then
                     objTxn.FuncRollbackTransaction(StrUnqID)
                     strTxnFlg = False
                 End If
@@ -1158,7 +1158,7 @@ Namespace OM_Deposit
                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                 Return StrLclRet
             Catch ex As Exception
-                If (strTxnFlg = True) Then
+                If (strTxnFlg = "True") Then
                     objTxn.FuncRollbackTransaction(StrUnqID)
                     strTxnFlg = False
                 End If

@@ -57,6 +57,7 @@ Public Class ChangeDDCIDTests
         Dim m() As String = Om().FnFetchFrmDB(Keyed(acct, "evOprtnTag=M"))
         Assert.Equal({"-1", Ddc1}, {m(0), Value(m(1), "DEP_tInstLdgrHdr.DDCID")})
         Assert.Equal("P001", Codes(Change(acct, Ddc2)(1)).Single())
+        Assert.Equal("P001", Codes(Change(acct, Ddc2)(1)).Last())
         Assert.Equal({Ddc1, "Y"}, {Collects(acct), Scalar("SELECT SendToEdit FROM DEP_tDepAcctMst WHERE AcctID=@p0 AND PrdID='DD01'", acct)})
         Dim u() As String = Om().FnFetchFrmDB(Req(Blank, "evOprtnTag=U", "evUsrId=CHECKER", "TBLCONTROLDEF.HDU_PK_ID=" & Tests.DDC.Queued("DDCCHG")))
         Assert.Equal({"-1", Ddc2, "Y"}, {u(0), Value(u(1), "DEP_tInstLdgrHdr.DDCID"), Value(u(1), "evRecModifiedStatus")})

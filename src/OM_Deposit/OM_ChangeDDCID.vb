@@ -1172,14 +1172,14 @@ Namespace OM_Deposit
 
 #Region "Sub Functions "
         ''' <summary>
-        ''' Adds the column to the first table only. Columns.Add throws DuplicateNameException if
-        ''' the column is already there, so each name can be added once per dataset. An empty ItmVal
-        ''' leaves the new column DBNull in every row.
+        ''' Adds the column to the first table only, unless it is already there (as in a pending
+        ''' record loaded again), and writes ItmVal into every row. An empty ItmVal leaves the
+        ''' column as it is, DBNull in every row of a new column.
         ''' </summary>
         Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
             Dim i As Integer
             Try
-                DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
+                If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
                 For i = 0 To DSet.Tables(0).Rows.Count - 1
                     If Not ItmVal = "" Then
                         DSet.Tables(0).Rows(i)(ItmName) = ItmVal.ToString

@@ -973,13 +973,14 @@ Namespace OM_Deposit
                         ExeStatus = "P008"
                     End If
                     ' If approval did not return "1", temp1 still holds Nothing, so this condition
-                    ' fails and the transaction is rolled back.
+                    ' fails and the transaction is rolled back with status "0".
                     If temp1(0) = "-1" Then
                         objTxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
                     Else
                         objTxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        temp1(0) = "0"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, ExeStatus, "PROCESS", objTTDepr.FNReadResource(ExeStatus, strLang, "MSG"), "")
                     temp1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
@@ -998,7 +999,8 @@ Namespace OM_Deposit
                     End If
 
                 End If
-                ' P004 is the reject success message. A failure appends E001 and rolls back.
+                ' P004 is the reject success message. A failure appends E001, rolls back and
+                ' answers "0".
                 If temp1(0) = "-1" Then
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objTTDepr.FNReadResource("P004", strLang, "MSG"), "")
                     temp1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
@@ -1009,6 +1011,7 @@ Namespace OM_Deposit
                     temp1(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     objTxn.FuncRollbackTransaction(strunqid)
                     TxnFlag = False
+                    temp1(0) = "0"
                 End If
 
                 Return temp1
@@ -1077,6 +1080,7 @@ Namespace OM_Deposit
                     Else
                         objTxn.FuncRollbackTransaction(StrUnqID)
                         strTxnFlg = False
+                        StrLclRet(0) = "0"
                     End If
 
                 Else
@@ -1089,6 +1093,7 @@ Namespace OM_Deposit
                     ElseIf (temp1(0) = "5") Then
                         ExeStatus = "P008"
                     End If
+                    StrLclRet(0) = "0"
 
                 End If
 

@@ -197,6 +197,18 @@ Public Class PDC_IssueScreenTests
         Assert.Null(Lot("AcctID", ref))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tPDCDetl WHERE AcctID=@p0", Acct))
         Assert.Equal("0", Om().FnDeleteFrmDB(Keyed("D", ref))(0))
+        ' While another user's save holds the database, the delete fails with its error (after the wait), not with Nothing.
+        ref = Saved("PDC01")
+        Dim other As New TTDataAccess.FRW.TTDataAccess.DAComCon
+        other.FuncCreateConnection("OTHERSAVE", New THEMEPROCBSFRW.FRW.CBS_Config.CBS_Config().GetCnStr())
+        other.FuncBeginTransaction("OTHERSAVE", TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
+        other.FnExecNonQuery("OTHERSAVE", "UPDATE ADM_tBranchMst SET BrName=BrName")
+        Try
+            Assert.ThrowsAny(Of Exception)(Function() Om().FnDeleteFrmDB(Keyed("D", ref)))
+        Finally
+            other.FuncCloseConnection("OTHERSAVE")
+        End Try
+        Assert.Equal(ref, Lot("PDCReceiptRefNo", ref))
     End Sub
 
     <Fact> Public Sub MicrCodeFillsBankAndBranch()

@@ -678,6 +678,7 @@ Public Class OM_PDC_IssueScreen
             Return StrRet
 
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then objDATxn.FuncRollbackTransaction(strunqid)
             objDATxn.FuncCloseConnection(strunqid)

@@ -115,6 +115,11 @@ Public Class PDC_IssueScreenTests
         Assert.Equal({"-1", ref}, {u(0), Value(u(1), "SAM_tPDC.PDCReceiptRefNo")})
         Dim own() As String = Om().FnSetToDB(Req(u(1), "evOprtnTag=A", "evUsrId=MAKER"), False)
         Assert.Equal({"0", "E001"}, {own(0), Codes(own(1)).Single()})
+        ' Also on the screen object that has just loaded the lot (M): the refusal is not taken for an approval.
+        Dim o As OM_PDC_IssueScreen = Om()
+        o.FnFetchFrmDB(Keyed("M", ref, "evMnuId=PDC02"))
+        own = o.FnSetToDB(Req(u(1), "evOprtnTag=A", "evUsrId=MAKER"), False)
+        Assert.Equal({"0", "E001"}, {own(0), Codes(own(1)).Single()})
         Dim a() As String = Om().FnSetToDB(Req(u(1), "evOprtnTag=A", "evUsrId=CHECKER"), False)
         Assert.Equal({"-1", "P003"}, {a(0), Codes(a(1)).Single()})
         Assert.Equal({"Y", "N", "CHECKER"}, {Lot("Approve", ref), Lot("SendToEdit", ref), Lot("LstApprvdBy", ref)})

@@ -592,7 +592,7 @@ Public Class OM_PDC_IssueScreen
                         strMsgCode = "P007"
                     End If
 
-                    If StrLclRet(0) = "-1" Then
+                    If strApprove(0) = "1" And StrLclRet(0) = "-1" Then
                         StrLclRet(0) = "-1"
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgCode, "PROCESS", objthedll.FNReadResource(strMsgCode, strLang, "MSG"), "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

@@ -541,6 +541,8 @@ Public Class OM_PDC_IssueScreen
                     StrLclRet = objdal.FnupdatePDC(strunqid, strBrID, strxml, strmode)
                     If StrLclRet(0) = "-1" Then
                         StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMnVal, StrOprBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
+                    End If
+                    If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                         StrRet(0) = "-1"
